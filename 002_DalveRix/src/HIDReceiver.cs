@@ -1,0 +1,1647 @@
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Runtime.InteropServices;
+using System.Text;
+using System.Threading;
+using AlvaTra;
+
+public partial class HIDReceiver : IDisposable
+{
+    public event ResponseEventHandler OnReceiverResponse;
+
+    protected void raise_OnReceiverResponse(object value0, HIDResponseEventArgs value1)
+    {
+        ResponseEventHandler responseEventHandler = this.OnReceiverResponse;
+        if (responseEventHandler != null)
+        {
+            responseEventHandler(value0, value1);
+        }
+    }
+
+    public event UserDataEventHandler OnUserData;
+
+    protected void raise_OnUserData(object value0, HIDResponseEventArgs value1)
+    {
+        UserDataEventHandler userDataEventHandler = this.OnUserData;
+        if (userDataEventHandler != null)
+        {
+            userDataEventHandler(value0, value1);
+        }
+    }
+
+    public event PresentationEventHandler OnPresentation;
+
+    protected void raise_OnPresentation(object value0, HIDResponseEventArgs value1)
+    {
+        PresentationEventHandler presentationEventHandler = this.OnPresentation;
+        if (presentationEventHandler != null)
+        {
+            presentationEventHandler(value0, value1);
+        }
+    }
+
+    public event QuestionEventHandler OnQuestion;
+
+    protected void raise_OnQuestion(object value0, HIDResponseEventArgs value1)
+    {
+        QuestionEventHandler questionEventHandler = this.OnQuestion;
+        if (questionEventHandler != null)
+        {
+            questionEventHandler(value0, value1);
+        }
+    }
+
+    public event MultiDigitEventHandler OnMultiDigitData;
+
+    protected void raise_OnMultiDigitData(object value0, HIDResponseEventArgs value1)
+    {
+        MultiDigitEventHandler multiDigitEventHandler = this.OnMultiDigitData;
+        if (multiDigitEventHandler != null)
+        {
+            multiDigitEventHandler(value0, value1);
+        }
+    }
+
+    public event AlphaDataEventHandler OnAlphaData;
+
+    protected void raise_OnAlphaData(object value0, HIDResponseEventArgs value1)
+    {
+        AlphaDataEventHandler alphaDataEventHandler = this.OnAlphaData;
+        if (alphaDataEventHandler != null)
+        {
+            alphaDataEventHandler(value0, value1);
+        }
+    }
+
+    public event IDDataEventHandler OnIDData;
+
+    protected void raise_OnIDData(object value0, HIDResponseEventArgs value1)
+    {
+        IDDataEventHandler iDDataEventHandler = this.OnIDData;
+        if (iDDataEventHandler != null)
+        {
+            iDDataEventHandler(value0, value1);
+        }
+    }
+
+    public event SingleDigitTestDataEventHandler OnSingleDigitTestData;
+
+    protected void raise_OnSingleDigitTestData(object value0, HIDResponseEventArgs value1)
+    {
+        SingleDigitTestDataEventHandler singleDigitTestDataEventHandler = this.OnSingleDigitTestData;
+        if (singleDigitTestDataEventHandler != null)
+        {
+            singleDigitTestDataEventHandler(value0, value1);
+        }
+    }
+
+    public event MultiDigitTestDataEventHandler OnMultiDigitTestData;
+
+    protected void raise_OnMultiDigitTestData(object value0, HIDResponseEventArgs value1)
+    {
+        MultiDigitTestDataEventHandler multiDigitTestDataEventHandler = this.OnMultiDigitTestData;
+        if (multiDigitTestDataEventHandler != null)
+        {
+            multiDigitTestDataEventHandler(value0, value1);
+        }
+    }
+
+    public event HIDEventHandler OnHeartBeat;
+
+    protected void raise_OnHeartBeat(string value0, string value1)
+    {
+        HIDEventHandler hIDEventHandler = this.OnHeartBeat;
+        if (hIDEventHandler != null)
+        {
+            hIDEventHandler(value0, value1);
+        }
+    }
+
+    public event NXTTestMessageHandler OnNXTTestMessage;
+
+    protected void raise_OnNXTTestMessage(object value0, NXTTestResponseEventArgs value1)
+    {
+        NXTTestMessageHandler nXTTestMessageHandler = this.OnNXTTestMessage;
+        if (nXTTestMessageHandler != null)
+        {
+            nXTTestMessageHandler(value0, value1);
+        }
+    }
+
+    public event NXTTestBlockHandler OnNXTTestBlock;
+
+    protected void raise_OnNXTTestBlock(object value0, NXTTestResponseEventArgs value1)
+    {
+        NXTTestBlockHandler nXTTestBlockHandler = this.OnNXTTestBlock;
+        if (nXTTestBlockHandler != null)
+        {
+            nXTTestBlockHandler(value0, value1);
+        }
+    }
+
+    public event NXTTestResponseHandler OnNXTTestResponse;
+
+    protected void raise_OnNXTTestResponse(object value0, NXTTestResponseEventArgs value1)
+    {
+        NXTTestResponseHandler nXTTestResponseHandler = this.OnNXTTestResponse;
+        if (nXTTestResponseHandler != null)
+        {
+            nXTTestResponseHandler(value0, value1);
+        }
+    }
+
+    public event NXTTestSendHandler OnNXTTestSend;
+
+    protected void raise_OnNXTTestSend(object value0, NXTTestResponseEventArgs value1)
+    {
+        NXTTestSendHandler nXTTestSendHandler = this.OnNXTTestSend;
+        if (nXTTestSendHandler != null)
+        {
+            nXTTestSendHandler(value0, value1);
+        }
+    }
+
+    public event SentDataHandler OnSentData;
+
+    protected void raise_OnSentData(object value0, byte[] value1)
+    {
+        SentDataHandler sentDataHandler = this.OnSentData;
+        if (sentDataHandler != null)
+        {
+            sentDataHandler(value0, value1);
+        }
+    }
+
+    public event ReceivedDataHandler OnReceivedData;
+
+    protected void raise_OnReceivedData(object value0, byte[] value1)
+    {
+        ReceivedDataHandler receivedDataHandler = this.OnReceivedData;
+        if (receivedDataHandler != null)
+        {
+            receivedDataHandler(value0, value1);
+        }
+    }
+
+    public event GarbageDataHandler OnGarbageData;
+
+    protected void raise_OnGarbageData(object value0, byte[] value1)
+    {
+        GarbageDataHandler garbageDataHandler = this.OnGarbageData;
+        if (garbageDataHandler != null)
+        {
+            garbageDataHandler(value0, value1);
+        }
+    }
+
+    public unsafe HIDReceiver(void* ReadHandle, void* WriteHandle)
+    {
+        IRBufferCount = -1;
+        LocalHIDReadHandle = ReadHandle;
+        LocalHIDWriteHandle = WriteHandle;
+        serialNumber = "";
+        Channel = "";
+        Version = "";
+        updatingFirmware = false;
+        AllowDuplicates = false;
+        bWaitingForAck = false;
+        ZeroBased = false;
+        done = false;
+        Module1.SetThreadPriority(Module1.GetCurrentThread(), 256);
+        oLargePackets = new SortedList<string, PacketData>();
+        oLastLargeSend = new SortedList<string, DateTime>();
+        MainThread = new Thread(new ThreadStart(MessageReader));
+        WriteThread = new Thread(new ThreadStart(MessageWriter));
+        oMessages = new Queue();
+        bIsPolling = false;
+        MainThread.IsBackground = true;
+        MainThread.Start();
+        WriteThread.IsBackground = true;
+        WriteThread.Start();
+        RIVersion = 0.0;
+    }
+
+    public unsafe HIDReceiver([MarshalAs(UnmanagedType.U1)] bool IsNull)
+    {
+        IRBufferCount = -1;
+        if (!IsNull)
+        {
+            Module1.SetThreadPriority(Module1.GetCurrentThread(), 256);
+            oLargePackets = new SortedList<string, PacketData>();
+            Locked = false;
+        }
+    }
+
+    private void Destroy()
+    {
+        Close();
+    }
+
+    public unsafe void BuildLegacyPollingMessage(byte* data, int length)
+    {
+        if (IRBufferCount == -1)
+        {
+            IRBuffer = new byte[512];
+            IRBufferCount = 0;
+        }
+        if (length < 2 || length - 2 > IRBuffer.Length - IRBufferCount)
+        {
+            IRBufferCount = 0;
+            return;
+        }
+        int i = 0;
+        while (i < length - 2)
+        {
+            IRBuffer[IRBufferCount + i] = data[i];
+            if (IRBuffer[IRBufferCount + i] == 33)
+            {
+                IRBufferCount = 0;
+                return;
+            }
+            i++;
+        }
+        IRBufferCount += length - 2;
+        int num = IRBufferCount - 1;
+        byte[] array3 = IRBuffer;
+        if (num >= 0 && array3[num] == 32)
+        {
+            IRBufferCount = num;
+        }
+        if (array3[0] != 36)
+        {
+            string deviceID = Encoding.ASCII.GetString(array3, 0, 6);
+            string responseData = Encoding.ASCII.GetString(IRBuffer, 6, 1);
+            HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
+            ReceiverResponse(value);
+            IRBufferCount = 0;
+        }
+        else
+        {
+            int num2 = Convert.ToInt32(Encoding.ASCII.GetString(array3, 10, 3));
+            if (IRBufferCount >= 13 && IRBufferCount >= (num2 - 1) / 10 * 11 + 24)
+            {
+                string channel = Encoding.ASCII.GetString(IRBuffer, 7, 3);
+                string deviceID2 = Encoding.ASCII.GetString(IRBuffer, 1, 6);
+                string questionData = Encoding.ASCII.GetString(IRBuffer, 13, IRBufferCount - 13);
+                HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID2, channel, questionData, 0);
+                SingleDigitTestData(value2);
+                IRBufferCount = 0;
+            }
+        }
+    }
+
+    public unsafe void BuildStdPollingMessage(byte* data)
+    {
+        Encoding aSCII = Encoding.ASCII;
+        byte[] array = new byte[6];
+        int i = 0;
+        byte* ptr = data + 3;
+        do
+        {
+            array[i] = ptr[i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = aSCII.GetString(array, 0, 6);
+        array[0] = data[9];
+        string responseData = aSCII.GetString(array, 0, 1);
+        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
+        ReceiverResponse(value);
+    }
+
+    public unsafe void BuildEnhStdPollingMessage(int messageType, byte* data)
+    {
+        Encoding aSCII = Encoding.ASCII;
+        byte[] array = new byte[15];
+        int i = 0;
+        byte* ptr = data + 3;
+        do
+        {
+            array[i] = ptr[i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = aSCII.GetString(array, 0, 6);
+        int i2 = 0;
+        byte* ptr2 = data + 11;
+        do
+        {
+            array[i2] = ptr2[i2];
+            i2++;
+        }
+        while (i2 < 15);
+        string questionData = aSCII.GetString(array, 0, 15);
+        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, questionData);
+        IDDataData(value);
+        if (messageType != 132)
+        {
+            return;
+        }
+        array[0] = data[26];
+        string responseData = aSCII.GetString(array, 0, 1);
+        HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
+        ReceiverResponse(value2);
+    }
+
+    public unsafe void BuildUserAreaMessage(byte* data)
+    {
+        int i = 0;
+        byte[] bytes = new byte[32];
+        byte* ptr = data + 3;
+        do
+        {
+            bytes[i] = ptr[i];
+            i++;
+        }
+        while (i < 32);
+        UserArea = new ASCIIEncoding().GetString(bytes, 0, 32);
+    }
+
+    public unsafe void BuildVersionMessage(byte* data)
+    {
+        byte[] bytes = new byte[3];
+        bytes[0] = data[3];
+        bytes[1] = 46;
+        bytes[2] = data[4];
+        Version = new ASCIIEncoding().GetString(bytes, 0, 3);
+    }
+
+    public unsafe void BuildHIDVersionMessage(byte* data)
+    {
+    }
+
+    public unsafe void BuildNXTTestMessage(byte* data)
+    {
+        byte[] array = new byte[16];
+        int i = 0;
+        byte* ptr = data + 3;
+        do
+        {
+            array[i] = ptr[i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        int j = 0;
+        byte* ptr2 = data + 11;
+        do
+        {
+            array[j] = ptr2[j];
+            j++;
+        }
+        while (j < 16);
+        int num = data[18] + ((((data[13] * 10 + data[14]) * 10 + data[15]) * 10 + data[16]) * 10 + data[17]) * 10 - 5333328;
+        if (num < 0)
+        {
+            num = 0;
+        }
+        else if (num > 999999)
+        {
+            num = 0;
+        }
+        NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, array, data[9], num);
+        NXTTestMessage(e2);
+    }
+
+    public unsafe void BuildNXTTestBlock(byte* data)
+    {
+        byte[] array = new byte[16];
+        int i = 0;
+        byte* ptr = data + 3;
+        do
+        {
+            array[i] = ptr[i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        int j = 0;
+        do
+        {
+            array[j] = data[11 + j];
+            j++;
+        }
+        while (j < 16);
+        NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, array, data[11]);
+        NXTTestBlock(e2);
+    }
+
+    public unsafe void BuildNXTTestSend(byte* data)
+    {
+        PacketData value = null;
+        byte[] array = new byte[24];
+        int i = 0;
+        byte* ptr = data + 3;
+        do
+        {
+            array[i] = ptr[i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        int num = (int)(data[9] * 256 + data[10]);
+        if (!oLargePackets.ContainsKey(deviceID))
+        {
+            if (num == 65535)
+            {
+                if (oLastLargeSend.ContainsKey(deviceID))
+                {
+                    byte[] array2 = new byte[36];
+                    array2[0] = 2;
+                    array2[1] = 84;
+                    int j = 0;
+                    do
+                    {
+                        array2[j + 2] = (byte)deviceID[j];
+                        j++;
+                    }
+                    while (j < 6);
+                    array2[8] = 118;
+                    array2[9] = 1;
+                    int k = 0;
+                    do
+                    {
+                        array2[k + 10] = 0;
+                        k++;
+                    }
+                    while (k < 25);
+                    array2[35] = 3;
+                    oMessages.Enqueue(array2);
+                    return;
+                }
+            }
+            else if (oLastLargeSend.ContainsKey(deviceID))
+            {
+                oLastLargeSend.Remove(deviceID);
+            }
+            value = new PacketData();
+            value.Buffer = new byte[2048];
+            value.Length = 0;
+            value.FinalLength = 0;
+            value.PacketCount = -1;
+            oLargePackets.Add(deviceID, value);
+        }
+        else
+        {
+            oLargePackets.TryGetValue(deviceID, out value);
+        }
+        if (num == 0)
+        {
+            value.Length = 0;
+            int l = 6;
+            do
+            {
+                array[l] = data[3 + l];
+                l++;
+            }
+            while (l < 20);
+            value.PacketCount = 0;
+            int num2 = 8;
+            do
+            {
+                byte b = array[num2];
+                if (b > 47 && b < 59)
+                {
+                    array[num2] = (byte)(b - 48);
+                }
+                else if (b > 64 && b < 71)
+                {
+                    array[num2] = (byte)(b - 55);
+                }
+                else
+                {
+                    array[num2] = 0;
+                }
+                num2++;
+            }
+            while (num2 < 12);
+            value.FinalLength = (int)((array[8] * 16 + array[9]) * 16 + array[10]) * 16 + (int)array[11];
+            value.Code = Encoding.ASCII.GetString(array, 12, 6);
+            value.Buffer = new byte[value.FinalLength + 16];
+        }
+        else if (num == 65535)
+        {
+            int num3 = 0;
+            if (value.Length < value.FinalLength)
+            {
+                value.PacketCount = -1;
+            }
+            int packetCount = value.PacketCount;
+            bool flag2;
+            if (packetCount == -1)
+            {
+                num3 = 0;
+                flag2 = false;
+            }
+            else
+            {
+                int m = 0;
+                int finalLength = value.FinalLength;
+                if (0 < finalLength)
+                {
+                    byte[] buffer = value.Buffer;
+                    do
+                    {
+                        num3 = (int)buffer[m] + num3;
+                        m++;
+                    }
+                    while (m < finalLength);
+                }
+                num3 %= 256;
+                flag2 = (num3 == (int)data[14]);
+            }
+            if (flag2 && packetCount != -1)
+            {
+                for (int n = 0; n < 24; n++)
+                {
+                    array[n] = data[n];
+                }
+                Encoding.ASCII.GetString(value.Buffer, 0, value.FinalLength);
+                NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, value.Buffer, 1, value.FinalLength);
+                NXTTestSend(e2);
+                byte[] array3 = new byte[36];
+                array3[0] = 2;
+                array3[1] = 84;
+                int num4 = 0;
+                do
+                {
+                    array3[num4 + 2] = (byte)deviceID[num4];
+                    num4++;
+                }
+                while (num4 < 6);
+                array3[8] = 118;
+                array3[9] = 1;
+                int num5 = 0;
+                do
+                {
+                    array3[num5 + 10] = 0;
+                    num5++;
+                }
+                while (num5 < 25);
+                array3[35] = 3;
+                oMessages.Enqueue(array3);
+                DateTime value2 = DateTime.Now;
+                oLastLargeSend.Add(deviceID, value2);
+            }
+            else
+            {
+                byte[] array4 = new byte[36];
+                array4[0] = 2;
+                array4[1] = 84;
+                int num6 = 0;
+                do
+                {
+                    array4[num6 + 2] = (byte)deviceID[num6];
+                    num6++;
+                }
+                while (num6 < 6);
+                array4[8] = 118;
+                array4[9] = 0;
+                int num7 = 0;
+                do
+                {
+                    array4[num7 + 10] = 0;
+                    num7++;
+                }
+                while (num7 < 25);
+                if (num3 > 6)
+                {
+                    array4[10] = (byte)num3;
+                }
+                else
+                {
+                    array4[10] = byte.MaxValue;
+                }
+                array4[11] = (byte)(value.PacketCount / 256 + 128);
+                array4[12] = (byte)(value.PacketCount % 256);
+                array4[35] = 3;
+                oMessages.Enqueue(array4);
+            }
+            oLargePackets.Remove(deviceID);
+        }
+        else if (value.Length <= value.FinalLength)
+        {
+            int packetCount2 = value.PacketCount;
+            if (packetCount2 > -1)
+            {
+                if (packetCount2 == num - 1)
+                {
+                    value.PacketCount = num;
+                    int num8 = 0;
+                    byte* ptr2 = data + 11;
+                    int num9 = num * 16 - 16;
+                    do
+                    {
+                        value.Buffer[num9 + num8] = ptr2[num8];
+                        num8++;
+                    }
+                    while (num8 < 16);
+                    value.Length += 16;
+                }
+                else if (packetCount2 < num)
+                {
+                    value.PacketCount = -1;
+                }
+            }
+        }
+    }
+
+    public unsafe void BuildNXTTestResponse(byte* data)
+    {
+        PacketData packetData = null;
+        int num = (int)(data[9] * 100 + data[10]);
+        byte[] array = new byte[16];
+        int i = 0;
+        byte* ptr = data + 3;
+        do
+        {
+            array[i] = ptr[i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        if (data[9] != 0 && data[10] != 255)
+        {
+            for (int j = 0; j < 16; j++)
+            {
+                array[j] = data[11 + j];
+            }
+            NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, array, data[9], (int)data[10]);
+            NXTTestResponse(e2);
+            return;
+        }
+        if (!oLargePackets.ContainsKey(deviceID))
+        {
+            packetData = new PacketData();
+            packetData.Buffer = new byte[2048];
+            packetData.Length = 0;
+            packetData.FinalLength = 0;
+            packetData.Location = 0;
+            packetData.PacketCount = -1;
+            oLargePackets.Add(deviceID, packetData);
+        }
+        else
+        {
+            oLargePackets.TryGetValue(deviceID, out packetData);
+        }
+        if (num == 0)
+        {
+            packetData.Length = 0;
+            int k = 6;
+            do
+            {
+                array[k] = data[3 + k];
+                k++;
+            }
+            while (k < 16);
+            packetData.PacketCount = 0;
+            string value = Encoding.ASCII.GetString(array, 8, 4);
+            packetData.FinalLength = Convert.ToInt32(value);
+            if (packetData.FinalLength < 0)
+            {
+                packetData.FinalLength = 0;
+                packetData.PacketCount = -1;
+            }
+            packetData.Location = (int)array[12];
+            packetData.Buffer = new byte[packetData.FinalLength + 16];
+            return;
+        }
+        if (num != 25755)
+        {
+            if (packetData.Length > packetData.FinalLength)
+            {
+                packetData.PacketCount = -1;
+                return;
+            }
+            int packetCount = packetData.PacketCount;
+            if (packetCount <= -1)
+            {
+                return;
+            }
+            if (packetCount != num - 1)
+            {
+                if (packetCount < num)
+                {
+                    packetData.PacketCount = -1;
+                    return;
+                }
+            }
+            else
+            {
+                packetData.PacketCount = num;
+                int l = 0;
+                byte* ptr2 = data + 11;
+                int num2 = num * 16 - 16;
+                do
+                {
+                    packetData.Buffer[num2 + l] = ptr2[l];
+                    l++;
+                }
+                while (l < 16);
+                packetData.Length += 16;
+                return;
+            }
+        }
+        else
+        {
+            if (packetData.Length < packetData.FinalLength)
+            {
+                packetData.PacketCount = -1;
+            }
+            if (packetData.PacketCount != -1)
+            {
+                for (int m = 0; m < 16; m++)
+                {
+                    array[m] = data[m];
+                }
+                Encoding.ASCII.GetString(packetData.Buffer, 0, packetData.FinalLength);
+                NXTTestResponseEventArgs e3 = new NXTTestResponseEventArgs(serialNumber, deviceID, packetData.Buffer, 246, packetData.Location);
+                NXTTestResponse(e3);
+                oLargePackets.Remove(deviceID);
+            }
+        }
+    }
+
+    public unsafe void BuildChannelMessage(byte* data)
+    {
+        byte[] bytes = new byte[3];
+        bytes[0] = data[3];
+        bytes[1] = data[4];
+        bytes[2] = data[5];
+        Channel = new ASCIIEncoding().GetString(bytes, 0, 3);
+    }
+
+    public unsafe void BuildAlphaDataMsg(byte* data)
+    {
+        byte[] array = new byte[16];
+        int i = 0;
+        byte* ptr = data + 3;
+        do
+        {
+            array[i] = ptr[i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        char[] array2 = new char[16];
+        int j = 0;
+        byte* ptr2 = data + 11;
+        do
+        {
+            byte b = ptr2[j];
+            switch (b)
+            {
+                case 125:
+                    array2[j] = 'e';
+                    break;
+                case 126:
+                    array2[j] = '√';
+                    break;
+                case 127:
+                    array2[j] = 'á';
+                    break;
+                case 128:
+                    array2[j] = 'é';
+                    break;
+                case 129:
+                    array2[j] = 'í';
+                    break;
+                case 130:
+                    array2[j] = 'ó';
+                    break;
+                case 131:
+                    array2[j] = 'ú';
+                    break;
+                case 133:
+                    array2[j] = '°';
+                    break;
+                case 134:
+                    array2[j] = '€';
+                    break;
+                default:
+                    if (b > 128)
+                    {
+                        array2[j] = (char)b;
+                    }
+                    else
+                    {
+                        array2[j] = (char)b;
+                    }
+                    break;
+            }
+            j++;
+        }
+        while (j < 16);
+        string questionData = new string(array2, 0, 16);
+        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, questionData);
+        AlphaDataData(value);
+    }
+
+    public unsafe void BuildMultiDigitMsg(byte* data)
+    {
+        byte[] array = new byte[16];
+        int i = 0;
+        byte* ptr = data + 3;
+        do
+        {
+            array[i] = ptr[i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        int j = 0;
+        byte* ptr2 = data + 11;
+        do
+        {
+            array[j] = ptr2[j];
+            j++;
+        }
+        while (j < 16);
+        string responseData = Encoding.ASCII.GetString(array, 0, 16);
+        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
+        MultiDigitData(value);
+    }
+
+    public unsafe void BuildQuestionDataMsg(byte* data)
+    {
+        byte[] array = new byte[16];
+        int i = 0;
+        byte* ptr = data + 3;
+        do
+        {
+            array[i] = ptr[i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        int j = 0;
+        byte* ptr2 = data + 11;
+        do
+        {
+            array[j] = ptr2[j];
+            j++;
+        }
+        while (j < 16);
+        string questionData = Encoding.ASCII.GetString(array, 0, 16);
+        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, questionData);
+        QuestionDataData(value);
+    }
+
+    public unsafe void BuildUserDataMsg2(byte* data, int length, int type)
+    {
+        PacketData packetData = null;
+        int num = (int)(data[9] * 100 + data[10]);
+        byte[] array = new byte[16];
+        int i = 0;
+        do
+        {
+            array[i] = data[3 + i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        if (!oLargePackets.ContainsKey(deviceID))
+        {
+            packetData = new PacketData();
+            packetData.Buffer = new byte[2048];
+            packetData.Length = 0;
+            packetData.FinalLength = 0;
+            oLargePackets.Add(deviceID, packetData);
+        }
+        else
+        {
+            oLargePackets.TryGetValue(deviceID, out packetData);
+        }
+        if (num == 0)
+        {
+            packetData.Length = 0;
+            int j = 6;
+            do
+            {
+                array[j] = data[3 + j];
+                j++;
+            }
+            while (j < 16);
+            packetData.PacketCount = 0;
+            string value = Encoding.ASCII.GetString(array, 8, 4);
+            packetData.FinalLength = Convert.ToInt32(value);
+            if (packetData.FinalLength < 0)
+            {
+                packetData.FinalLength = 0;
+                packetData.PacketCount = -1;
+            }
+            packetData.Buffer = new byte[packetData.FinalLength + 16];
+            return;
+        }
+        if (num != 25755)
+        {
+            if (packetData.Length >= packetData.FinalLength)
+            {
+                packetData.PacketCount = -1;
+                return;
+            }
+            int j = 0;
+            byte* ptr = data + 11;
+            do
+            {
+                packetData.Buffer[packetData.Length + j] = ptr[j];
+                j++;
+            }
+            while (j < 16);
+            int packetCount = packetData.PacketCount;
+            if (packetCount > -1)
+            {
+                int num2 = (int)(data[9] * 255 + data[10]);
+                if (packetCount == num2 - 1)
+                {
+                    packetData.PacketCount = num2;
+                }
+                else if (packetCount < num)
+                {
+                    packetData.PacketCount = -1;
+                }
+            }
+            packetData.Length += 16;
+            return;
+        }
+        else
+        {
+            int checksum = 0;
+            if (packetData.Length < packetData.FinalLength)
+            {
+                packetData.PacketCount = -1;
+            }
+            int packetCount2 = packetData.PacketCount;
+            if (packetCount2 != -1)
+            {
+                int bufferLength = packetData.Length;
+                byte[] buffer = packetData.Buffer;
+                for (int k = 0; k < bufferLength; k++)
+                {
+                    checksum = (int)buffer[k] + checksum;
+                }
+                checksum %= 256;
+            }
+            if (checksum == (int)data[14] && packetCount2 != -1)
+            {
+                int num4 = 0;
+                int num5 = 0;
+                string key = "";
+                string key2 = key;
+                string lastField = key;
+                int j = 0;
+                if (0 < packetData.FinalLength)
+                {
+                    do
+                    {
+                        byte[] buffer2 = packetData.Buffer;
+                        if (buffer2[j] == 9)
+                        {
+                            if (num4 == 0)
+                            {
+                                key = Encoding.ASCII.GetString(buffer2, num5, j - num5);
+                            }
+                            else if (num4 == 1)
+                            {
+                                key2 = Encoding.ASCII.GetString(buffer2, num5, j - num5);
+                            }
+                            else if (num4 == 2)
+                            {
+                                Encoding.ASCII.GetString(buffer2, num5, j - num5);
+                            }
+                            num5 = j + 1;
+                            num4++;
+                        }
+                        j++;
+                    }
+                    while (j < packetData.FinalLength);
+                }
+                lastField = Encoding.ASCII.GetString(packetData.Buffer, num5, j - num5);
+                HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID, key + "\t" + key2 + "\t" + lastField);
+                UserDataData(value2);
+            }
+            oLargePackets.Remove(deviceID);
+            return;
+        }
+    }
+
+    public unsafe void BuildSingleDataMsg(byte* data, int length, int type)
+    {
+        PacketData packetData = null;
+        int num = (int)(data[9] * 100 + data[10]);
+        byte[] array = new byte[24];
+        int i = 0;
+        do
+        {
+            array[i] = data[3 + i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        if (!oLargePackets.ContainsKey(deviceID))
+        {
+            packetData = new PacketData();
+            packetData.Buffer = new byte[2048];
+            packetData.Length = 0;
+            packetData.FinalLength = 0;
+            oLargePackets.Add(deviceID, packetData);
+        }
+        else
+        {
+            oLargePackets.TryGetValue(deviceID, out packetData);
+        }
+        if (num == 0)
+        {
+            packetData.Length = 0;
+            int j = 6;
+            do
+            {
+                array[j] = data[3 + j];
+                j++;
+            }
+            while (j < 20);
+            packetData.PacketCount = 0;
+            string value = Encoding.ASCII.GetString(array, 8, 4);
+            packetData.FinalLength = Convert.ToInt32(value);
+            if (packetData.FinalLength < 0)
+            {
+                packetData.FinalLength = 0;
+                packetData.PacketCount = -1;
+            }
+            packetData.Code = Encoding.ASCII.GetString(array, 12, 8);
+            packetData.Buffer = new byte[packetData.FinalLength + 16];
+            return;
+        }
+        if (num != 25755)
+        {
+            if (packetData.Length >= packetData.FinalLength)
+            {
+                packetData.PacketCount = -1;
+                return;
+            }
+            int j = 0;
+            byte* ptr = data + 11;
+            do
+            {
+                packetData.Buffer[packetData.Length + j] = ptr[j];
+                j++;
+            }
+            while (j < 16);
+            int packetCount = packetData.PacketCount;
+            if (packetCount > -1)
+            {
+                int num2 = (int)(data[9] * 255 + data[10]);
+                if (packetCount == num2 - 1)
+                {
+                    packetData.PacketCount = num2;
+                }
+                else
+                {
+                    packetData.PacketCount = -1;
+                }
+            }
+            packetData.Length += 16;
+            return;
+        }
+        else
+        {
+            int checksum = 0;
+            int packetCount2 = packetData.PacketCount;
+            if (packetCount2 != -1)
+            {
+                int bufferLength = packetData.Length;
+                byte[] buffer = packetData.Buffer;
+                for (int k = 0; k < bufferLength; k++)
+                {
+                    checksum = (int)buffer[k] + checksum;
+                }
+                checksum %= 256;
+            }
+            if (checksum == (int)data[14] && packetCount2 != -1)
+            {
+                string responseData = Encoding.ASCII.GetString(packetData.Buffer, 0, packetData.FinalLength);
+                HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID, responseData, packetData.Code, 0);
+                SingleDigitTestData(value2);
+            }
+            oLargePackets.Remove(deviceID);
+            return;
+        }
+    }
+
+    public unsafe void BuildLargePacketMsg(int messageType, byte* data, int length, int type)
+    {
+        PacketData packetData = null;
+        int num = (int)(data[9] * 100 + data[10]);
+        byte[] array = new byte[24];
+        int i = 0;
+        do
+        {
+            array[i] = data[3 + i];
+            i++;
+        }
+        while (i < 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        if (!oLargePackets.ContainsKey(deviceID))
+        {
+            packetData = new PacketData();
+            packetData.Buffer = new byte[2048];
+            packetData.Length = 0;
+            packetData.FinalLength = 0;
+            oLargePackets.Add(deviceID, packetData);
+        }
+        else
+        {
+            oLargePackets.TryGetValue(deviceID, out packetData);
+        }
+        if (num == 0)
+        {
+            packetData.Length = 0;
+            int j = 6;
+            do
+            {
+                array[j] = data[3 + j];
+                j++;
+            }
+            while (j < 20);
+            packetData.PacketCount = 0;
+            string value = Encoding.ASCII.GetString(array, 8, 4);
+            packetData.FinalLength = Convert.ToInt32(value);
+            if (packetData.FinalLength < 0)
+            {
+                packetData.FinalLength = 0;
+                packetData.PacketCount = -1;
+            }
+            packetData.Code = Encoding.ASCII.GetString(array, 12, 8);
+            packetData.Buffer = new byte[packetData.FinalLength + 16];
+            return;
+        }
+        if (num != 25755)
+        {
+            if (packetData.Length <= packetData.FinalLength)
+            {
+                int packetCount = packetData.PacketCount;
+                if (packetCount > -1)
+                {
+                    if (packetCount != num - 1)
+                    {
+                        if (packetCount < num)
+                        {
+                            packetData.PacketCount = -1;
+                            return;
+                        }
+                    }
+                    else
+                    {
+                        packetData.PacketCount = num;
+                        int j = 0;
+                        byte* ptr = data + 11;
+                        int num2 = num * 16 - 16;
+                        do
+                        {
+                            packetData.Buffer[num2 + j] = ptr[j];
+                            j++;
+                        }
+                        while (j < 16);
+                        packetData.Length += 16;
+                        return;
+                    }
+                }
+            }
+            else
+            {
+                packetData.PacketCount = -1;
+            }
+            return;
+        }
+        int checksum = 0;
+        if (packetData.Length < packetData.FinalLength)
+        {
+            packetData.PacketCount = -1;
+        }
+        if (packetData.PacketCount != -1)
+        {
+            int finalLength = packetData.FinalLength;
+            byte[] buffer = packetData.Buffer;
+            for (int k = 0; k < finalLength; k++)
+            {
+                checksum = (int)buffer[k] + checksum;
+            }
+            checksum %= 256;
+        }
+        for (int k = 0; k < 24; k++)
+        {
+            array[k] = data[k];
+        }
+        string responseText = Encoding.ASCII.GetString(packetData.Buffer, 0, packetData.FinalLength);
+        HIDResponseEventArgs responseData;
+        if (checksum == (int)data[14] && packetData.PacketCount != -1)
+        {
+            responseData = new HIDResponseEventArgs(serialNumber, deviceID, responseText, packetData.Code, 0);
+        }
+        else
+        {
+            responseData = new HIDResponseEventArgs(serialNumber, deviceID, responseText, packetData.Code, 1);
+        }
+        if (messageType != 109)
+        {
+            switch (messageType)
+            {
+                case 128:
+                    QuestionDataData(responseData);
+                    break;
+                default:
+                    if (messageType == 134)
+                    {
+                        AlphaDataData(responseData);
+                    }
+                    break;
+            }
+        }
+        else
+        {
+            MultiDigitTestData(responseData);
+        }
+        oLargePackets.Remove(deviceID);
+    }
+
+    [return: MarshalAs(UnmanagedType.U1)]
+    public bool StartPolling()
+    {
+        if (Legacy)
+        {
+            bIsPolling = true;
+            return true;
+        }
+        EndPolling();
+        EnterCommandMode();
+        if (RIVersion == 0.0)
+        {
+            try
+            {
+                RIVersion = Convert.ToDouble(Version);
+            }
+            catch (FormatException)
+            {
+            }
+        }
+        int advReceiveMode = AdvReceiveMode;
+        int num = (advReceiveMode > 0) ? 1 : 0;
+        if (1 == (((RIVersion > 2.8) ? 1 : 0) & num))
+        {
+            SetPollingMode((byte)advReceiveMode, true);
+            SetPollingMode(145, ZeroBased);
+            SetPollingMode(146, AllowDuplicates);
+        }
+        else
+        {
+            if ((ReceiveMode & 1) != 0)
+            {
+                SetPollingMode(107, true);
+            }
+            if ((ReceiveMode & 4) != 0)
+            {
+                SetPollingMode(97, true);
+            }
+            if ((ReceiveMode & 128) != 0)
+            {
+                SetPollingMode(109, true);
+            }
+            if ((ReceiveMode & 8) != 0)
+            {
+                SetPollingMode(109, true);
+                _InMultiAnswerMode = true;
+            }
+            else
+            {
+                _InMultiAnswerMode = false;
+            }
+        }
+        if ((ReceiveMode & 256) != 0)
+        {
+            SetPollingMode(116, true);
+        }
+        if ((ReceiveMode & 2) != 0)
+        {
+            SetPollingMode(101, true);
+        }
+        if ((ReceiveMode & 16) != 0)
+        {
+            SetPollingMode(113, true);
+        }
+        if ((ReceiveMode & 16) != 0)
+        {
+            SetPollingMode(128, true);
+        }
+        return EnterDataMode();
+    }
+
+    [return: MarshalAs(UnmanagedType.U1)]
+    public unsafe bool ReadResponse(byte* response)
+    {
+        int i = 0;
+        do
+        {
+            response[i] = CommandResponse[i];
+            i++;
+        }
+        while (i < 65);
+        return FirmwareResponse;
+    }
+
+    public void WaitForAck(int Timeout)
+    {
+        int num = 0;
+        if (0 < Timeout)
+        {
+            while (bWaitingForAck)
+            {
+                num++;
+                Thread.Sleep(1);
+                if (num >= Timeout)
+                {
+                    break;
+                }
+            }
+        }
+    }
+
+    public void AddMessage(byte[] message)
+    {
+        oMessages.Enqueue(message);
+    }
+
+    public unsafe byte[] GetNetBytes(byte* Buffer, int Length)
+    {
+        byte[] array = new byte[Length];
+        int num = 0;
+        if (0 < Length)
+        {
+            byte* ptr = Buffer + 2;
+            do
+            {
+                array[num] = ptr[num];
+                num++;
+            }
+            while (num < Length);
+        }
+        return array;
+    }
+
+    public unsafe byte[] CopyNetBytes(byte* Buffer, int Length)
+    {
+        int num = 0;
+        byte[] array = new byte[Length];
+        num = 0;
+        if (0 < Length)
+        {
+            byte* ptr = Buffer + 2;
+            do
+            {
+                array[num] = ptr[num];
+                num++;
+            }
+            while (num < Length);
+        }
+        return array;
+    }
+
+    public virtual void ReceiverResponse(HIDResponseEventArgs e)
+    {
+        ResponseEventHandler responseEventHandler = this.OnReceiverResponse;
+        if (responseEventHandler != null)
+        {
+            responseEventHandler(this, e);
+        }
+    }
+
+    public virtual void UserDataData(HIDResponseEventArgs e)
+    {
+        UserDataEventHandler userDataEventHandler = this.OnUserData;
+        if (userDataEventHandler != null)
+        {
+            userDataEventHandler(this, e);
+        }
+    }
+
+    public virtual void PresentationData(HIDResponseEventArgs e)
+    {
+        PresentationEventHandler presentationEventHandler = this.OnPresentation;
+        if (presentationEventHandler != null)
+        {
+            presentationEventHandler(this, e);
+        }
+    }
+
+    public virtual void QuestionDataData(HIDResponseEventArgs e)
+    {
+        QuestionEventHandler questionEventHandler = this.OnQuestion;
+        if (questionEventHandler != null)
+        {
+            questionEventHandler(this, e);
+        }
+    }
+
+    public virtual void MultiDigitData(HIDResponseEventArgs e)
+    {
+        MultiDigitEventHandler multiDigitEventHandler = this.OnMultiDigitData;
+        if (multiDigitEventHandler != null)
+        {
+            multiDigitEventHandler(this, e);
+        }
+    }
+
+    public virtual void AlphaDataData(HIDResponseEventArgs e)
+    {
+        AlphaDataEventHandler alphaDataEventHandler = this.OnAlphaData;
+        if (alphaDataEventHandler != null)
+        {
+            alphaDataEventHandler(this, e);
+        }
+    }
+
+    public virtual void IDDataData(HIDResponseEventArgs e)
+    {
+        IDDataEventHandler iDDataEventHandler = this.OnIDData;
+        if (iDDataEventHandler != null)
+        {
+            iDDataEventHandler(this, e);
+        }
+    }
+
+    public virtual void SingleDigitTestData(HIDResponseEventArgs e)
+    {
+        SingleDigitTestDataEventHandler singleDigitTestDataEventHandler = this.OnSingleDigitTestData;
+        if (singleDigitTestDataEventHandler != null)
+        {
+            singleDigitTestDataEventHandler(this, e);
+        }
+    }
+
+    public virtual void MultiDigitTestData(HIDResponseEventArgs e)
+    {
+        MultiDigitTestDataEventHandler multiDigitTestDataEventHandler = this.OnMultiDigitTestData;
+        if (multiDigitTestDataEventHandler != null)
+        {
+            multiDigitTestDataEventHandler(this, e);
+        }
+    }
+
+    public virtual void HIDHeartBeat(string HIDError, string SerialNumber)
+    {
+        HIDEventHandler hIDEventHandler = this.OnHeartBeat;
+        if (hIDEventHandler != null)
+        {
+            hIDEventHandler(HIDError, SerialNumber);
+        }
+    }
+
+    public virtual void NXTTestBlock(NXTTestResponseEventArgs e)
+    {
+        NXTTestBlockHandler nXTTestBlockHandler = this.OnNXTTestBlock;
+        if (nXTTestBlockHandler != null)
+        {
+            nXTTestBlockHandler(this, e);
+        }
+    }
+
+    public virtual void NXTTestMessage(NXTTestResponseEventArgs e)
+    {
+        NXTTestMessageHandler nXTTestMessageHandler = this.OnNXTTestMessage;
+        if (nXTTestMessageHandler != null)
+        {
+            nXTTestMessageHandler(this, e);
+        }
+    }
+
+    public virtual void NXTTestResponse(NXTTestResponseEventArgs e)
+    {
+        NXTTestResponseHandler nXTTestResponseHandler = this.OnNXTTestResponse;
+        if (nXTTestResponseHandler != null)
+        {
+            nXTTestResponseHandler(this, e);
+        }
+    }
+
+    public virtual void NXTTestSend(NXTTestResponseEventArgs e)
+    {
+        NXTTestSendHandler nXTTestSendHandler = this.OnNXTTestSend;
+        if (nXTTestSendHandler != null)
+        {
+            nXTTestSendHandler(this, e);
+        }
+    }
+
+    public virtual void SentData(byte[] Data)
+    {
+        SentDataHandler sentDataHandler = this.OnSentData;
+        if (sentDataHandler != null)
+        {
+            sentDataHandler(this, Data);
+        }
+    }
+
+    public virtual void ReceivedData(byte[] Data)
+    {
+        ReceivedDataHandler receivedDataHandler = this.OnReceivedData;
+        if (receivedDataHandler != null)
+        {
+            receivedDataHandler(this, Data);
+        }
+    }
+
+    public virtual void GarbageData(byte[] Data)
+    {
+        GarbageDataHandler garbageDataHandler = this.OnGarbageData;
+        if (garbageDataHandler != null)
+        {
+            garbageDataHandler(this, Data);
+        }
+    }
+
+    protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
+    {
+        if (disposing)
+        {
+            Close();
+        }
+    }
+
+    public void Dispose()
+    {
+        Dispose(true);
+        GC.SuppressFinalize(this);
+    }
+
+    public SortedList<string, PacketData> oLargePackets;
+
+    public SortedList<string, DateTime> oLastLargeSend;
+
+    public int productId;
+
+    public string serialNumber;
+
+    public string Version;
+
+    public Thread receiveThread;
+
+    public string Channel;
+
+    public string UserArea;
+
+    public string Type;
+
+    public string HIDVersion;
+
+    public int SerialBuffer;
+
+    public int ReceiveMode;
+
+    public int AdvReceiveMode;
+
+    public bool AllowDuplicates;
+
+    public bool ZeroBased;
+
+    public bool MessageProcessed;
+
+    public bool Legacy;
+
+    public bool bIsPolling;
+
+    public bool Locked;
+
+    public bool updatingFirmware;
+
+    public byte[] FinalEncryptedMessageBuffer;
+
+    public byte[] EncryptionKey;
+
+    public unsafe sbyte* Path;
+
+    public unsafe void* LocalHIDWriteHandle;
+
+    public unsafe void* LocalHIDReadHandle;
+
+    public bool FirmwareResponse;
+
+    private bool _InMultiAnswerMode;
+
+    private int IRBufferCount;
+
+    private byte[] IRBuffer;
+
+    private byte[] CommandResponse;
+
+    private Thread MainThread;
+
+    private Thread WriteThread;
+
+    private double RIVersion;
+
+    private Queue oMessages;
+
+    private bool bWaitingForAck;
+
+    private bool done;
+}

@@ -1,0 +1,23 @@
+namespace com.garbeno.responsecardsdk.receiver
+{
+	/// <summary>
+	/// Provides methods for listening for when receivers are removed 
+	/// from and added to the communications layer of the Response Card SDK. 
+	/// </summary>
+	public interface ReceiverListener
+	{
+		/// <summary>
+		/// Triggered every time a Receiver is attached
+		/// or becomes connected. 
+		/// </summary>
+		/// <param name="r">The Receiver connected</param>
+		void receiverAdded(Receiver r);
+
+		/// <summary>
+		/// Triggered every time a Receiver is removed
+		/// or becomes in-active.
+		/// </summary>
+		/// <param name="r">The Receiver removed</param>
+		void receiverRemoved(Receiver r);
+	}
+}

@@ -1,0 +1,112 @@
+using com.garbeno.responsecardsdk.@internal;
+using java.lang;
+
+namespace com.garbeno.responsecardsdk.selfpaced
+{
+	/// <summary>
+	/// Tracks whether logins and questions are running alongside the base session state.
+	/// </summary>
+	public sealed class SelfPaced : BaseSelfPaced
+	{
+		private bool loginsStarted;
+
+		private bool questionsStarted;
+
+		/// <summary>
+		/// Requires a setting, at least one receiver and a listener; each missing piece raises
+		/// SelfPacedSettingMissingException.
+		/// </summary>
+		private void validateSelfPaced()
+		{
+			if (selfPacedSetting == null)
+			{
+				throw new SelfPacedSettingMissingException();
+			}
+			if (selfPacedSetting.getReceivers() == null || selfPacedSetting.getReceivers().size() == 0)
+			{
+				string message = "Receiver is required!";
+				throw new SelfPacedSettingMissingException(message);
+			}
+			if (selfPacedSetting.getSelfPacedListener() == null)
+			{
+				string message2 = "SelfPacedListener is required!";
+				throw new SelfPacedSettingMissingException(message2);
+			}
+		}
+
+		public SelfPaced()
+		{
+			loginsStarted = false;
+			questionsStarted = false;
+		}
+
+		public SelfPacedSetting getSelfPacedSetting()
+		{
+			return selfPacedSetting;
+		}
+
+		public void setSelfPacedSetting(SelfPacedSetting selfPacedSetting)
+		{
+			this.selfPacedSetting = selfPacedSetting;
+			// Passing null throws here because the listener is read immediately.
+			base.setSelfPacedListener(selfPacedSetting.getSelfPacedListener());
+		}
+
+		protected internal override void startLogins()
+		{
+			// Validated before starting, so a half-configured session never reaches the base
+			// class.
+			validateSelfPaced();
+			base.startLogins();
+			// Set only after base.startLogins returns, so a failed start leaves the flag false.
+			loginsStarted = true;
+		}
+
+		protected internal override void startQuestions()
+		{
+			base.startQuestions();
+			questionsStarted = true;
+		}
+
+		protected internal override void stopQuestions()
+		{
+			base.stopQuestions();
+			questionsStarted = false;
+		}
+
+		protected internal override void stopLogins()
+		{
+			base.stopLogins();
+			loginsStarted = false;
+		}
+
+		public void enableParticipantMessages()
+		{
+			validateSelfPaced();
+			base.enableParticipantMessages(selfPacedSetting.getReceivers());
+		}
+
+		public void disableParticipantMessages()
+		{
+			// Disabling without a setting is a silent no-op instead of a validation error.
+			if (selfPacedSetting != null)
+			{
+				base.disableParticipantMessages(selfPacedSetting.getReceivers());
+			}
+		}
+
+		public void enablePresenterCard()
+		{
+			validateSelfPaced();
+			base.enablePresenterCard(selfPacedSetting.getReceivers());
+		}
+
+		public void disablePresenterCard()
+		{
+			if (selfPacedSetting != null)
+			{
+				base.disablePresenterCard(selfPacedSetting.getReceivers());
+			}
+		}
+	}
+}
