@@ -626,8 +626,12 @@ Friend Class FTDIReceiver
         FTDIAccess.FT_Purge(_Handle, 2)
         FTDIAccess.FT_Purge(_Handle, 1)
         _PollingOpen = True
-        _PollThread = New System.Threading.Thread(AddressOf PollThread)
-        _PollThread.Start()
+        ' A thread still in its last read after EndPolling sees the flag set again and serves
+        ' this poll, so a second one is not started.
+        If _PollThread Is Nothing OrElse Not _PollThread.IsAlive Then
+            _PollThread = New System.Threading.Thread(AddressOf PollThread)
+            _PollThread.Start()
+        End If
 
     End Function
 
@@ -671,8 +675,12 @@ Friend Class FTDIReceiver
         FTDIAccess.FT_Purge(_Handle, 2)
         FTDIAccess.FT_Purge(_Handle, 1)
         _PollingOpen = True
-        _PollThread = New System.Threading.Thread(AddressOf PollThread)
-        _PollThread.Start()
+        ' A thread still in its last read after EndPolling sees the flag set again and serves
+        ' this poll, so a second one is not started.
+        If _PollThread Is Nothing OrElse Not _PollThread.IsAlive Then
+            _PollThread = New System.Threading.Thread(AddressOf PollThread)
+            _PollThread.Start()
+        End If
 
     End Function
 

@@ -39,6 +39,7 @@ Friend Class HIDReceiver
     End Sub
 
     Public Sub Disconnect()
+        EndPolling()
     End Sub
 
     Public Property Channel() As String Implements iReceiver.Channel
@@ -78,7 +79,11 @@ Friend Class HIDReceiver
     End Property
 
     Public Function Close() As Boolean Implements iReceiver.Close
-
+        Disconnect()
+        For Each oReceiver As Global.HIDReceiver In HIDDevice.HIDReceivers
+            If oReceiver.serialNumber = sSerial Then oReceiver.Close()
+        Next
+        Return True
     End Function
 
     Public ReadOnly Property Description() As String Implements iReceiver.Description

@@ -127,7 +127,7 @@ Public Class Poll
 		If oHIDDevices Is Nothing Then
 			oHIDDevices = New HIDDevices(Me)
 			oHIDDevices.Initialize()
-			oHIDDevices.ReceiveMode = HIDReceiver.ReceiverModes.KeyData
+			oHIDDevices.ReceiveMode = ReceiverModes.KeyData
 		End If
 	End Sub
 
@@ -384,7 +384,7 @@ Public Class Poll
 	''' Example: with KeyData Or UserData (3), asking for UserData (2) gives 3 And 2 = 2, so the
 	''' result is True.
 	''' </summary>
-	Friend Property ReceiverMode(ByVal iMode As ReceiverModes) As Boolean
+	Default Friend Property ReceiverMode(ByVal iMode As ReceiverModes) As Boolean
 		Get
 			Return (_ReceiveMode And iMode) = iMode
 		End Get
@@ -452,7 +452,7 @@ Public Class Poll
 			ElseIf ((Index - _Receivers.Count) < oHIDDevices.ReceiverCount) Then
 				' Index is shifted past the FTDI receivers. Example: with 2 FTDI receivers, index
 				' 2 is HID receiver 0.
-				Return oHIDDevices.Item(Index - _Receivers.Count).Channel
+				Return oHIDDevices(Index - _Receivers.Count).Channel
 			End If
 			Return Nothing
 		End Get
@@ -464,7 +464,7 @@ Public Class Poll
 			If Index < _Receivers.Count Then
 				_Receivers(Index).Channel = value
 			ElseIf ((Index - _Receivers.Count) < oHIDDevices.ReceiverCount) Then
-				oHIDDevices.Item(Index - _Receivers.Count).Channel = value
+				oHIDDevices(Index - _Receivers.Count).Channel = value
 			End If
 		End Set
 	End Property
@@ -474,7 +474,7 @@ Public Class Poll
 			If Index < _Receivers.Count Then
                 Return _Receivers(Index).ReceiverId
 			ElseIf ((Index - _Receivers.Count) < oHIDDevices.ReceiverCount) Then
-				Return oHIDDevices.Item(Index - _Receivers.Count).SerialNumber
+				Return oHIDDevices(Index - _Receivers.Count).SerialNumber
 			End If
 			Return Nothing
 		End Get
@@ -485,7 +485,7 @@ Public Class Poll
 			If Index < _Receivers.Count Then
 				Return _Receivers(Index).Version
 			ElseIf ((Index - _Receivers.Count) < oHIDDevices.ReceiverCount) Then
-				Return oHIDDevices.Item(Index - _Receivers.Count).Version
+				Return oHIDDevices(Index - _Receivers.Count).Version
 			End If
 			Return Nothing
 		End Get
@@ -496,7 +496,7 @@ Public Class Poll
 			If Index < _Receivers.Count Then
 				Return _Receivers(Index).Type
 			ElseIf ((Index - _Receivers.Count) < oHIDDevices.ReceiverCount) Then
-				Return oHIDDevices.Item(Index - _Receivers.Count).Type
+				Return oHIDDevices(Index - _Receivers.Count).Type
 			End If
 			Return Nothing
 		End Get

@@ -675,6 +675,7 @@ Public Class TestingPoll
     ''' queue is empty, since a non-zero Count reads as True.
     ''' </summary>
     Private Sub oTimer_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles oTimer.Elapsed
+        oTimer.Stop()
         Do While oNXTEvents.Count
 
             Dim o As NXTEvent = oNXTEvents.Dequeue
@@ -685,6 +686,7 @@ Public Class TestingPoll
                 Case NXTEventType.NXTTestSend : ProcessNXTTestSend(o.Data)
             End Select
         Loop
+        oTimer.Start()
 
     End Sub
 

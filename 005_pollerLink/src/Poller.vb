@@ -90,6 +90,13 @@ Public Class Poller
         NumDevices = NumDevices + 1
 
         Dim ver As Double
+        ' A version that cannot be parsed also falls back to 4.7, so it uses the version 3 driver.
+        Try
+            ver = Convert.ToDouble(Version)
+        Catch ex As Exception
+            Version = "4.7"
+            ver = Convert.ToDouble(Version)
+        End Try
 
         'Shut Down Other Polling If Not Needed
         If Not IsNothing(PInterface) Then
@@ -120,14 +127,6 @@ Public Class Poller
                 End If
             End If
         End If
-
-        ' A version that cannot be parsed also falls back to 4.7, so it uses the version 3 driver.
-        Try
-            ver = Convert.ToDouble(Version)
-        Catch ex As Exception
-            Version = "4.7"
-            ver = Convert.ToDouble(Version)
-        End Try
 
         ' Below 3.0 the version 3 driver is torn down and replaced by PInterface, so only one
         ' driver is live at a time.

@@ -97,7 +97,7 @@ Public Class PollerInterface
 
         ShouldBePolling = True
 
-        oDevices.StartPoll(Poll.PollingModes.Items)
+        oDevices.StartPoll(Poll.PollingModes.SingleResponse_Numeric)
 
         Return True
     End Function

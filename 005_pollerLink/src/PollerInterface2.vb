@@ -2,7 +2,6 @@ Imports RC_API_dotNet
 Imports com.garbeno.responsecardsdk
 Imports com.garbeno.responsecardsdk.receiver
 Imports com.garbeno.responsecardsdk.internal
-Imports System.ComponentModel
 Imports com.garbeno.responsecardsdk.question
 Imports com.garbeno.responsecardsdk.presentation
 Imports com.garbeno.responsecardsdk.selfpaced
@@ -26,23 +25,23 @@ Public Class PollerInterface2
 
 #Region "receiver stuff"
     'receiverListener 
-    Private Class ReceiverListener : Implements receiver.ReceiverListener
+    Private Class ReceiverListener : Implements com.garbeno.responsecardsdk.receiver.ReceiverListener
         ''' <summary>
         ''' These events turn the SDK's Java listener callbacks into VB events handled below.
         ''' </summary>
         Public Event AddReceiver(ByVal r As Receiver)
         Public Event RemoveReceiver(ByVal r As Receiver)
-        Public Sub receiverAdded(ByVal r As Receiver) Implements receiver.ReceiverListener.receiverAdded
+        Public Sub receiverAdded(ByVal r As Receiver) Implements com.garbeno.responsecardsdk.receiver.ReceiverListener.receiverAdded
             RaiseEvent AddReceiver(r)
         End Sub
 
-        Public Sub receiverRemoved(ByVal r As Receiver) Implements receiver.ReceiverListener.receiverRemoved
+        Public Sub receiverRemoved(ByVal r As Receiver) Implements com.garbeno.responsecardsdk.receiver.ReceiverListener.receiverRemoved
             RaiseEvent RemoveReceiver(r)
         End Sub
     End Class
 
-    Private Delegate Sub AddReceiverDelegate(ByVal receiver As receiver.Receiver)
-    Private Delegate Sub RemoveReceiverDelegate(ByVal receiver As receiver.Receiver)
+    Private Delegate Sub AddReceiverDelegate(ByVal receiver As Receiver)
+    Private Delegate Sub RemoveReceiverDelegate(ByVal receiver As Receiver)
 
     ''' <summary>
     ''' Invoke is synchronous, so AddDeviceEvent is raised on the same thread that called
@@ -137,15 +136,15 @@ Public Class PollerInterface2
 
         End Sub
 
-        Function getFinalMessage(ByVal d As Device) As selfpaced.DisplayMessage Implements SelfPacedListener.getFinalMessage
+        Function getFinalMessage(ByVal d As Device) As DisplayMessage Implements SelfPacedListener.getFinalMessage
 
         End Function
 
-        Function getInitialMessage(ByVal d As Device) As selfpaced.DisplayMessage Implements SelfPacedListener.getInitialMessage
+        Function getInitialMessage(ByVal d As Device) As DisplayMessage Implements SelfPacedListener.getInitialMessage
 
         End Function
 
-        Function getQuestionList(ByVal d As Device) As selfpaced.QuestionList Implements SelfPacedListener.getQuestionList
+        Function getQuestionList(ByVal d As Device) As QuestionList Implements SelfPacedListener.getQuestionList
 
         End Function
 
@@ -161,7 +160,7 @@ Public Class PollerInterface2
 
         End Sub
 
-        Function loginInitiatedEvent(ByVal d As Device) As selfpaced.SelfPacedMode Implements SelfPacedListener.loginInitiatedEvent
+        Function loginInitiatedEvent(ByVal d As Device) As SelfPacedMode Implements SelfPacedListener.loginInitiatedEvent
 
         End Function
 

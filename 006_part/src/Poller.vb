@@ -76,6 +76,13 @@ Public Class Poller
         End If
         ' Counted before any early exit, so NumDevices rises even when no driver starts.
         NumDevices = NumDevices + 1
+        ' A version that can't be parsed also falls back to 4.7.
+        Try
+            tbd = Convert.ToDouble(Version)
+        Catch ex As Exception
+            Version = "4.7"
+            tbd = Convert.ToDouble(Version)
+        End Try
 
         'need to shutdown if thte wrong version is running
         If Not IsNothing(PInterface) Then
@@ -104,14 +111,6 @@ Public Class Poller
                 End If
             End If
         End If
-
-        ' A version that can't be parsed also falls back to 4.7.
-        Try
-            tbd = Convert.ToDouble(Version)
-        Catch ex As Exception
-            Version = "4.7"
-            tbd = Convert.ToDouble(Version)
-        End Try
 
         ' Versions below 3 use PollerInterface, the rest PollerInterface2; for example "2.9" picks
         ' the older driver and "3.0" the newer one.

@@ -11,7 +11,7 @@ namespace DalveRix
     /// shared state (receiver list, hash, active serial) is static, so all instances see the same
     /// receivers.
     /// </summary>
-    public class HIDDevice : IDisposable
+    public partial class HIDDevice : IDisposable
     {
         /// <summary>
         /// Receive-mode flags. They are distinct bits, so several can be OR-ed together;
@@ -116,7 +116,8 @@ namespace DalveRix
             NoStudentID = 0,
             AlwaysPrompt = 1,
             ClearAndPrompt = 2,
-            PromptOnBlank = 3
+            PromptOnBlank = 3,
+            Ignore = NoStudentID
         }
         /// <summary>
         /// Multiplied by 0x40 into bits 6-7 of frame byte 9, so values must stay within 0..3. For
@@ -127,7 +128,8 @@ namespace DalveRix
             Resume = 0,
             Resend = 1,
             StartNew = 2,
-            Ineligible = 3
+            Ineligible = 3,
+            NewTest = StartNew
         }
 
         // Events

@@ -31,14 +31,14 @@ namespace com.garbeno.responsecardsdk.@internal
 				}
 				try
 				{
-					multipleChoiceTypes[com.garbeno.responsecardsdk.question.MultipleChoiceType.NUMERIC_10.ordinal()] = 2;
+					multipleChoiceTypes[com.garbeno.responsecardsdk.question.MultipleChoiceType.NUMERIC.ordinal()] = 2;
 				}
 				catch (NoSuchFieldError)
 				{
 				}
 				try
 				{
-					multipleChoiceTypes[com.garbeno.responsecardsdk.question.MultipleChoiceType.NUMERIC.ordinal()] = 3;
+					multipleChoiceTypes[com.garbeno.responsecardsdk.question.MultipleChoiceType.NUMERIC_ZERO_BASED.ordinal()] = 3;
 				}
 				catch (NoSuchFieldError)
 				{
@@ -151,6 +151,14 @@ namespace com.garbeno.responsecardsdk.@internal
 										159, 151, 127, 62, 127, 62
 									})]
 		static BaseMultipleChoice()
+		{
+		}
+
+		/// <summary>
+		/// Static initialisation hook: calling it runs the static constructor above.
+		/// </summary>
+		[MethodImpl(MethodImplOptions.NoInlining)]
+		protected internal static void y()
 		{
 		}
 	}

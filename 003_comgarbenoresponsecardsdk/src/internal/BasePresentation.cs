@@ -20,7 +20,7 @@ namespace com.garbeno.responsecardsdk.@internal
 									{
 										159, 157, 140, 155, 103, 142
 									})]
-		protected internal virtual void start()
+		public virtual void start()
 		{
 			// presentationSetting and question must be set before start is called; a null setting
 			// throws here.
@@ -44,7 +44,7 @@ namespace com.garbeno.responsecardsdk.@internal
 									{
 										159, 169, 108, 155, 103, 136
 									})]
-		protected internal virtual void stop()
+		public virtual void stop()
 		{
 			List receivers = presentationSetting.getReceivers();
 			Iterator i = receivers.iterator();

@@ -17,7 +17,7 @@ namespace com.garbeno.responsecardsdk.@internal
 									{
 										159, 157, 107, 140, 139, 109, 230, 61, 230, 69
 									})]
-		protected internal virtual void startLogins()
+		public virtual void startLogins()
 		{
 			// The setting is stored statically on HidReceiver before any receiver starts logins,
 			// and it stays there for later calls.
@@ -41,7 +41,7 @@ namespace com.garbeno.responsecardsdk.@internal
 									{
 										159, 169, 140, 139, 109, 230, 61, 230, 69
 									})]
-		protected internal virtual void startQuestions()
+		public virtual void startQuestions()
 		{
 			// Reads the receiver list again on each call, so receivers added to the setting after
 			// startLogins are included here.
@@ -64,7 +64,7 @@ namespace com.garbeno.responsecardsdk.@internal
 									{
 										159, 181, 108, 139, 109, 230, 61, 230, 69
 									})]
-		protected internal virtual void stopQuestions()
+		public virtual void stopQuestions()
 		{
 			List receivers = selfPacedSetting.getReceivers();
 			int i = 0;
@@ -85,7 +85,7 @@ namespace com.garbeno.responsecardsdk.@internal
 									{
 										0, 108, 139, 109, 230, 61, 230, 69
 									})]
-		protected internal virtual void stopLogins()
+		public virtual void stopLogins()
 		{
 			List receivers = selfPacedSetting.getReceivers();
 			int i = 0;

@@ -67,7 +67,7 @@ namespace com.garbeno.responsecardsdk.@internal
 					// Interruption ends the loop, and the code after it still releases the latch.
 					break;
 				}
-				catch (System.Exception ex)
+				catch (global::System.Exception ex)
 				{
 					java.lang.Exception e = ByteCodeHelper.MapException<java.lang.Exception>(ex, ByteCodeHelper.MapFlags.None);
 					if (e == null)
@@ -78,7 +78,7 @@ namespace com.garbeno.responsecardsdk.@internal
 					}
 					// A Java exception from one packet is logged and the loop goes on, so one bad
 					// packet does not stop reading.
-					LOGGER.error(Throwable.instancehelper_getMessage(e), (System.Exception)e);
+					LOGGER.error(Throwable.instancehelper_getMessage(e), (global::System.Exception)e);
 				}
 			}
 			// Tells the receiver this reader has finished; a disconnect may wait on this count.
@@ -98,7 +98,7 @@ namespace com.garbeno.responsecardsdk.@internal
 			{
 				result = (byte[])rawQueue.take();
 			}
-			catch (System.Exception ex)
+			catch (global::System.Exception ex)
 			{
 				// An interrupt or other Java exception while waiting returns null, so callers must
 				// check for null before parsing.
@@ -151,6 +151,14 @@ namespace com.garbeno.responsecardsdk.@internal
 
 		[LineNumberTable(10)]
 		static CreateReadMessage()
+		{
+		}
+
+		/// <summary>
+		/// Static initialisation hook: calling it runs the static constructor above.
+		/// </summary>
+		[MethodImpl(MethodImplOptions.NoInlining)]
+		protected internal static void ab()
 		{
 		}
 	}

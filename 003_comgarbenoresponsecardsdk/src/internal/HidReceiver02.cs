@@ -162,7 +162,7 @@ namespace com.garbeno.responsecardsdk.@internal
 				{
 					com.garbeno.responsecardsdk.question.SingleResponseMultipleChoice singleResponseMultipleChoice = ((com.garbeno.responsecardsdk.question.SingleResponseMultipleChoice) question);
 					end = singleResponseMultipleChoice.getAnswerChoiceCount();
-					if (singleResponseMultipleChoice.getType() == com.garbeno.responsecardsdk.question.MultipleChoiceType.ZERO_BASED)
+					if (singleResponseMultipleChoice.getType() == com.garbeno.responsecardsdk.question.MultipleChoiceType.NUMERIC_ZERO_BASED)
 					{
 						start = 0;
 						end--;

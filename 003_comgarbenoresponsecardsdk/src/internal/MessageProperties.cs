@@ -6,6 +6,13 @@ namespace com.garbeno.responsecardsdk.@internal
 	/// </summary>
 	public interface MessageProperties
 	{
+	}
+
+	/// <summary>
+	/// The constants of MessageProperties, which an interface cannot hold on net48.
+	/// </summary>
+	internal static class MessagePropertyConstants
+	{
 		const byte HEADER = 0;
 		/// <summary>
 		/// Offset 0 holds the HID packet size, the same byte HEADER names.

@@ -40,43 +40,43 @@ namespace com.garbeno.responsecardsdk.@internal
 				// changes.
 				case 50:
 				{
-					command = PresenterCardCommand.j;
+					command = PresenterCardCommand.START_STOP;
 					break;
 				}
 
 				case 52:
 				{
-					command = PresenterCardCommand.k;
+					command = PresenterCardCommand.BACK;
 					break;
 				}
 
 				case 54:
 				{
-					command = PresenterCardCommand.m;
+					command = PresenterCardCommand.FORWARD;
 					break;
 				}
 
 				case 55:
 				{
-					command = PresenterCardCommand.n;
+					command = PresenterCardCommand.PROGRAMMABLE_1;
 					break;
 				}
 
 				case 56:
 				{
-					command = PresenterCardCommand.o;
+					command = PresenterCardCommand.PROGRAMMABLE_2;
 					break;
 				}
 
 				case 57:
 				{
-					command = PresenterCardCommand.q;
+					command = PresenterCardCommand.PROGRAMMABLE_3;
 					break;
 				}
 
 				case 58:
 				{
-					command = PresenterCardCommand.s;
+					command = PresenterCardCommand.SHOW_HIDE;
 					break;
 				}
 			}

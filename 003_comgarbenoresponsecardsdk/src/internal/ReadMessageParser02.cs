@@ -3,31 +3,12 @@ namespace com.garbeno.responsecardsdk.@internal
 	#region Imports
 	
 	using Arrays = java.util.Arrays;
-	using ParticipantMessageReceivedEvent = com.garbeno.responsecardsdk.@event.ParticipantMessageReceivedEvent;
-	using PresentationLoginEvent = com.garbeno.responsecardsdk.@event.PresentationLoginEvent;
-	using PresenterCardCommandReceivedEvent = com.garbeno.responsecardsdk.@event.PresenterCardCommandReceivedEvent;
-	using ResponseReceivedEvent = com.garbeno.responsecardsdk.@event.ResponseReceivedEvent;
-	using SelfPacedEssayResponseReceivedEvent = com.garbeno.responsecardsdk.@event.SelfPacedEssayResponseReceivedEvent;
-	using SelfPacedFinalMessageEvent = com.garbeno.responsecardsdk.@event.SelfPacedFinalMessageEvent;
-	using SelfPacedFinalSendEvent = com.garbeno.responsecardsdk.@event.SelfPacedFinalSendEvent;
-	using SelfPacedInitialMessageEvent = com.garbeno.responsecardsdk.@event.SelfPacedInitialMessageEvent;
-	using SelfPacedLoginCancelledEvent = com.garbeno.responsecardsdk.@event.SelfPacedLoginCancelledEvent;
-	using SelfPacedLoginInitiatedEvent = com.garbeno.responsecardsdk.@event.SelfPacedLoginInitiatedEvent;
-	using SelfPacedQuestionBlockEvent = com.garbeno.responsecardsdk.@event.SelfPacedQuestionBlockEvent;
-	using SelfPacedQuestionCountEvent = com.garbeno.responsecardsdk.@event.SelfPacedQuestionCountEvent;
-	using SelfPacedQuestionListDescriptionEvent = com.garbeno.responsecardsdk.@event.SelfPacedQuestionListDescriptionEvent;
-	using SelfPacedResponseReceivedEvent = com.garbeno.responsecardsdk.@event.SelfPacedResponseReceivedEvent;
-	using SelfPacedStartingQuestionsEvent = com.garbeno.responsecardsdk.@event.SelfPacedStartingQuestionsEvent;
-	using SelfPacedVerifyUserIdEvent = com.garbeno.responsecardsdk.@event.SelfPacedVerifyUserIdEvent;
-	using SelfPacedVerifyVersionEvent = com.garbeno.responsecardsdk.@event.SelfPacedVerifyVersionEvent;
-	using SelfPacedWaitingToStartEvent = com.garbeno.responsecardsdk.@event.SelfPacedWaitingToStartEvent;
 	using Character = java.lang.Character;
 	using Integer = java.lang.Integer;
 	using StringBuilder = java.lang.StringBuilder;
-	using Device = com.garbeno.responsecardsdk.model.Device;
-	using Participant = com.garbeno.responsecardsdk.model.Participant;
-	using Response = com.garbeno.responsecardsdk.model.Response;
-	using BaseMultipleChoice = com.garbeno.responsecardsdk.question.BaseMultipleChoice;
+	using Device = com.garbeno.responsecardsdk.Device;
+	using Participant = com.garbeno.responsecardsdk.Participant;
+	using Response = com.garbeno.responsecardsdk.Response;
 	using MultipleChoiceType = com.garbeno.responsecardsdk.question.MultipleChoiceType;
 	using MultipleResponseMultipleChoice = com.garbeno.responsecardsdk.question.MultipleResponseMultipleChoice;
 	using Hex = org.apache.commons.codec.binary.Hex;
@@ -581,9 +562,9 @@ namespace com.garbeno.responsecardsdk.@internal
 			{
 				// response type 0x6D is a multiple response
 				MultipleResponseMultipleChoice question = (MultipleResponseMultipleChoice) hidReceiver.getQuestion();
-				// Type 0x6D counts only when the current question has type cl and allows
+				// Type 0x6D counts only when the current question is zero-based numeric and allows
 				// duplicates. Other multi-response types always pass.
-				valid = question.getType() == MultipleChoiceType.cl && question.isAllowDuplicates() ? true : false;
+				valid = question.getType() == MultipleChoiceType.NUMERIC_ZERO_BASED && question.isAllowDuplicates() ? true : false;
 			}
 			return valid;
 		}

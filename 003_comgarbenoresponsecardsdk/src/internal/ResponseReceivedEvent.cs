@@ -5,14 +5,14 @@ namespace com.garbeno.responsecardsdk.@internal
     /// </summary>
     internal sealed class ResponseReceivedEvent : global::com.garbeno.responsecardsdk.@internal.PresentationEvent
     {
-        private global::com.garbeno.responsecardsdk.@internal.Response response;
+        private global::com.garbeno.responsecardsdk.Response response;
 
         internal ResponseReceivedEvent()
           : base()
         {
         }
 
-        public void setResponse(global::com.garbeno.responsecardsdk.@internal.Response response)
+        public void setResponse(global::com.garbeno.responsecardsdk.Response response)
         {
             this.response = response;
         }
@@ -23,7 +23,7 @@ namespace com.garbeno.responsecardsdk.@internal
             global::com.garbeno.responsecardsdk.@internal.HidReceiver.getPresentationListener().responseReceivedEvent(this.response);
         }
 
-        public global::com.garbeno.responsecardsdk.@internal.Response getResponse()
+        public global::com.garbeno.responsecardsdk.Response getResponse()
         {
             return this.response;
         }

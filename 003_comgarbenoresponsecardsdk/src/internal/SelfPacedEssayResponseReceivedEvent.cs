@@ -10,7 +10,7 @@ namespace com.garbeno.responsecardsdk.@internal
         private int totalLength;
         private byte checksum;
         private int questionIndex;
-        private global::com.garbeno.responsecardsdk.@internal.Response response;
+        private global::com.garbeno.responsecardsdk.Response response;
 
         internal SelfPacedEssayResponseReceivedEvent()
           : base()
@@ -85,7 +85,7 @@ namespace com.garbeno.responsecardsdk.@internal
             return this.questionIndex;
         }
 
-        public global::com.garbeno.responsecardsdk.@internal.Response getResponse()
+        public global::com.garbeno.responsecardsdk.Response getResponse()
         {
             return this.response;
         }

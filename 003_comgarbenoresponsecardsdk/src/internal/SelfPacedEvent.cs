@@ -78,7 +78,7 @@ namespace com.garbeno.responsecardsdk.@internal
             return this.selfPacedSetting;
         }
 
-        public virtual global::com.garbeno.responsecardsdk.@internal.Device getDevice()
+        public virtual global::com.garbeno.responsecardsdk.Device getDevice()
         {
             return this.device;
         }
@@ -209,7 +209,7 @@ namespace com.garbeno.responsecardsdk.@internal
                 selfPacedMode = new int[global::com.garbeno.responsecardsdk.selfpaced.SelfPacedMode.values().Length];
                 try
                 {
-                    selfPacedMode[global::com.garbeno.responsecardsdk.selfpaced.SelfPacedMode.START_NEW.ordinal()] = 1;
+                    selfPacedMode[global::com.garbeno.responsecardsdk.selfpaced.SelfPacedMode.NEW.ordinal()] = 1;
                 }
                 catch (java.lang.NoSuchFieldError)
                 {
@@ -231,14 +231,14 @@ namespace com.garbeno.responsecardsdk.@internal
                 userIdPromptMode = new int[global::com.garbeno.responsecardsdk.selfpaced.UserIdPromptMode.values().Length];
                 try
                 {
-                    userIdPromptMode[global::com.garbeno.responsecardsdk.selfpaced.UserIdPromptMode.WITH_PREVIOUS_USER_ID.ordinal()] = 1;
+                    userIdPromptMode[global::com.garbeno.responsecardsdk.selfpaced.UserIdPromptMode.ON_DEFAULT_PREVIOUS_ID.ordinal()] = 1;
                 }
                 catch (java.lang.NoSuchFieldError)
                 {
                 }
                 try
                 {
-                    userIdPromptMode[global::com.garbeno.responsecardsdk.selfpaced.UserIdPromptMode.BLANK.ordinal()] = 2;
+                    userIdPromptMode[global::com.garbeno.responsecardsdk.selfpaced.UserIdPromptMode.ON.ordinal()] = 2;
                 }
                 catch (java.lang.NoSuchFieldError)
                 {
@@ -246,14 +246,14 @@ namespace com.garbeno.responsecardsdk.@internal
                 finalMessageMode = new int[global::com.garbeno.responsecardsdk.selfpaced.FinalMessageMode.values().Length];
                 try
                 {
-                    finalMessageMode[global::com.garbeno.responsecardsdk.selfpaced.FinalMessageMode.WITH_ANSWER_CONFIRMATION_COUNTDOWN.ordinal()] = 1;
+                    finalMessageMode[global::com.garbeno.responsecardsdk.selfpaced.FinalMessageMode.ON_WITH_PROMPT.ordinal()] = 1;
                 }
                 catch (java.lang.NoSuchFieldError)
                 {
                 }
                 try
                 {
-                    finalMessageMode[global::com.garbeno.responsecardsdk.selfpaced.FinalMessageMode.WITH_ANSWER_CONFIRMATION.ordinal()] = 2;
+                    finalMessageMode[global::com.garbeno.responsecardsdk.selfpaced.FinalMessageMode.ON_WITHOUT_PROMPT.ordinal()] = 2;
                 }
                 catch (java.lang.NoSuchFieldError)
                 {

@@ -123,7 +123,7 @@ namespace com.garbeno.responsecardsdk.@internal
                         // The question is chosen by the number of responses parsed so far, so
                         // answers must arrive in question order. This needs a question list
                         // already stored for the device and no more answers than questions.
-                        com.garbeno.responsecardsdk.Question question = (com.garbeno.responsecardsdk.Question)questionList.getQuestions().get(responses.size());
+                        com.garbeno.responsecardsdk.@internal.Question question = (com.garbeno.responsecardsdk.@internal.Question)questionList.getQuestions().get(responses.size());
                         com.garbeno.responsecardsdk.Response response = SelfPacedResponseReceivedEvent.getResponse(java.util.Arrays.copyOfRange(array2, num, i), question);
                         response.setDevice(device);
                         response.setQuestionIndex(java.lang.Integer.valueOf(num2));

@@ -36,7 +36,7 @@ namespace com.garbeno.responsecardsdk.@internal
             byte[] array = new byte[newSize];
             for (int i = 0; i < newSize; i++)
             {
-                com.garbeno.responsecardsdk.Question question = (com.garbeno.responsecardsdk.Question)questionList.getQuestions().get(num2 + i);
+                com.garbeno.responsecardsdk.@internal.Question question = (com.garbeno.responsecardsdk.@internal.Question)questionList.getQuestions().get(num2 + i);
                 array[i] = (byte)question.getByteValue();
             }
             return array;

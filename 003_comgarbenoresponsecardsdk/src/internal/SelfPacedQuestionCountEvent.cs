@@ -24,7 +24,7 @@ namespace com.garbeno.responsecardsdk.@internal
         public override byte[] getWriteMessage()
         {
             byte[] bs = getSelfPacedResponseMessage(unchecked((byte) -12));
-            sbyte b = (sbyte) getSettingHighBits(com.garbeno.responsecardsdk.selfpaced.SelfPacedMode.RESULTS);
+            sbyte b = (sbyte) getSettingHighBits(com.garbeno.responsecardsdk.selfpaced.SelfPacedMode.RESEND);
             sbyte b2 = (sbyte) getSettingLowBits();
             // The question count is sent as three zero-padded ASCII digits, so 7 becomes "007".
             // Counts over 999 lose their trailing digits in the 3-byte copy.

@@ -21,7 +21,7 @@ namespace com.garbeno.responsecardsdk.@internal
 			// bytes are copied into bytes 13 to 36, so a longer description is cut at 24
 			// characters.
 			var message = getSelfPacedResponseMessage(245);
-			int highBits = getSettingHighBits(global::com.garbeno.responsecardsdk.selfpaced.SelfPacedMode.DEFAULT);
+			int highBits = getSettingHighBits(global::com.garbeno.responsecardsdk.selfpaced.SelfPacedMode.RESUME);
 			int lowBits = getSettingLowBits();
 			byte[] description = global::java.lang.String.instancehelper_getBytes(global::org.apache.commons.lang.StringUtils.rightPad(questionList.getDescription(), 24, ' '), global::org.apache.commons.codec.Charsets.US_ASCII);
 			message[11] = unchecked((byte)highBits);

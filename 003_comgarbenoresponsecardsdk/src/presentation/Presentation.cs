@@ -96,7 +96,7 @@ namespace com.garbeno.responsecardsdk.presentation
 			this.question = question;
 		}
 		
-		protected internal override void start()
+		public override void start()
 		{
 			// Validation runs before base.start, so a presentation missing a setting or a question
 			// never starts.
@@ -104,7 +104,7 @@ namespace com.garbeno.responsecardsdk.presentation
 			base.start();
 		}
 		
-		protected internal override void stop()
+		public override void stop()
 		{
 			isStarted = false;
 			base.stop();

@@ -52,7 +52,7 @@ namespace com.garbeno.responsecardsdk.selfpaced
 			base.setSelfPacedListener(selfPacedSetting.getSelfPacedListener());
 		}
 
-		protected internal override void startLogins()
+		public override void startLogins()
 		{
 			// Validated before starting, so a half-configured session never reaches the base
 			// class.
@@ -62,19 +62,19 @@ namespace com.garbeno.responsecardsdk.selfpaced
 			loginsStarted = true;
 		}
 
-		protected internal override void startQuestions()
+		public override void startQuestions()
 		{
 			base.startQuestions();
 			questionsStarted = true;
 		}
 
-		protected internal override void stopQuestions()
+		public override void stopQuestions()
 		{
 			base.stopQuestions();
 			questionsStarted = false;
 		}
 
-		protected internal override void stopLogins()
+		public override void stopLogins()
 		{
 			base.stopLogins();
 			loginsStarted = false;

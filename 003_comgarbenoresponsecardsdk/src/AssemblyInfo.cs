@@ -1,0 +1,2 @@
+// Opens the SDK's internals (the receiver classes) to the test assembly.
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("CSharpTests")]
