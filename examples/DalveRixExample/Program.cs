@@ -15,8 +15,9 @@ internal static class Program
         HIDDevice device = new HIDDevice();
         if (device.Initialize(checkValue) != 1)
         {
-            // The rest of HIDDevice does not look at the result; callers decide what a refusal means.
+            // As RC_API_dotNet's HIDDevices does, a refused check value ends here.
             Console.WriteLine("The check value was refused.");
+            return 1;
         }
 
         device.Response += (sender, e) => Console.WriteLine(e.SerialNumber + " keypad " + e.DeviceId + ": " + e.Response);
