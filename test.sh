@@ -17,7 +17,7 @@ rm -rf "$results"; mkdir -p "$results"
 passed=0; failed=0
 for dll in tests/*/bin/Release/net48/*Tests.dll; do
   name=$(basename "$dll" .dll)
-  timeout 1200 mono "$runner" "$dll" -noshadow -parallel none -xml "$results/$name.xml"
+  timeout 1200 mono "$runner" "$dll" -noshadow -noappdomain -parallel none -xml "$results/$name.xml"
   line=$(grep -o '<assembly [^>]*' "$results/$name.xml" 2>/dev/null | head -1)
   p=$(sed -n 's/.* passed="\([0-9]*\)".*/\1/p' <<<"$line"); f=$(sed -n 's/.* failed="\([0-9]*\)".*/\1/p' <<<"$line")
   [ -n "$p" ] || { p=0; f=1; echo "$name: no results"; }

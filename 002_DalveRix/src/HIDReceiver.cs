@@ -213,7 +213,8 @@ public partial class HIDReceiver : IDisposable
         oLastLargeSend = new SortedList<string, DateTime>();
         MainThread = new Thread(new ThreadStart(MessageReader));
         WriteThread = new Thread(new ThreadStart(MessageWriter));
-        oMessages = new Queue();
+        // Callers, the reader thread and the writer thread all use the queue at once.
+        oMessages = Queue.Synchronized(new Queue());
         bIsPolling = false;
         MainThread.IsBackground = true;
         MainThread.Start();

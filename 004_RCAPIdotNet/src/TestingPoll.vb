@@ -309,7 +309,10 @@ Public Class TestingPoll
 #Region "Methods"
 
     Private Sub AddNXTEvent(ByVal iType As NXTEventType, ByVal oData As NXTTestResponseEventArgs)
-        oNXTEvents.Enqueue(New NXTEvent(iType, oData))
+        ' Receiver threads enqueue while the timer dequeues, so both hold the queue's lock.
+        SyncLock oNXTEvents
+            oNXTEvents.Enqueue(New NXTEvent(iType, oData))
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -675,18 +678,21 @@ Public Class TestingPoll
     ''' queue is empty, since a non-zero Count reads as True.
     ''' </summary>
     Private Sub oTimer_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles oTimer.Elapsed
-        oTimer.Stop()
-        Do While oNXTEvents.Count
+        ' Ticks of a 1 ms timer can overlap: the lock lets one tick at a time drain the queue.
+        SyncLock oNXTEvents
+            oTimer.Stop()
+            Do While oNXTEvents.Count
 
-            Dim o As NXTEvent = oNXTEvents.Dequeue
-            Select Case o.Type
-                Case NXTEventType.NXTTestBlock : ProcessNXTTestBlock(o.Data)
-                Case NXTEventType.NXTTestMessage : ProcessNXTTestMessage(o.Data)
-                Case NXTEventType.NXTTestResponse : ProcessNXTTestResponse(o.Data)
-                Case NXTEventType.NXTTestSend : ProcessNXTTestSend(o.Data)
-            End Select
-        Loop
-        oTimer.Start()
+                Dim o As NXTEvent = oNXTEvents.Dequeue
+                Select Case o.Type
+                    Case NXTEventType.NXTTestBlock : ProcessNXTTestBlock(o.Data)
+                    Case NXTEventType.NXTTestMessage : ProcessNXTTestMessage(o.Data)
+                    Case NXTEventType.NXTTestResponse : ProcessNXTTestResponse(o.Data)
+                    Case NXTEventType.NXTTestSend : ProcessNXTTestSend(o.Data)
+                End Select
+            Loop
+            oTimer.Start()
+        End SyncLock
 
     End Sub
 

@@ -71,7 +71,10 @@ Public Class PollTests
             p.StartPoll(Poll.PollingModes.SingleResponse)
             Press("AAAAA1 3")
             Assert.Equal({"FTI001 AAAAA1 3", "FTL001 AAAAA1 3", "FTR001 AAAAA1 3", "HID001 AAAAA1 3", "LEG001 AAAAA1 3"}, WaitFor(responses, 5).OrderBy(Function(s) s))
+            ' HID001 polls in the old mode until the new mode's data-mode command (p c 1) is sent.
+            Dim dataMode As Integer = SentCount("HID001 0270633103")
             p.StartPoll(Poll.PollingModes.MultiResponse)
+            SentCount("HID001 0270633103", dataMode + 1)
             Press("@HID001 AAAAA2 123")
             Assert.Equal("HID001 AAAAA2 123", WaitFor(responses, 6).Last())
             p.EndPoll()
@@ -110,6 +113,9 @@ Public Class PollTests
             p.AcceptUserData = True
             p.AcceptFeedback = True
             p.StartPoll()
+            ' AcceptUserData, AcceptFeedback and StartPoll each restart the poll, ending in data mode
+            ' (p c 1): the lines are pressed once the third is sent.
+            SentCount("HID001 0270633103", 3)
             Press("AAAAA1 Ann" & vbTab & "Lee" & vbTab & "7B", "AAAAA2 ?")
             Assert.Equal({"HID001|AAAAA1|Ann|Lee|7B", "HID001|AAAAA2|?"}, WaitFor(events, 2))
         Finally

@@ -27,6 +27,20 @@ Friend Module Sim
     End Function
 
     ''' <summary>
+    ''' How often Frame ("serial hex") is in the sent-frame log, once it is there AtLeast times or
+    ''' the time is up. A polling receiver plays keypad lines at once, so a test that changes the
+    ''' mode waits for the new one's commands before it presses.
+    ''' </summary>
+    Public Function SentCount(ByVal Frame As String, Optional ByVal AtLeast As Integer = 0) As Integer
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Do
+            Dim n As Integer = Sent().Split(ChrW(10)).Count(Function(l) l = Frame)
+            If n >= AtLeast OrElse sw.ElapsedMilliseconds > 5000 Then Return n
+            Threading.Thread.Sleep(20)
+        Loop
+    End Function
+
+    ''' <summary>
     ''' Text as hex bytes, as SIM_SENT writes them and keypad lines take them (with a space).
     ''' </summary>
     Public Function Hex(ByVal Text As String, Optional ByVal Separator As String = "") As String

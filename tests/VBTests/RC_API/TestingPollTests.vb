@@ -74,8 +74,7 @@ Public Class TestingPollTests
         For k As Integer = 0 To 3
             Press("KP000" & k & " 0x81 F1 00 " & Hex("  000005007ENG", " "))
         Next
-        ' Without a SyncObject the timer's ticks overlap, so events may come in any order.
-        Assert.Equal(Enumerable.Range(0, 4).Select(Function(k) "TST001|KP000" & k & "|6|007|ENG"), WaitFor(events, 4).OrderBy(Function(e) e))
+        Assert.Equal(Enumerable.Range(0, 4).Select(Function(k) "TST001|KP000" & k & "|6|007|ENG"), WaitFor(events, 4))
         Threading.Thread.Sleep(300)
         ' Resume and Resend both send Resend (&H40), StartNew &H80, Ineligible &HC0; the start
         ' frame carries the student-ID and results modes ((1 * &H10 + 1) << 2) and the position.
