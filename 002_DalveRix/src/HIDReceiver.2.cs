@@ -36,6 +36,10 @@ public partial class HIDReceiver
                 }
                 return;
             }
+            if (read == 0)
+            {
+                continue;
+            }
             int length = report[1];
             byte[] frame = GetNetBytes(report, length);
             ReceivedData(frame);

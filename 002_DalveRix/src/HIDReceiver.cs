@@ -953,7 +953,7 @@ public partial class HIDReceiver : IDisposable
             int packetCount = packetData.PacketCount;
             if (packetCount > -1)
             {
-                int num2 = (int)(data[9] * 255 + data[10]);
+                int num2 = (int)(data[9] * 100 + data[10]);
                 if (packetCount == num2 - 1)
                 {
                     packetData.PacketCount = num2;
@@ -1092,7 +1092,7 @@ public partial class HIDReceiver : IDisposable
             int packetCount = packetData.PacketCount;
             if (packetCount > -1)
             {
-                int num2 = (int)(data[9] * 255 + data[10]);
+                int num2 = (int)(data[9] * 100 + data[10]);
                 if (packetCount == num2 - 1)
                 {
                     packetData.PacketCount = num2;
@@ -1291,6 +1291,7 @@ public partial class HIDReceiver : IDisposable
         if (1 == (((RIVersion > 2.8) ? 1 : 0) & num))
         {
             SetPollingMode((byte)advReceiveMode, true);
+            _InMultiAnswerMode = advReceiveMode == 109;
             SetPollingMode(145, ZeroBased);
             SetPollingMode(146, AllowDuplicates);
         }

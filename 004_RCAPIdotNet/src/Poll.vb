@@ -317,8 +317,8 @@ Public Class Poll
 	End Sub
 
 	''' <summary>
-	''' Receivers are restarted with only the user data and feedback bits, so those keep arriving
-	''' between polls.
+	''' When user data or feedback is accepted, receivers are restarted with only those bits, so
+	''' they keep arriving between polls.
 	''' </summary>
 	Public Sub EndPoll()
 		InternalEndPolling()
@@ -331,7 +331,9 @@ Public Class Poll
 		If _FeedbackPolling Then
 			_ReceiveMode += ReceiverModes.QuestionData
 		End If
-		InternalStartPolling()
+		If _ReceiveMode <> ReceiverModes.Disabled Then
+			InternalStartPolling()
+		End If
 		_PollOpen = False
 	End Sub
 

@@ -29,6 +29,7 @@
 #include <stdlib.h>
 #include <string.h>
 #include <strings.h>
+#include <time.h>
 #include <unistd.h>
 
 typedef int BOOL;
@@ -495,9 +496,19 @@ BOOL ReadFile(HANDLE h, void *buffer, DWORD length, DWORD *read, void *overlappe
     if (read)
         *read = 0;
     if (x && x->readable && length >= REPORT) {
-        while (!x->closed && x->count == 0)
-            pthread_cond_wait(&cond, &lock);
-        if (!x->closed) {
+        /* waits at most about 100 ms; no report then is a read of 0 bytes */
+        struct timespec until;
+        clock_gettime(CLOCK_REALTIME, &until);
+        until.tv_nsec += 100000000;
+        if (until.tv_nsec >= 1000000000) {
+            until.tv_sec++;
+            until.tv_nsec -= 1000000000;
+        }
+        while (!x->closed && x->count == 0 && pthread_cond_timedwait(&cond, &lock, &until) == 0)
+            ;
+        if (!x->closed && x->count == 0)
+            ok = 1;
+        else if (!x->closed) {
             memcpy(buffer, x->queue[x->head], REPORT);
             x->head = (x->head + 1) % MAXQUEUE;
             x->count--;

@@ -11,7 +11,7 @@ namespace CSharpTests.DalveRixTests
     {
         public MultiPacketTests() : base("hid:PACK01") { }
 
-        /// <summary>Header 00 00 (length, code), 16-byte packets 1..n, trailer FF FF with the sum at frame byte 14.</summary>
+        /// <summary>Header 00 00 (length, code), 16-byte packets 1..n numbered n / 100, n % 100, trailer FF FF with the sum at frame byte 14.</summary>
         private static string[] Message(int type, string text, int checksumDelta, bool skipFirst)
         {
             Func<string, byte[]> bytes = t => t.Select(c => (byte) c).ToArray();
@@ -19,7 +19,7 @@ namespace CSharpTests.DalveRixTests
             for (int k = skipFirst ? 2 : 1; (k - 1) * 16 < text.Length; k++)
             {
                 string part = text.Substring((k - 1) * 16, Math.Min(16, text.Length - (k - 1) * 16)).PadRight(16, '\0');
-                lines.Add(Raw("AB1234", type, new byte[] { 0, (byte) k }.Concat(bytes(part)).ToArray()));
+                lines.Add(Raw("AB1234", type, new byte[] { (byte) (k / 100), (byte) (k % 100) }.Concat(bytes(part)).ToArray()));
             }
             lines.Add(Raw("AB1234", type, 0xFF, 0xFF, 0, 0, 0, (byte) (text.Sum(c => c) + checksumDelta)));
             return lines.ToArray();
@@ -38,13 +38,15 @@ namespace CSharpTests.DalveRixTests
         }
 
         [Fact]
-        public void UserDataWithABadChecksumIsDropped()
+        public void UserDataWithABadChecksumIsDroppedAndOneOfOverNinetyNinePacketsArrives()
         {
             Device.SetReceiveMode("PACK01", HIDDevice.recvUserData);
             Device.StartPolling("PACK01");
             Press(Message(0x65, "Ann\tLee\tX", 1, false));
-            Press(Message(0x65, "Bob\tRay\tY", 0, false));
-            Assert.Equal(new[] { "UserData AB1234 Bob\tRay\tY /0" }, Await("UserData", 1));
+            // 1,608 characters: 101 packets.
+            string room = new string('Y', 1600);
+            Press(Message(0x65, "Bob\tRay\t" + room, 0, false));
+            Assert.Equal(new[] { "UserData AB1234 Bob\tRay\t" + room + " /0" }, Await("UserData", 1));
         }
     }
 

@@ -84,6 +84,38 @@ Public Class PollTests
     End Sub
 
     <Fact>
+    Public Sub MultiResponseNumericHandsOnTheTextsFromAHidReceiver()
+        Simulate("hid")
+        Dim responses As New List(Of String)
+        Dim p As Poll = NewPoll(responses)
+        Try
+            p.StartPoll(Poll.PollingModes.MultiResponse_Numeric)
+            SentCount("HID001 0270633103", 1)
+            Press("AAAAA1 135", "AAAAA2 42")
+            Assert.Equal({"HID001 AAAAA1 135", "HID001 AAAAA2 42"}, WaitFor(responses, 2))
+        Finally
+            p.Shutdown()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EndPollStopsTheLegacyReceivers()
+        Simulate("ftdi-rf-legacy,hid-legacy")
+        Dim responses As New List(Of String)
+        Dim p As Poll = NewPoll(responses)
+        Try
+            p.StartPoll()
+            Press("AAAAA1 3")
+            Assert.Equal({"FTL001 AAAAA1 3", "LEG001 AAAAA1 3"}, WaitFor(responses, 2).OrderBy(Function(s) s))
+            p.EndPoll()
+            Press("AAAAA2 4")
+            Assert.Equal(2, WaitFor(responses, 3, 1000).Count)
+        Finally
+            p.Shutdown()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub StartPollInvalidNotificationPassesOnlyTheAnswerChoices()
         Simulate("ftdi-rf,ftdi-rf-legacy,hid")
         Dim responses As New List(Of String)
