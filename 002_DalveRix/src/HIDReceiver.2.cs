@@ -159,7 +159,7 @@ public partial class HIDReceiver
         if (!Legacy)
         {
             EnterCommandMode();
-            AddMessage(new byte[] { 2, 0x70, 0x33, 0x30, 3 });
+            SetPollingMode(0x33, false);
         }
         return true;
     }
@@ -167,15 +167,13 @@ public partial class HIDReceiver
     [return: MarshalAs(UnmanagedType.U1)]
     public bool EnterCommandMode()
     {
-        AddMessage(new byte[] { 2, 0x70, 0x63, 0x30, 3 });
-        return true;
+        return SetPollingMode(0x63, false);
     }
 
     [return: MarshalAs(UnmanagedType.U1)]
     public bool EnterDataMode()
     {
-        AddMessage(new byte[] { 2, 0x70, 0x63, 0x31, 3 });
-        return true;
+        return SetPollingMode(0x63, true);
     }
 
     [return: MarshalAs(UnmanagedType.U1)]

@@ -626,12 +626,7 @@ Friend Class FTDIReceiver
         FTDIAccess.FT_Purge(_Handle, 2)
         FTDIAccess.FT_Purge(_Handle, 1)
         _PollingOpen = True
-        ' A thread still in its last read after EndPolling sees the flag set again and serves
-        ' this poll, so a second one is not started.
-        If _PollThread Is Nothing OrElse Not _PollThread.IsAlive Then
-            _PollThread = New System.Threading.Thread(AddressOf PollThread)
-            _PollThread.Start()
-        End If
+        StartPollThread()
 
     End Function
 
@@ -675,14 +670,20 @@ Friend Class FTDIReceiver
         FTDIAccess.FT_Purge(_Handle, 2)
         FTDIAccess.FT_Purge(_Handle, 1)
         _PollingOpen = True
-        ' A thread still in its last read after EndPolling sees the flag set again and serves
-        ' this poll, so a second one is not started.
+        StartPollThread()
+
+    End Function
+
+    ''' <summary>
+    ''' A thread still in its last read after EndPolling sees the flag set again and serves this
+    ''' poll, so a second one is not started.
+    ''' </summary>
+    Private Sub StartPollThread()
         If _PollThread Is Nothing OrElse Not _PollThread.IsAlive Then
             _PollThread = New System.Threading.Thread(AddressOf PollThread)
             _PollThread.Start()
         End If
-
-    End Function
+    End Sub
 
     Private Sub PollThread()
 
