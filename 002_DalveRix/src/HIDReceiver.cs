@@ -279,8 +279,7 @@ public partial class HIDReceiver : IDisposable
         }
         else
         {
-            int num2 = Convert.ToInt32(Encoding.ASCII.GetString(array3, 10, 3));
-            if (IRBufferCount >= 13 && IRBufferCount >= (num2 - 1) / 10 * 11 + 24)
+            if (IRBufferCount >= 13 && IRBufferCount >= (Convert.ToInt32(Encoding.ASCII.GetString(array3, 10, 3)) - 1) / 10 * 11 + 24)
             {
                 string channel = Encoding.ASCII.GetString(IRBuffer, 7, 3);
                 string deviceID2 = Encoding.ASCII.GetString(IRBuffer, 1, 6);

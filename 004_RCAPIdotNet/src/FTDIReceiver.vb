@@ -627,6 +627,7 @@ Friend Class FTDIReceiver
         FTDIAccess.FT_Purge(_Handle, 1)
         _PollingOpen = True
         StartPollThread()
+        Return True
 
     End Function
 
@@ -648,6 +649,8 @@ Friend Class FTDIReceiver
                 sPollCommand(i) = Asc(sAnswers.Chars(i - 4))
             Next
             sPollCommand(sAnswers.Length + 4) = CharETX
+            ' Cut just after ETX, as in the branch below.
+            ReDim Preserve sPollCommand(sAnswers.Length + 4)
             Write(sPollCommand)
         Else
             Write(RcvrCommandAllOff)
@@ -671,11 +674,12 @@ Friend Class FTDIReceiver
         FTDIAccess.FT_Purge(_Handle, 1)
         _PollingOpen = True
         StartPollThread()
+        Return True
 
     End Function
 
     ''' <summary>
-    ''' A thread still in its last read after EndPolling sees the flag set again and serves this
+    ''' A thread still running from the last start, with no EndPolling between, serves this
     ''' poll, so a second one is not started.
     ''' </summary>
     Private Sub StartPollThread()
@@ -708,6 +712,7 @@ Friend Class FTDIReceiver
                     ' last piece is not a complete response, it is kept in _PollBuffer and put in
                     ' front of the next read.
                     aData = Split(_PollBuffer & sData, Chr(CharETX))
+                    _PollBuffer = ""
                     For i = 0 To aData.Length - 1
                         If Not _IsLegacy Then
                             'Check to be sure the response is of the right type (length =
@@ -731,6 +736,7 @@ Friend Class FTDIReceiver
                     ' IR data: "!" is removed and lines end with CR LF. A 7-character line is a
                     ' 6-character keypad id followed by a 1-character answer.
                     aData = Split((_PollBuffer & sData.Replace("!", "")), vbCrLf)
+                    _PollBuffer = ""
                     For i = 0 To aData.Length - 1
                         If aData(i).Length = 7 Then
                             _Poll.AddResponseEvent(Poll.HIDResponseEvent.eResponseEventType.Response, New HIDResponseEventArgs(_ReceiverId, aData(i).Substring(0, 6), aData(i).Substring(6, 1), ""))
@@ -755,6 +761,8 @@ Friend Class FTDIReceiver
 
         FTDIAccess.SetEvent(_EventHandles(1))
         System.Threading.Thread.Sleep(100)
+        ' The poll thread ends within its last read; the device is not written meanwhile.
+        If _PollThread IsNot Nothing Then _PollThread.Join()
 
         'send the stop command to stop polling from the RC (if applicable)
         If _IsLegacy Then
@@ -770,6 +778,7 @@ Friend Class FTDIReceiver
 
         FTDIAccess.FT_Purge(_Handle, 2)
         FTDIAccess.FT_Purge(_Handle, 1)
+        Return True
 
     End Function
 

@@ -64,9 +64,9 @@ Friend Class HIDReceiver
                     oHID.StopPolling(sSerial)
                 End If
                 ' The value is sent as a two-digit integer, e.g. "7" goes out as "07".
-                ' _Channel keeps the caller's text, so a later read returns "7".
+                ' _Channel takes the channel the receiver now holds, "007", as a first read would give.
                 oHID.SetRFChannel(sSerial, CStr(CInt(Value)).PadLeft(2, "0"c))
-                _Channel = Value
+                _Channel = oHID.GetRFChannel(sSerial)
                 If iPollingMode = ePollingMode.Correct Then
                     ' The restart uses the valid-answer string saved by StartCorrectPolling.
                     oHID.StartCorrectPolling(CType(sValid, Char()), sSerial)
@@ -95,7 +95,7 @@ Friend Class HIDReceiver
     Public Function EndPolling() As Boolean Implements iReceiver.EndPolling
         ' The mode is set to Closed, so a later channel change does not restart polling.
         iPollingMode = ePollingMode.Closed
-        oHID.StopPolling(sSerial)
+        Return oHID.StopPolling(sSerial) = 1
     End Function
 
 
@@ -125,7 +125,7 @@ Friend Class HIDReceiver
         sValid = Valid
         oHID.SetReceiveMode(sSerial, oParent.ReceiveMode)
         ' The ASCII round trip turns any non-ASCII character into '?'.
-        oHID.StartCorrectPolling(System.Text.Encoding.ASCII.GetChars(System.Text.Encoding.ASCII.GetBytes(Valid)), sSerial)
+        Return oHID.StartCorrectPolling(System.Text.Encoding.ASCII.GetChars(System.Text.Encoding.ASCII.GetBytes(Valid)), sSerial)
     End Function
 
     ''' <summary>
@@ -138,7 +138,7 @@ Friend Class HIDReceiver
         oHID.SetZeroBased(sSerial, oParent.ZeroBased)
         oHID.SetAllowDuplicates(sSerial, oParent.AllowDuplicates)
         iPollingMode = ePollingMode.Standard
-        oHID.StartPolling(sSerial)
+        Return oHID.StartPolling(sSerial)
     End Function
 
 

@@ -150,14 +150,20 @@ Public Class Poll
 			Dim oReceiver As HIDReceiver = oHIDDevices(x)
 			oReceiver.Close()
 		Next
+		' The timer is released, and the next GetInstance makes a new Poll.
+		oTimer.Dispose()
+		If _thisInstance Is Me Then _thisInstance = Nothing
 	End Sub
 
 	Private Sub oTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles oTimer.Elapsed
 		' Stopping the timer stops a 1 ms tick from starting a second ProcessQueue while handlers
-		' are still running.
+		' are still running. It starts again even when a handler throws.
 		oTimer.Stop()
-		ProcessQueue()
-		oTimer.Start()
+		Try
+			ProcessQueue()
+		Finally
+			oTimer.Start()
+		End Try
 	End Sub
 
 	Friend Sub AddResponseEvent(ByVal eType As HIDResponseEvent.eResponseEventType, ByVal oData As HIDResponseEventArgs)
@@ -174,6 +180,8 @@ Public Class Poll
 	Friend Sub ProcessQueue()
 		Do While oEventQueue.Count > 0
 			oQueueLock.WaitOne()
+			' A tick that overlapped this one may have taken the last event meanwhile.
+			If oEventQueue.Count = 0 Then oQueueLock.Release() : Exit Do
 			Dim oEvent As HIDResponseEvent = oEventQueue.Dequeue()
 			' Released before raising events, so a handler that enqueues, such as
 			' SimulateResponse, does not block on the lock.

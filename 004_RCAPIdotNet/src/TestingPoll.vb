@@ -208,8 +208,8 @@ Public Class TestingPoll
         ''' <remarks></remarks>
         Public Sub SetQuestion(ByVal Index As Integer, ByVal oType As QuestionType, ByVal AnswerCount As Integer, ByVal ResponseCount As Integer)
             If bLocked Then Throw New System.Exception("Test is locked")
-            ' Accepts 0 through QuestionCount, which matches the array's upper bound.
-            If Index < 0 Or Index > QuestionCount Then Throw New IndexOutOfRangeException()
+            ' Accepts 0 through QuestionCount - 1; the array's last byte stays zero.
+            If Index < 0 Or Index >= QuestionCount Then Throw New IndexOutOfRangeException()
 
             ' The range covers exactly the 13 QuestionType values.
             If oType < 0 Or oType > 12 Then Throw New System.Exception("Invalid Question Type")
@@ -220,10 +220,10 @@ Public Class TestingPoll
                 Case QuestionType.ShortAnswer : QuestionData(Index) = 4 + AnsCnt(0)
                 Case QuestionType.TrueFalse : QuestionData(Index) = 3 + AnsCnt(2)
                 Case Else
-                    ' Types 3 to 6 are handled above, so this branch gets only 0 to 2. Those
-                    ' use AnswerCount; types 7 to 12 fall to the else branch and use
-                    ' ResponseCount.
-                    If oType < 4 Then
+                    ' Types 3 to 6 are handled above. Single types 0 to 2 and the multi zero and
+                    ' numeric types 7 to 10 use AnswerCount; the multi alpha types 11 and 12 fall
+                    ' to the else branch and use ResponseCount.
+                    If oType < 11 Then
                         'Single, multi zero/numeric 2-10
                         If AnswerCount < 2 Or AnswerCount > 10 Then Throw New System.Exception("Invalid AnswerCount value")
                         QuestionData(Index) = oType + AnsCnt(AnswerCount)
@@ -681,17 +681,21 @@ Public Class TestingPoll
         ' Ticks of a 1 ms timer can overlap: the lock lets one tick at a time drain the queue.
         SyncLock oNXTEvents
             oTimer.Stop()
-            Do While oNXTEvents.Count
+            Try
+                Do While oNXTEvents.Count
 
-                Dim o As NXTEvent = oNXTEvents.Dequeue
-                Select Case o.Type
-                    Case NXTEventType.NXTTestBlock : ProcessNXTTestBlock(o.Data)
-                    Case NXTEventType.NXTTestMessage : ProcessNXTTestMessage(o.Data)
-                    Case NXTEventType.NXTTestResponse : ProcessNXTTestResponse(o.Data)
-                    Case NXTEventType.NXTTestSend : ProcessNXTTestSend(o.Data)
-                End Select
-            Loop
-            oTimer.Start()
+                    Dim o As NXTEvent = oNXTEvents.Dequeue
+                    Select Case o.Type
+                        Case NXTEventType.NXTTestBlock : ProcessNXTTestBlock(o.Data)
+                        Case NXTEventType.NXTTestMessage : ProcessNXTTestMessage(o.Data)
+                        Case NXTEventType.NXTTestResponse : ProcessNXTTestResponse(o.Data)
+                        Case NXTEventType.NXTTestSend : ProcessNXTTestSend(o.Data)
+                    End Select
+                Loop
+            Finally
+                ' Started again even when a handler throws.
+                oTimer.Start()
+            End Try
         End SyncLock
 
     End Sub

@@ -132,8 +132,11 @@ Public Class Poller
         ' driver is live at a time.
         If ver < 3.0 Then
             'Begin Startup Version 2
-            PInterface2.Destroy()
-            PInterface2 = Nothing
+            ' A driver that an earlier device below 3.0 already replaced is gone.
+            If Not IsNothing(PInterface2) Then
+                PInterface2.Destroy()
+                PInterface2 = Nothing
+            End If
 
             PInterface = New PollerInterface
 
@@ -228,6 +231,8 @@ Public Class Poller
             Else
                 'Shut Down
                 PInterface2.StopPolling()
+                ' Polling goes on for the receivers still attached; with none, it does not start.
+                PInterface2.StartPolling()
             End If
         End If
 
@@ -303,11 +308,12 @@ Public Class Poller
 
 
         Catch ex As Exception
-            ' Any database error ends the recording here, but ResponseReceived below is still
-            ' raised.
+            ' Any database error ends the recording here, and ResponseReceived is not raised, as
+            ' the response was not stored.
             If Not IsNothing(reader) Then
                 reader.Close()
             End If
+            Return
         End Try
 
         If Not IsNothing(ResponseReceived) Then

@@ -89,6 +89,8 @@ Public Class PollerInterface
             StopPolling()
         End If
         oDevices.Shutdown()
+        ' The check timer stops with the poll it watches.
+        checkDeviceTimer.Dispose()
     End Sub
 
 

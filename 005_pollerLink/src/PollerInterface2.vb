@@ -230,8 +230,8 @@ Public Class PollerInterface2
 
 
     ''' <summary>
-    ''' If getInstance throws, _receiverManager stays Nothing, no receiver listener is set, and no
-    ''' device events are raised.
+    ''' If getInstance throws, _receiverManager stays Nothing, no receiver listener is set, no
+    ''' device events are raised, and StartPolling and getFirstReceiver return False.
     ''' </summary>
     Public Sub Init()
         Dim l As License = New License
@@ -293,6 +293,7 @@ Public Class PollerInterface2
         Return True
     End Function
     Public Function StartPolling() As Boolean
+        If _receiverManager Is Nothing Then Return False
 
         'get recievers
         Dim rec As java.util.List = _receiverManager.getAllReceivers()
@@ -300,6 +301,9 @@ Public Class PollerInterface2
         If rec.size() <= 0 Then
             Return False
         End If
+
+        ' A presentation already running is stopped before the new one replaces it.
+        StopPolling()
 
         'create a question, make the settings
         Dim q As Question = New SingleResponseMultipleChoice(MultipleChoiceType.NUMERIC)
@@ -324,6 +328,7 @@ Public Class PollerInterface2
     End Function
 
     Public Function getFirstReceiver() As String
+        If _receiverManager Is Nothing Then Return False
         Dim receivers As java.util.List = _receiverManager.getAllReceivers()
         If (receivers.size() > 0) Then
         End If

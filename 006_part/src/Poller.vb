@@ -117,9 +117,11 @@ Public Class Poller
         If tbd < 3 Then
 
             ' Only one driver runs at a time, so the newer one is torn down before the older one
-            ' is created.
-            PInterface2.Destroy()
-            PInterface2 = Nothing
+            ' is created, unless an earlier older device already did so.
+            If Not IsNothing(PInterface2) Then
+                PInterface2.Destroy()
+                PInterface2 = Nothing
+            End If
 
             PInterface = New PollerInterface
 
@@ -218,6 +220,8 @@ foundone:
                 GoTo foundone
             Else
                 PInterface2.StopPolling()
+                ' The receivers still attached go on polling; with none, polling does not start.
+                PInterface2.StartPolling()
             End If
         End If
 
@@ -302,6 +306,8 @@ foundone:
             If Not IsNothing(myreader) Then
                 myreader.Close()
             End If
+            ' The response was not stored, so ResponseReceived is not raised.
+            Return
         End Try
 
         If Not IsNothing(ResponseReceived) Then

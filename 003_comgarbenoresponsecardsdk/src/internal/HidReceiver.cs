@@ -653,6 +653,24 @@ namespace com.garbeno.responsecardsdk.@internal
             return firmwareVersion;
         }
 
+        /// <summary>
+        /// Compares dotted firmware versions part by part as numbers, so "0.10.0" comes after
+        /// "0.3.4"; a missing part counts as 0.
+        /// </summary>
+        internal static int compareFirmwareVersions(string version, string other)
+        {
+            string[] parts = version.Split('.'), otherParts = other.Split('.');
+            for (int i = 0; i < parts.Length || i < otherParts.Length; i++)
+            {
+                int part = i < parts.Length ? int.Parse(parts[i]) : 0, otherPart = i < otherParts.Length ? int.Parse(otherParts[i]) : 0;
+                if (part != otherPart)
+                {
+                    return part.CompareTo(otherPart);
+                }
+            }
+            return 0;
+        }
+
         // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 55, 127, 5, 103 })]

@@ -118,9 +118,8 @@ namespace com.garbeno.responsecardsdk.@internal
 			
 			internal override bool isValidChannelCheckReceiver()
 			{
-				// The versions are compared as plain strings, character by character, so "0.4.0"
-				// passes and "0.10.0" does not.
-				return java.lang.String.instancehelper_compareTo(getFirmwareVersion(), CHANNEL_CHECK_SUPPORTED_VERSION) >= 0;
+				// The versions are compared part by part as numbers, so "0.4.0" and "0.10.0" pass.
+				return compareFirmwareVersions(getFirmwareVersion(), CHANNEL_CHECK_SUPPORTED_VERSION) >= 0;
 			}
 			
 			static HidReceiver03()

@@ -497,7 +497,8 @@ namespace com.garbeno.responsecardsdk.@internal
 		protected internal virtual System.String getPresentationMultiResponse(byte[] data)
 		{
 			System.String response = null;
-			if (isValidMultiResponse(data))
+			// With no question, or one that is not multiple choice, the response is discarded.
+			if (hidReceiver.getQuestion() is BaseMultipleChoice && isValidMultiResponse(data))
 			{
 				BaseMultipleChoice bmc = (BaseMultipleChoice) hidReceiver.getQuestion();
 				
@@ -561,10 +562,10 @@ namespace com.garbeno.responsecardsdk.@internal
 			if (data[2] == 0X6D)
 			{
 				// response type 0x6D is a multiple response
-				MultipleResponseMultipleChoice question = (MultipleResponseMultipleChoice) hidReceiver.getQuestion();
-				// Type 0x6D counts only when the current question is zero-based numeric and allows
-				// duplicates. Other multi-response types always pass.
-				valid = question.getType() == MultipleChoiceType.NUMERIC_ZERO_BASED && question.isAllowDuplicates() ? true : false;
+				MultipleResponseMultipleChoice question = hidReceiver.getQuestion() as MultipleResponseMultipleChoice;
+				// Type 0x6D counts only when the current question is a multiple-response one that is
+				// zero-based numeric and allows duplicates. Other multi-response types always pass.
+				valid = question != null && question.getType() == MultipleChoiceType.NUMERIC_ZERO_BASED && question.isAllowDuplicates() ? true : false;
 			}
 			return valid;
 		}

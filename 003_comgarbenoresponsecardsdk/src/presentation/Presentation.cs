@@ -65,8 +65,8 @@ namespace com.garbeno.responsecardsdk.presentation
 		private bool isValidParticipantLoginReceiver(global::com.garbeno.responsecardsdk.receiver.Receiver receiver)
 		{
 			// A receiver is rejected if its model equals RF_02_MODEL or if its firmware version
-			// string compares lower than "0.3.4".
-			return receiver.getModel() == RF_02_MODEL || global::java.lang.String.instancehelper_compareTo(receiver.getFirmwareVersion(), REQUIRE_PARTICIPANT_LOGINS_SUPPORTED_VERSION) < 0 ? false : true;
+			// is lower than "0.3.4", compared part by part as numbers.
+			return receiver.getModel() == RF_02_MODEL || global::com.garbeno.responsecardsdk.@internal.HidReceiver.compareFirmwareVersions(receiver.getFirmwareVersion(), REQUIRE_PARTICIPANT_LOGINS_SUPPORTED_VERSION) < 0 ? false : true;
 		}
 		
 		public Presentation()

@@ -38,15 +38,18 @@ namespace CSharpTests.DalveRixTests
         }
 
         [Fact]
-        public void UserDataWithABadChecksumIsDroppedAndOneOfOverNinetyNinePacketsArrives()
+        public void UserDataWithABadChecksumIsDroppedAndTransfersOfOverNinetyNinePacketsArrive()
         {
-            Device.SetReceiveMode("PACK01", HIDDevice.recvUserData);
+            Device.SetReceiveMode("PACK01", HIDDevice.recvUserData | HIDDevice.recvSingleDigitTestData);
             Device.StartPolling("PACK01");
             Press(Message(0x65, "Ann\tLee\tX", 1, false));
             // 1,608 characters: 101 packets.
             string room = new string('Y', 1600);
             Press(Message(0x65, "Bob\tRay\t" + room, 0, false));
             Assert.Equal(new[] { "UserData AB1234 Bob\tRay\t" + room + " /0" }, Await("UserData", 1));
+            // A single data transfer of as many packets.
+            Press(Message(0x74, "Test\tdata\t" + room, 0, false));
+            Assert.Equal(new[] { "SingleDigitTestData AB1234 Test\tdata\t" + room + " CODE0001/0" }, Await("SingleDigitTestData", 1));
         }
     }
 
@@ -61,9 +64,12 @@ namespace CSharpTests.DalveRixTests
             Assert.Empty(Await("Response", 0));
             Device.StartPolling("LEGC01");
             string answers = new string('A', 50) + "-----";
-            Press("AB1234 2", "AB1234 0x24 " + Hex("005050" + answers));
+            // The first message's first report is shorter than the 13-byte head ($, id, channel,
+            // count): it waits for the rest. The second spans two full-size reports.
+            Press("AB1234 2", "AB1234 0x24 " + Hex("005"), "50AAAA 0x30 " + Hex(answers.Substring(4)), "AB1234 0x24 " + Hex("005050" + answers));
             Assert.Equal(new[] { "Response AB1234 2 /0" }, Await("Response", 1));
-            Assert.Equal(new[] { $"SingleDigitTestData AB1234 005 {answers}/0" }, Await("SingleDigitTestData", 1));
+            string test = $"SingleDigitTestData AB1234 005 {answers}/0";
+            Assert.Equal(new[] { test, test }, Await("SingleDigitTestData", 2));
         }
     }
 

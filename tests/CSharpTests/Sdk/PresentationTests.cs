@@ -166,6 +166,31 @@ namespace CSharpTests.Sdk
                 Assert.Throws<ParticipantLoginsNotSupportedException>(() => presentation.enableRequireParticipantLogins());
             }
             Assert.True(Present(sim.R04, Make("alpha")).isRequireParticipantLoginsSupported());
+            // A later firmware with a two-digit part has logins and the channel check too.
+            sim.R03.setFirmwareVersion("0.10.0");
+            try
+            {
+                Assert.True(Present(sim.R03, Make("alpha")).isRequireParticipantLoginsSupported());
+                Assert.True(sim.R03.isChannelInUseSupported());
+            }
+            finally
+            {
+                sim.R03.setFirmwareVersion("0.3.3");
+            }
+        }
+
+        [Fact]
+        public void AMultipleResponseWithNoMultipleChoiceQuestionIsDiscarded()
+        {
+            ReadMessageParser04 parser = new ReadMessageParser04(sim.R04, null);
+            byte[] frame = SimulatedReceiver.Frame(0x6D, "K00007", 0, 0, (byte)'1', (byte)'3', (byte)' ');
+            foreach (Question question in new[] { Make("essay"), Make("alpha") })
+            {
+                Presentation presentation = Present(sim.R04, question);
+                Run(presentation, sim.S04, true);
+                Assert.Null(parser.getPresentationMultiResponse(frame));
+                Run(presentation, sim.S04, false);
+            }
         }
     }
 }

@@ -1,3 +1,4 @@
+Imports System.Reflection
 Imports RC_API_dotNet
 Imports Xunit
 
@@ -162,6 +163,28 @@ Public Class PollTests
         Dim p As Poll = NewPoll(responses)
         p.SimulateResponse("AAAAA9", "B")
         Assert.Equal({"(none) AAAAA9 B"}, WaitFor(responses, 1))
+        ' A handler that throws stops no later response.
+        AddHandler p.Response, Sub(r, d, a)
+                                   Throw New InvalidOperationException(d)
+                               End Sub
+        p.SimulateResponse("AAAAA8", "C")
+        WaitFor(responses, 2)
+        p.SimulateResponse("AAAAA7", "D")
+        Assert.Equal({"(none) AAAAA9 B", "(none) AAAAA8 C", "(none) AAAAA7 D"}, WaitFor(responses, 3))
+    End Sub
+
+    <Fact>
+    Public Sub HidReceiversReportThatPollingStartedAndEnded()
+        Simulate("hid")
+        Dim p As Poll = NewPoll()
+        Try
+            Dim devices As HIDDevices = GetType(Poll).GetField("_oHIDDevices", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(p)
+            Assert.True(devices(0).StartPolling())
+            Assert.True(devices(0).StartCorrectPolling("12"))
+            Assert.True(devices(0).EndPolling())
+        Finally
+            p.Shutdown()
+        End Try
     End Sub
 
     <Fact>
@@ -174,7 +197,11 @@ Public Class PollTests
         p.Refresh()
         Assert.Equal({"FTR001", "FTL001", "HID001", "LEG001"}, Enumerable.Range(0, 4).Select(Function(i) p.ReceiverID(i)))
         p.StartPoll()
+        ' Shutdown releases the Poll that GetInstance keeps, so the next call makes a new one.
+        Dim instance As FieldInfo = GetType(Poll).GetField("_thisInstance", BindingFlags.NonPublic Or BindingFlags.Static)
+        instance.SetValue(Nothing, p)
         p.Shutdown()
+        Assert.Null(instance.GetValue(Nothing))
         Press("AAAAA1 1")
         Assert.Empty(WaitFor(responses, 1, 500))
     End Sub

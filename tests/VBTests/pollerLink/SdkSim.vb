@@ -46,6 +46,10 @@ Friend Module SdkSim
         Return o.GetType().GetProperty(name, Hidden).GetValue(o)
     End Function
 
+    Function Field(ByVal o As Object, ByVal name As String) As Object
+        Return o.GetType().GetField(name, Hidden).GetValue(o)
+    End Function
+
     Function Count(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
         Using c As New MySqlConnection("server=127.0.0.1;uid=root;pwd=YOUR_PASSWORD;database=poller;")
             c.Open()
