@@ -10,7 +10,8 @@ bash tests/db.sh || { echo "0 passed, 1 failed"; exit 1; }
 if [ -z "${DISPLAY:-}" ]; then
   Xvfb :77 -nolisten tcp >/dev/null 2>&1 & xvfb=$!
   trap 'kill $xvfb 2>/dev/null' EXIT
-  export DISPLAY=:77; sleep 1
+  export DISPLAY=:77
+  for i in $(seq 50); do [ -e /tmp/.X11-unix/X77 ] && break; sleep 0.2; done
 fi
 results=.testresults
 rm -rf "$results"; mkdir -p "$results"
