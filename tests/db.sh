@@ -12,7 +12,7 @@ if ! mariadb-admin --no-defaults -h127.0.0.1 -P3306 ping >/dev/null 2>&1; then
     --bind-address=127.0.0.1 --port=3306 --log-error="$dir/error.log" >/dev/null 2>&1 &
   for _ in $(seq 60); do mariadb-admin --no-defaults -h127.0.0.1 -P3306 ping >/dev/null 2>&1 && break; sleep 0.5; done
 fi
-sql < 005_pollerLink/src/poller.sql
+sql < pollerLink/poller.sql
 sql -e "ALTER USER root@localhost IDENTIFIED VIA unix_socket OR mysql_native_password USING PASSWORD('$pass');
 CREATE USER IF NOT EXISTS root@'127.0.0.1' IDENTIFIED BY '$pass'; GRANT ALL ON *.* TO root@'127.0.0.1' WITH GRANT OPTION;"
 echo "MariaDB up on 127.0.0.1:3306 with database poller"
