@@ -63,7 +63,6 @@ Public Class PollerInterface2
     Public Sub AddReceiver(ByVal receiver As Receiver)
         ' Every reported receiver is first switched to channel 1.
         receiver.setChannel(1)
-        Dim ch As String = receiver.getChannel()
         RaiseEvent AddDeviceEvent(receiver.getId, receiver.getFirmwareVersion)
     End Sub
 
@@ -83,7 +82,7 @@ Public Class PollerInterface2
                 If (receivers.size() > 0) Then
                     Dim count As Integer
                     For count = 0 To receivers.size() - 1
-                        Dim r As Receiver = CType(receivers.get(count), Receiver)
+                        Dim r As Receiver = receivers.get(count)
                         AddReceiver(r)
 
                     Next
@@ -217,8 +216,7 @@ Public Class PollerInterface2
     End Sub
 
     Private Sub ReceivedResponse(ByVal response As Response)
-        Dim d As Device = New Device
-        d = response.getDevice()
+        Dim d As Device = response.getDevice()
         ' ID and version come from the responding device, unlike PollerInterface, which sends a
         ' fixed "3.0".
         RaiseEvent ReceivedResponseEvent(d.getId(), d.getSoftwareVersion(), response.getResponse())
