@@ -195,7 +195,7 @@ Public Class PollerInterface2
     ''' </summary>
     Private WithEvents _listener As New Listener
 
-    Private Delegate Sub ReceivedResponseDelgate(ByVal response As Response)
+    Private Delegate Sub ReceivedResponseDelegate(ByVal response As Response)
 
     Private Sub _listener_MessageReceived(ByVal device As Device, ByVal message As String) Handles _listener.MessageReceived
 
@@ -206,7 +206,7 @@ Public Class PollerInterface2
     End Sub
 
     Private Sub _listener_Response(ByVal response As Response) Handles _listener.Response
-        Dim d As ReceivedResponseDelgate
+        Dim d As ReceivedResponseDelegate
         d = AddressOf ReceivedResponse
         d.Invoke(response)
     End Sub
