@@ -69,7 +69,7 @@ Public Class Poller
     'Here we add event Handler to the interface
     'this is where we check to see what AP versions there are.
     Private Sub AddDevice(ByVal ID As String, ByVal Version As String)
-        Dim tbd As Double
+        Dim ver As Double
         ' A version starting with "0." is treated as 4.7, so it goes to PInterface2.
         If (Version.StartsWith("0.")) Then
             Version = "4.7"
@@ -78,16 +78,16 @@ Public Class Poller
         NumDevices = NumDevices + 1
         ' A version that can't be parsed also falls back to 4.7.
         Try
-            tbd = Convert.ToDouble(Version)
+            ver = Convert.ToDouble(Version)
         Catch ex As Exception
             Version = "4.7"
-            tbd = Convert.ToDouble(Version)
+            ver = Convert.ToDouble(Version)
         End Try
 
         'need to shutdown if thte wrong version is running
         If Not IsNothing(PInterface) Then
             If PInterface.IsPolling Then
-                If tbd < 3 Then
+                If ver < 3 Then
                     PInterface.StopPolling()
                     PInterface.Destroy()
                     PInterface = Nothing
@@ -103,7 +103,7 @@ Public Class Poller
 
         If Not IsNothing(PInterface2) Then
             If PInterface2.IsPolling Then
-                If tbd < 3 Then
+                If ver < 3 Then
                     GoTo foundone
                 Else
                     PInterface2.StopPolling()
@@ -114,7 +114,7 @@ Public Class Poller
 
         ' Versions below 3 use PollerInterface, the rest PollerInterface2; for example "2.9" picks
         ' the older driver and "3.0" the newer one.
-        If tbd < 3 Then
+        If ver < 3 Then
 
             ' Only one driver runs at a time, so the newer one is torn down before the older one
             ' is created, unless an earlier older device already did so.
@@ -187,17 +187,17 @@ foundone:
         ' Decremented on every removal event, whichever branch follows.
         NumDevices = NumDevices - 1
 
-        Dim tbd As Double
+        Dim ver As Double
         Try
-            tbd = Convert.ToDouble(Version)
+            ver = Convert.ToDouble(Version)
         Catch ex As Exception
             Version = "4.7"
-            tbd = Convert.ToDouble(Version)
+            ver = Convert.ToDouble(Version)
         End Try
         'need to shutdown if thte wrong version is running
         If Not IsNothing(PInterface) Then
             If PInterface.IsPolling Then
-                If tbd < 3 Then
+                If ver < 3 Then
                     PInterface.StopPolling()
 
                     PInterface.Destroy()
@@ -216,7 +216,7 @@ foundone:
 
         ' AndAlso keeps IsPolling from being called on Nothing.
         If Not IsNothing(PInterface2) AndAlso PInterface2.IsPolling Then
-            If tbd < 3 Then
+            If ver < 3 Then
                 GoTo foundone
             Else
                 PInterface2.StopPolling()
