@@ -1,5 +1,5 @@
 Imports RC_API_dotNet
-Imports response_card_sdk_3
+Imports com.garbeno.responsecardsdk
 
 
 Public Class Poller
