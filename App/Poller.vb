@@ -92,7 +92,7 @@ Public Class Poller
                     PInterface.Destroy()
                     PInterface = Nothing
                 Else
-                    GoTo foundone
+                    GoTo skipEvent
                 End If
             Else
                 PInterface.StopPolling()
@@ -104,7 +104,7 @@ Public Class Poller
         If Not IsNothing(PInterface2) Then
             If PInterface2.IsPolling Then
                 If ver < 3 Then
-                    GoTo foundone
+                    GoTo skipEvent
                 Else
                     PInterface2.StopPolling()
 
@@ -128,7 +128,7 @@ Public Class Poller
             'Instance the pollerInterface    
 
             If IsNothing(PInterface) Then
-                GoTo foundone
+                GoTo skipEvent
             End If
 
             AddHandler PInterface.AddDeviceEvent, AddressOf AddDevice
@@ -143,7 +143,7 @@ Public Class Poller
             If Not PInterface.IsPolling Then
                 PInterface.Destroy()
                 PInterface = Nothing
-                GoTo foundone
+                GoTo skipEvent
             End If
         Else
 
@@ -152,7 +152,7 @@ Public Class Poller
 
                 'Instance the pollerInterface    
                 If IsNothing(PInterface2) Then
-                    GoTo foundone
+                    GoTo skipEvent
                 End If
 
                 AddHandler PInterface2.AddDeviceEvent, AddressOf AddDevice
@@ -166,7 +166,7 @@ Public Class Poller
 
             ' Unlike the older driver, PInterface2 is kept even when polling fails to start.
             If Not PInterface2.IsPolling Then
-                GoTo foundone
+                GoTo skipEvent
             End If
 
         End If
@@ -174,7 +174,7 @@ Public Class Poller
             DeviceAdded.Invoke()
         End If
 ' Every jump here skips DeviceAdded.
-foundone:
+skipEvent:
     End Sub
 
     Private Sub RemoveDevice(ByVal ID As String, ByVal Version As String)
@@ -203,7 +203,7 @@ foundone:
                     PInterface.Destroy()
                     PInterface = Nothing
                 Else
-                    GoTo foundone
+                    GoTo skipEvent
                 End If
             Else
 
@@ -217,7 +217,7 @@ foundone:
         ' AndAlso keeps IsPolling from being called on Nothing.
         If Not IsNothing(PInterface2) AndAlso PInterface2.IsPolling Then
             If ver < 3 Then
-                GoTo foundone
+                GoTo skipEvent
             Else
                 PInterface2.StopPolling()
                 ' The receivers still attached go on polling; with none, polling does not start.
@@ -229,7 +229,7 @@ foundone:
         If Not IsNothing(DeviceRemoved) Then
             DeviceRemoved.Invoke()
         End If
-foundone:
+skipEvent:
     End Sub
 
     'Here we recieved a responseafter we have added it to the  database get the device ID
