@@ -549,10 +549,8 @@ Public Class TestingPoll
         Dim iStartIndex As Integer = 0
         Dim sTemp As String
         Dim slResponse As New List(Of String)
-        Dim iStatus As Integer = 0
-        Dim sRequestedQuestions As String = 1
 
-        Dim iLength As Integer = Math.Min(CInt(e.Status), e.Data.Length)
+        Dim iLength As Integer = Math.Min(e.Status, e.Data.Length)
 
         For x = 0 To iLength - 1            'Find the EOT character
 
