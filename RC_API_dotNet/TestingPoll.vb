@@ -212,18 +212,18 @@ Public Class TestingPoll
             If Index < 0 Or Index >= QuestionCount Then Throw New IndexOutOfRangeException()
 
             ' The range covers exactly the 13 QuestionType values.
-            If oType < 0 Or oType > 12 Then Throw New System.Exception("Invalid Question Type")
+            If oType < 0 Or oType > QuestionType.MultiAlpha Then Throw New System.Exception("Invalid Question Type")
 
             Select Case oType
-                Case QuestionType.Numeric : QuestionData(Index) = 5 + AnsCnt(0)
-                Case QuestionType.Essay : QuestionData(Index) = 6 + AnsCnt(0)
-                Case QuestionType.ShortAnswer : QuestionData(Index) = 4 + AnsCnt(0)
-                Case QuestionType.TrueFalse : QuestionData(Index) = 3 + AnsCnt(2)
+                Case QuestionType.Numeric : QuestionData(Index) = QuestionType.Numeric + AnsCnt(0)
+                Case QuestionType.Essay : QuestionData(Index) = QuestionType.Essay + AnsCnt(0)
+                Case QuestionType.ShortAnswer : QuestionData(Index) = QuestionType.ShortAnswer + AnsCnt(0)
+                Case QuestionType.TrueFalse : QuestionData(Index) = QuestionType.TrueFalse + AnsCnt(2)
                 Case Else
                     ' Types 3 to 6 are handled above. Single types 0 to 2 and the multi zero and
                     ' numeric types 7 to 10 use AnswerCount; the multi alpha types 11 and 12 fall
                     ' to the else branch and use ResponseCount.
-                    If oType < 11 Then
+                    If oType < QuestionType.MultiAlpha_Duplicates Then
                         'Single, multi zero/numeric 2-10
                         If AnswerCount < 2 Or AnswerCount > 10 Then Throw New System.Exception("Invalid AnswerCount value")
                         QuestionData(Index) = oType + AnsCnt(AnswerCount)
@@ -765,7 +765,7 @@ Public Class TestingPoll
         For Each sDeviceID As String In oReceivers
             ' Sets the same receive mode Refresh uses before polling starts, then enables test
             ' questions. Only StartTesting makes the ModifyPolling call.
-            oDevices.SetAdvReceiveMode(sDeviceID, &H76)
+            oDevices.SetAdvReceiveMode(sDeviceID, HIDDevice.AdvReceiverModes.TestMode)
             oDevices.StartPolling(sDeviceID)
             oDevices.ModifyPolling(sDeviceID, HIDDevice.NXT_TEST_QUESTION_ENABLED, True)
         Next
@@ -819,7 +819,7 @@ Public Class TestingPoll
         InitializeHID()
         If bIsTesting Then
             For Each Device As String In oReceivers
-                oDevices.SetAdvReceiveMode(Device, &H76)
+                oDevices.SetAdvReceiveMode(Device, HIDDevice.AdvReceiverModes.TestMode)
                 oDevices.StartPolling(Device)
             Next
         End If
