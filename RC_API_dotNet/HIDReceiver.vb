@@ -14,7 +14,7 @@ Friend Class HIDReceiver
     Private sSerial As String       ' Serial number
     Private sValid As String = ""
     Private _Channel As String
-    Private bStillGood As Boolean = False
+    Private bChannelRead As Boolean = False
 
     Public Event Feedback As iReceiver.FeedbackEventHandler Implements iReceiver.Feedback
     Public Event PacketError As iReceiver.PacketErrorEventHandler Implements iReceiver.PacketError
@@ -46,11 +46,11 @@ Friend Class HIDReceiver
         Get
             ' Only the first read queries the device. After that, the cache is returned, and
             ' the setter keeps it current.
-            If bStillGood Then
+            If bChannelRead Then
                 Return _Channel
             Else
                 _Channel = oHID.GetRFChannel(sSerial)
-                bStillGood = True
+                bChannelRead = True
                 Return _Channel
             End If
         End Get

@@ -198,8 +198,8 @@ Public Class Poll
                 Case HIDResponseEvent.eResponseEventType.UserData
                     ' The response must hold at least three tab-separated fields, first name, last
                     ' name and user info, or the index is out of range.
-                    Dim TestFNameLName = Split(oEvent.Data.Response, vbTab)
-                    RaiseEvent UserData(oEvent.Data.SerialNumber, oEvent.Data.DeviceId, TestFNameLName(0), TestFNameLName(1), TestFNameLName(2))
+                    Dim aFields = Split(oEvent.Data.Response, vbTab)
+                    RaiseEvent UserData(oEvent.Data.SerialNumber, oEvent.Data.DeviceId, aFields(0), aFields(1), aFields(2))
             End Select
         Loop
 	End Sub
