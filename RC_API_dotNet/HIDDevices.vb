@@ -58,7 +58,6 @@ Friend Class HIDDevices
         Dim lCount As Int32
         Dim oReceiver As HIDReceiver
         Dim sSerial As String
-        Dim oEx As Exception
 
         ' The device object is created only once. Later calls reuse it and only rebuild the
         ' receiver list.
@@ -105,7 +104,7 @@ Friend Class HIDDevices
                     oReceivers.Add(oReceiver)
                 End If
             Next
-        Catch oEx
+        Catch oEx As Exception
         Finally
             oLock.Release()
         End Try
@@ -159,13 +158,12 @@ Friend Class HIDDevices
     ''' </summary>
     Public Sub StartCorrectPolling(ByVal sValid As String)
         Dim oReceiver As HIDReceiver
-        Dim oEx As Exception
         Try
             oLock.WaitOne()
             For Each oReceiver In oReceivers
                 oReceiver.StartCorrectPolling(sValid)
             Next
-        Catch oEx
+        Catch oEx As Exception
         Finally
             oLock.Release()
         End Try
@@ -173,13 +171,12 @@ Friend Class HIDDevices
 
     Public Sub StartPolling()
         Dim oReceiver As HIDReceiver
-        Dim oEx As Exception
         Try
             oLock.WaitOne()
             For Each oReceiver In oReceivers
                 oReceiver.StartPolling()
             Next
-        Catch oEx
+        Catch oEx As Exception
         Finally
             oLock.Release()
         End Try
@@ -187,13 +184,12 @@ Friend Class HIDDevices
 
     Public Sub EndPolling()
         Dim oReceiver As HIDReceiver
-        Dim oEx As Exception
         Try
             oLock.WaitOne()
             For Each oReceiver In oReceivers
                 oReceiver.EndPolling()
             Next
-        Catch oEx
+        Catch oEx As Exception
         Finally
             oLock.Release()
         End Try
