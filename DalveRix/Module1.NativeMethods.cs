@@ -14,28 +14,28 @@ internal partial class Module1
     internal static int initialized_opcounter;
 
     [FixedAddressValueType]
-    internal static bool lp;
+    internal static bool initializedPerProcess;
 
     [FixedAddressValueType]
-    internal static bool lq;
+    internal static bool entered;
 
     [FixedAddressValueType]
-    internal static bool lr;
+    internal static bool initializedNative;
 
     [FixedAddressValueType]
-    internal static bool lv;
+    internal static bool initializedNativeFromCCTOR;
 
     [FixedAddressValueType]
-    internal static int ls;
+    internal static int domainCount;
 
     [FixedAddressValueType]
-    internal static uint lz;
+    internal static uint __exit_list_size;
 
     [FixedAddressValueType]
-    internal unsafe static delegate*<void>* ma;
+    internal unsafe static delegate*<void>* __onexitbegin_m;
 
     [FixedAddressValueType]
-    internal unsafe static delegate*<void>* mb;
+    internal unsafe static delegate*<void>* __onexitend_m;
 
     [FixedAddressValueType]
     internal static uint __native_dllmain_reason;
@@ -57,92 +57,92 @@ internal partial class Module1
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void nh(ax* p0);
+    internal static extern unsafe void DestroyTree(ax* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void nq(bb* p0);
+    internal static extern unsafe void DestroyPair(bb* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe an* nr(an* p0, sbyte* p1, uint p2);
+    internal static extern unsafe an* AssignChars(an* p0, sbyte* p1, uint p2);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe int ns(an* p0, uint p1, uint p2, sbyte* p3, uint p4);
+    internal static extern unsafe int CompareChars(an* p0, uint p1, uint p2, sbyte* p3, uint p4);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void ow(bj* p0);
+    internal static extern unsafe void IncrementIterator(bj* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void pm(bj* p0);
+    internal static extern unsafe void DecrementIterator(bj* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void pq(bb* p0, an* p1, an* p2);
+    internal static extern unsafe void ConstructPair(bb* p0, an* p1, an* p2);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe sbyte* qw(StrPair* p0);
+    internal static extern unsafe sbyte* GetStr(StrPair* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void qx(uint p0, sbyte* p1, int* p2);
+    internal static extern unsafe void ConvertUTF32ToUTF8(uint p0, sbyte* p1, int* p2);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void qs(StrPair* p0, sbyte* p1, int p2);
+    internal static extern unsafe void SetStr(StrPair* p0, sbyte* p1, int p2);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe sbyte* rh(XMLNode* p0, sbyte* p1, StrPair* p2);
+    internal static extern unsafe sbyte* ParseDeep(XMLNode* p0, sbyte* p1, StrPair* p2);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe XMLAttribute* sp(XMLElement* p0, sbyte* p1);
+    internal static extern unsafe XMLAttribute* FindOrCreateAttribute(XMLElement* p0, sbyte* p1);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe sbyte* sq(XMLElement* p0, sbyte* p1);
+    internal static extern unsafe sbyte* ParseAttributes(XMLElement* p0, sbyte* p1);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe XMLElement* sy(XMLDocument* p0, sbyte* p1);
+    internal static extern unsafe XMLElement* NewElement(XMLDocument* p0, sbyte* p1);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe XMLComment* sz(XMLDocument* p0, sbyte* p1);
+    internal static extern unsafe XMLComment* NewComment(XMLDocument* p0, sbyte* p1);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe XMLText* ta(XMLDocument* p0, sbyte* p1);
+    internal static extern unsafe XMLText* NewText(XMLDocument* p0, sbyte* p1);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe XMLDeclaration* tb(XMLDocument* p0, sbyte* p1);
+    internal static extern unsafe XMLDeclaration* NewDeclaration(XMLDocument* p0, sbyte* p1);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe XMLUnknown* tc(XMLDocument* p0, sbyte* p1);
+    internal static extern unsafe XMLUnknown* NewUnknown(XMLDocument* p0, sbyte* p1);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
@@ -158,13 +158,13 @@ internal partial class Module1
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
     [return: MarshalAs(UnmanagedType.U1)]
-    internal static extern bool vb();
+    internal static extern bool HasPerProcess();
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
     [return: MarshalAs(UnmanagedType.U1)]
-    internal static extern bool vc();
+    internal static extern bool HasNative();
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
@@ -184,17 +184,17 @@ internal partial class Module1
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern void wj(object p0);
+    internal static extern void SetLockObject(object p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern object wk();
+    internal static extern object GetLockObject();
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern void wl();
+    internal static extern void DestroyLockObject();
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]

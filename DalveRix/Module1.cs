@@ -151,7 +151,7 @@ internal partial class Module1
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void wt(void* p0);
+    internal static extern unsafe void DeleteArray(void* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
@@ -171,7 +171,7 @@ internal partial class Module1
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe sbyte* xl(sbyte* p0, sbyte* p1);
+    internal static extern unsafe sbyte* FindSubstring(sbyte* p0, sbyte* p1);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
@@ -210,17 +210,17 @@ internal partial class Module1
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe exception* wx(exception* p0, exception* p1);
+    internal static extern unsafe exception* ConstructException(exception* p0, exception* p1);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe exception* wx(exception* p0, sbyte** p1);
+    internal static extern unsafe exception* ConstructException(exception* p0, sbyte** p1);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void wy(exception* p0);
+    internal static extern unsafe void DestroyException(exception* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
@@ -280,7 +280,7 @@ internal partial class Module1
     [SuppressUnmanagedCodeSecurity]
     internal static extern void terminate();
 
-    internal unsafe static sbyte* strstr(sbyte* _Str, sbyte* _SubStr) => xl(_Str, _SubStr);
+    internal unsafe static sbyte* strstr(sbyte* _Str, sbyte* _SubStr) => FindSubstring(_Str, _SubStr);
 
     /// <summary>
     /// Only the words at +4 and +8 are copied. The word at +4 is a GCHandle value, so both
@@ -329,7 +329,7 @@ internal partial class Module1
         return num;
     }
 
-    internal unsafe static void ReleaseContainer(ao* p) => nh((ax*)p);
+    internal unsafe static void ReleaseContainer(ao* p) => DestroyTree((ax*)p);
 
     [return: MarshalAs(UnmanagedType.U1)]
     internal unsafe static bool Connect(LLeapInterface* p, sbyte* ipAddressP)
@@ -421,7 +421,7 @@ internal partial class Module1
         }
         // The length excludes the terminator, so "abc" gives 3.
         long q = ptr - _Ptr;
-        nr(p, _Ptr, (uint)q);
+        AssignChars(p, _Ptr, (uint)q);
         return p;
     }
 
@@ -452,7 +452,7 @@ internal partial class Module1
             while (*ptr != 0);
         }
         long q = ptr - _Ptr;
-        return nr(p, _Ptr, (uint)q);
+        return AssignChars(p, _Ptr, (uint)q);
     }
 
     /// <summary>
@@ -470,7 +470,7 @@ internal partial class Module1
         *(short*)p = 0;
     }
 
-    internal unsafe static void FreeMarshalBuffer(msclr.interop.details.aw* p) => wt(*(void**)p);
+    internal unsafe static void FreeMarshalBuffer(msclr.interop.details.aw* p) => DeleteArray(*(void**)p);
 
     /// <summary>
     /// The head node pointer at +4 serves as the end position.
@@ -511,7 +511,7 @@ internal partial class Module1
         return (LLeap)gCHandle.Target;
     }
 
-    internal unsafe static void DestroyValue(az* p) => nq((bb*)p);
+    internal unsafe static void DestroyValue(az* p) => DestroyPair((bb*)p);
 
     internal unsafe static an* MoveAssignString(an* p, an* _Right)
     {
@@ -553,7 +553,7 @@ internal partial class Module1
     internal unsafe static an* NodeKey(bh._Node* _Pnode) => (an*)((nint)_Pnode + 12);
 
     /// <summary>
-    /// The right key's data is picked by the same inline-or-heap rule. A negative ns result over
+    /// The right key's data is picked by the same inline-or-heap rule. A negative CompareChars result over
     /// the left key's full size counts as less-than.
     /// </summary>
     [return: MarshalAs(UnmanagedType.U1)]
@@ -569,7 +569,7 @@ internal partial class Module1
         {
             ptr5 = (sbyte*)_Right;
         }
-        return ns(_Left, 0u, (uint)(*(int*)((nint)_Left + 16L)), ptr5, num) < 0;
+        return CompareChars(_Left, 0u, (uint)(*(int*)((nint)_Left + 16L)), ptr5, num) < 0;
     }
 
     [return: MarshalAs(UnmanagedType.U1)]
@@ -612,7 +612,7 @@ internal partial class Module1
 
     internal unsafe static al* MoveNext(al* p)
     {
-        ow((bj*)p);
+        IncrementIterator((bj*)p);
         return p;
     }
 
@@ -679,7 +679,7 @@ internal partial class Module1
             // its node.
             ptr = *(bh._Node**)ptr;
             az* ptr5 = (az*)((nint)_Rootnode + 12);
-            nq((bb*)ptr5);
+            DestroyPair((bb*)ptr5);
             delete((void*)_Rootnode);
             _Rootnode = ptr;
         }
@@ -696,16 +696,16 @@ internal partial class Module1
 
     internal unsafe static az* PassValue(az* _Val) => _Val;
 
-    internal unsafe static void DestroyAt(bg* _Alval, az* _Pdest) => nq((bb*)_Pdest);
+    internal unsafe static void DestroyAt(bg* _Alval, az* _Pdest) => DestroyPair((bb*)_Pdest);
 
     internal unsafe static al* MovePrevious(al* p)
     {
-        pm((bj*)p);
+        DecrementIterator((bj*)p);
         return p;
     }
 
     /// <summary>
-    /// A null destination constructs nothing. If pq throws, flag stays false and the finally block
+    /// A null destination constructs nothing. If ConstructPair throws, flag stays false and the finally block
     /// runs the two-argument delete that pairs with placement construction.
     /// </summary>
     internal unsafe static void ConstructAt(bg* _Alval, az* _Pdest, az* _Src)
@@ -720,7 +720,7 @@ internal partial class Module1
                 return;
             }
             // The second member of the value starts 28 bytes after the key.
-            pq((bb*)_Pdest, (an*)_Src, (an*)((nint)_Src + 28));
+            ConstructPair((bb*)_Pdest, (an*)_Src, (an*)((nint)_Src + 28));
             flag = true;
         }
         finally
@@ -872,13 +872,13 @@ internal partial class Module1
 
     /// <summary>
     /// Flag 0x200 in the first word means the pair owns the buffer at +4, which is released through
-    /// wt. A pair without that flag is not released here.
+    /// DeleteArray. A pair without that flag is not released here.
     /// </summary>
     internal unsafe static void ResetStrPair(StrPair* p)
     {
         if ((*(int*)p & 0x200) != 0)
         {
-            wt(*(void**)((nint)p + 4L));
+            DeleteArray(*(void**)((nint)p + 4L));
         }
         *(int*)p = 0;
         *(int*)((nint)p + 4L) = 0;
@@ -896,7 +896,7 @@ internal partial class Module1
         {
             if ((*(int*)other & 0x200) != 0)
             {
-                wt(*(void**)((nint)other + 4L));
+                DeleteArray(*(void**)((nint)other + 4L));
             }
             *(int*)other = 0;
             *(int*)((nint)other + 4L) = 0;
@@ -940,7 +940,7 @@ internal partial class Module1
                 // Any owned buffer is released before the pair is pointed into the input.
                 if ((*(int*)p & 0x200) != 0)
                 {
-                    wt(*(void**)((nint)p + 4L));
+                    DeleteArray(*(void**)((nint)p + 4L));
                 }
                 *(void**)((nint)p + 4L) = (void*)start;
                 *(void**)((nint)p + 8L) = (void*)@in;
@@ -986,7 +986,7 @@ internal partial class Module1
                 }
                 if ((*(int*)p & 0x200) != 0)
                 {
-                    wt(*(void**)((nint)p + 4L));
+                    DeleteArray(*(void**)((nint)p + 4L));
                 }
                 *(void**)((nint)p + 4L) = (void*)ptr;
                 *(void**)((nint)p + 8L) = (void*)@in;
@@ -1126,7 +1126,7 @@ internal partial class Module1
                         num5 = *ptr2;
                     }
                 }
-                qx(num, value, length);
+                ConvertUTF32ToUTF8(num, value, length);
                 return (sbyte*)((nint)p + num3 + 1L);
             }
         }
@@ -1143,8 +1143,8 @@ internal partial class Module1
         {
             document = *(XMLDocument**)((nint)p + 4L);
         }
-        sbyte* ptr = qw((StrPair*)((nint)p + 12L));
-        XMLText* ptr3 = ta(document, ptr);
+        sbyte* ptr = GetStr((StrPair*)((nint)p + 12L));
+        XMLText* ptr3 = NewText(document, ptr);
         *(byte*)((nint)ptr3 + 44L) = *(byte*)((nint)p + 44L);
         return (XMLNode*)ptr3;
     }
@@ -1155,8 +1155,8 @@ internal partial class Module1
         {
             document = *(XMLDocument**)((nint)p + 4L);
         }
-        sbyte* ptr = qw((StrPair*)((nint)p + 12L));
-        return (XMLNode*)sz(document, ptr);
+        sbyte* ptr = GetStr((StrPair*)((nint)p + 12L));
+        return (XMLNode*)NewComment(document, ptr);
     }
 
     internal unsafe static XMLNode* CloneDeclaration(XMLDeclaration* p, XMLDocument* document)
@@ -1165,8 +1165,8 @@ internal partial class Module1
         {
             document = *(XMLDocument**)((nint)p + 4L);
         }
-        sbyte* ptr = qw((StrPair*)((nint)p + 12L));
-        return (XMLNode*)tb(document, ptr);
+        sbyte* ptr = GetStr((StrPair*)((nint)p + 12L));
+        return (XMLNode*)NewDeclaration(document, ptr);
     }
 
     internal unsafe static XMLNode* CloneUnknown(XMLUnknown* p, XMLDocument* document)
@@ -1175,8 +1175,8 @@ internal partial class Module1
         {
             document = *(XMLDocument**)((nint)p + 4L);
         }
-        sbyte* ptr = qw((StrPair*)((nint)p + 12L));
-        return (XMLNode*)tc(document, ptr);
+        sbyte* ptr = GetStr((StrPair*)((nint)p + 12L));
+        return (XMLNode*)NewUnknown(document, ptr);
     }
 
     /// <summary>
@@ -1189,7 +1189,7 @@ internal partial class Module1
         while (ptr != null)
         {
             sbyte* first = name;
-            sbyte* ptr3 = qw((StrPair*)((nint)ptr + 4L));
+            sbyte* ptr3 = GetStr((StrPair*)((nint)ptr + 4L));
             if (ptr3 == name)
             {
                 return ptr;
@@ -1228,11 +1228,11 @@ internal partial class Module1
         {
             return null;
         }
-        if (value != null && !StringEqual(qw((StrPair*)((nint)ptr + 16L)), value, int.MaxValue))
+        if (value != null && !StringEqual(GetStr((StrPair*)((nint)ptr + 16L)), value, int.MaxValue))
         {
             return null;
         }
-        return qw((StrPair*)((nint)ptr + 16L));
+        return GetStr((StrPair*)((nint)ptr + 16L));
     }
 
     /// <summary>
@@ -1253,12 +1253,12 @@ internal partial class Module1
         {
             return null;
         }
-        p = sq(q, p);
-        // Content is parsed by rh only when sq left input, that input is not at its end, and the
+        p = ParseAttributes(q, p);
+        // Content is parsed by ParseDeep only when ParseAttributes left input, that input is not at its end, and the
         // state at +44 is still 0.
         if (p != null && *p != 0 && *(int*)((nint)q + 44L) == 0)
         {
-            return rh((XMLNode*)q, p, endTag);
+            return ParseDeep((XMLNode*)q, p, endTag);
         }
         return p;
     }
@@ -1272,14 +1272,14 @@ internal partial class Module1
         {
             document = *(XMLDocument**)((nint)p + 4L);
         }
-        sbyte* first = qw((StrPair*)((nint)p + 12L));
-        XMLElement* ptr2 = sy(document, first);
+        sbyte* first = GetStr((StrPair*)((nint)p + 12L));
+        XMLElement* ptr2 = NewElement(document, first);
         XMLAttribute* ptr4 = *(XMLAttribute**)((nint)p + 48L);
         while (ptr4 != null)
         {
-            sbyte* ptr5 = qw((StrPair*)((nint)ptr4 + 16L));
-            sbyte* ptr6 = qw((StrPair*)((nint)ptr4 + 4L));
-            qs((StrPair*)((nint)sp(ptr2, ptr6) + 16L), ptr5, 0);
+            sbyte* ptr5 = GetStr((StrPair*)((nint)ptr4 + 16L));
+            sbyte* ptr6 = GetStr((StrPair*)((nint)ptr4 + 4L));
+            SetStr((StrPair*)((nint)FindOrCreateAttribute(ptr2, ptr6) + 16L), ptr5, 0);
             ptr4 = *(XMLAttribute**)((nint)ptr4 + 28L);
         }
         return (XMLNode*)ptr2;
@@ -1359,7 +1359,7 @@ internal partial class Module1
         void* ptr3 = *(void**)p;
         if ((nint)ptr3 != (nint)p + 4)
         {
-            wt(ptr3);
+            DeleteArray(ptr3);
         }
     }
 
@@ -1368,7 +1368,7 @@ internal partial class Module1
         void* ptr3 = *(void**)p;
         if ((nint)ptr3 != (nint)p + 4)
         {
-            wt(ptr3);
+            DeleteArray(ptr3);
         }
     }
 
@@ -1377,7 +1377,7 @@ internal partial class Module1
         void* ptr3 = *(void**)p;
         if ((nint)ptr3 != (nint)p + 4)
         {
-            wt(ptr3);
+            DeleteArray(ptr3);
         }
     }
 
@@ -1386,7 +1386,7 @@ internal partial class Module1
         void* ptr3 = *(void**)p;
         if ((nint)ptr3 != (nint)p + 4)
         {
-            wt(ptr3);
+            DeleteArray(ptr3);
         }
     }
 
@@ -1447,13 +1447,13 @@ internal partial class Module1
     [return: MarshalAs(UnmanagedType.U1)]
     internal static bool ShouldInitialize()
     {
-        return (vb() && !lp) || (vc() && !lr && (int)__native_startup_state == 0);
+        return (HasPerProcess() && !initializedPerProcess) || (HasNative() && !initializedNative && (int)__native_startup_state == 0);
     }
 
     [return: MarshalAs(UnmanagedType.U1)]
     internal static bool QueryInitFlag()
     {
-        return lq;
+        return entered;
     }
 
     internal static void ResetInitialized()
@@ -1513,21 +1513,21 @@ internal partial class Module1
     }
 
     /// <summary>
-    /// Clears the startup flags. _cexit and the native state reset run only while lv is set, and lv
+    /// Clears the startup flags. _cexit and the native state reset run only while initializedNativeFromCCTOR is set, and initializedNativeFromCCTOR
     /// is cleared so they run once.
     /// </summary>
     [SecurityCritical]
     internal unsafe static int ExitCallback(void* cookie)
     {
         _exit_callback();
-        lp = false;
-        if (lv)
+        initializedPerProcess = false;
+        if (initializedNativeFromCCTOR)
         {
             _cexit();
             __native_startup_state = (__enative_startup_state)0;
-            lv = false;
+            initializedNativeFromCCTOR = false;
         }
-        lr = false;
+        initializedNative = false;
         return 0;
     }
 
@@ -1542,9 +1542,9 @@ internal partial class Module1
     {
         if (initialized != 0 && Interlocked.Exchange(ref uninitialized, 1) == 0)
         {
-            // ls counts successful entries through Initialize. The decrement comes before the exit
+            // domainCount counts successful entries through Initialize. The decrement comes before the exit
             // callbacks so the last one out is known, and only that one runs vw.
-            bool flag = Interlocked.Decrement(ref ls) == 0;
+            bool flag = Interlocked.Decrement(ref domainCount) == 0;
             RunAppExitCallbacks();
             if (flag)
             {
@@ -1564,7 +1564,7 @@ internal partial class Module1
     {
         try
         {
-            bool flag = Interlocked.Decrement(ref ls) == 0;
+            bool flag = Interlocked.Decrement(ref domainCount) == 0;
             RunAppExitCallbacks();
             if (flag)
             {
@@ -1599,7 +1599,7 @@ internal partial class Module1
     [SecurityCritical]
     internal unsafe static void Initialize(LanguageSupport* p)
     {
-        // flag tells the handlers whether ls was incremented and so whether there is a count to
+        // flag tells the handlers whether domainCount was incremented and so whether there is a count to
         // undo.
         bool flag = false;
         RuntimeHelpers.PrepareConstrainedRegions();
@@ -1616,7 +1616,7 @@ internal partial class Module1
             {
                 // The increment sits in the finally of a constrained region, so a thread abort
                 // cannot separate it from flag = true.
-                Interlocked.Increment(ref ls);
+                Interlocked.Increment(ref domainCount);
                 flag = true;
             }
             vt(p);
@@ -1698,7 +1698,7 @@ internal partial class Module1
     internal unsafe static void SetHandleValue(object value)
     {
         handleValue = null;
-        wj(value);
+        SetLockObject(value);
     }
 
     [SecuritySafeCritical]
@@ -1706,7 +1706,7 @@ internal partial class Module1
     [return: MarshalAs(UnmanagedType.U1)]
     internal static bool HasLock()
     {
-        return wk() != null;
+        return GetLockObject() != null;
     }
 
     /// <summary>
@@ -1729,11 +1729,11 @@ internal partial class Module1
     [DebuggerStepThrough]
     internal static void RemoveReference()
     {
-        // Enter and Leave must be paired so the count returns to zero, which is where wl runs.
+        // Enter and Leave must be paired so the count returns to zero, which is where DestroyLockObject runs.
         lockCount--;
         if (lockCount == 0)
         {
-            wl();
+            DestroyLockObject();
         }
     }
 
@@ -1762,13 +1762,13 @@ internal partial class Module1
         // Returns 0 when Enter does not report the lock, leaving the list unset.
         if (Enter() == num)
         {
-            // 128 bytes hold 32 four-byte function pointers, which matches lz = 32. The head is
+            // 128 bytes hold 32 four-byte function pointers, which matches __exit_list_size = 32. The head is
             // stored encoded and must pass through DecodePointer before use. Begin equal to end
             // means an empty list.
             IntPtr intPtr = Marshal.AllocHGlobal(128);
-            ma = (delegate*<void>*)EncodePointer(intPtr.ToPointer());
-            mb = ma;
-            lz = 32u;
+            __onexitbegin_m = (delegate*<void>*)EncodePointer(intPtr.ToPointer());
+            __onexitend_m = __onexitbegin_m;
+            __exit_list_size = 32u;
             result = 1;
         }
         return result;
