@@ -2,7 +2,7 @@ using System;
 using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using System.Security;
-using b;
+using Native;
 using tinyxml2;
 
 internal partial class Module1
@@ -57,22 +57,22 @@ internal partial class Module1
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void DestroyTree(ax* p0);
+    internal static extern unsafe void DestroyTree(MapTree* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void DestroyPair(bb* p0);
+    internal static extern unsafe void DestroyPair(StringPair* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe an* AssignChars(an* p0, sbyte* p1, uint p2);
+    internal static extern unsafe StdString* AssignChars(StdString* p0, sbyte* p1, uint p2);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe int CompareChars(an* p0, uint p1, uint p2, sbyte* p3, uint p4);
+    internal static extern unsafe int CompareChars(StdString* p0, uint p1, uint p2, sbyte* p3, uint p4);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
@@ -87,7 +87,7 @@ internal partial class Module1
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void ConstructPair(bb* p0, an* p1, an* p2);
+    internal static extern unsafe void ConstructPair(StringPair* p0, StdString* p1, StdString* p2);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]

@@ -5,7 +5,7 @@ using System.Runtime.ConstrainedExecution;
 using System.Runtime.InteropServices;
 using System.Security;
 using System.Threading;
-using b;
+using Native;
 using std;
 using tinyxml2;
 
@@ -329,7 +329,7 @@ internal partial class Module1
         return num;
     }
 
-    internal unsafe static void ReleaseContainer(ao* p) => DestroyTree((ax*)p);
+    internal unsafe static void ReleaseContainer(StringMap* p) => DestroyTree((MapTree*)p);
 
     [return: MarshalAs(UnmanagedType.U1)]
     internal unsafe static bool Connect(LLeapInterface* p, sbyte* ipAddressP)
@@ -339,7 +339,7 @@ internal partial class Module1
         uint num = (uint)(*(int*)((nint)p + 4L));
         if (num != 0)
         {
-            return GetLLeap((ap*)((nint)p + 4L)).connect(ipAddressP);
+            return GetLLeap((LLeapHandle*)((nint)p + 4L)).connect(ipAddressP);
         }
         return false;
     }
@@ -349,7 +349,7 @@ internal partial class Module1
         uint num = (uint)(*(int*)((nint)p + 4L));
         if (num != 0)
         {
-            GetLLeap((ap*)((nint)p + 4L)).disconnect();
+            GetLLeap((LLeapHandle*)((nint)p + 4L)).disconnect();
         }
     }
 
@@ -359,7 +359,7 @@ internal partial class Module1
         uint num = (uint)(*(int*)((nint)p + 4L));
         if (num != 0)
         {
-            return GetLLeap((ap*)((nint)p + 4L)).isConnected();
+            return GetLLeap((LLeapHandle*)((nint)p + 4L)).isConnected();
         }
         return false;
     }
@@ -372,7 +372,7 @@ internal partial class Module1
         uint num = (uint)(*(int*)((nint)p + 4L));
         if (num != 0)
         {
-            GetLLeap((ap*)((nint)p + 4L)).getSessionDescription(desc);
+            GetLLeap((LLeapHandle*)((nint)p + 4L)).getSessionDescription(desc);
             return true;
         }
         return false;
@@ -384,7 +384,7 @@ internal partial class Module1
         uint num = (uint)(*(int*)((nint)p + 4L));
         if (num != 0)
         {
-            return GetLLeap((ap*)((nint)p + 4L)).getParameter_int(name, param, isModel);
+            return GetLLeap((LLeapHandle*)((nint)p + 4L)).getParameter_int(name, param, isModel);
         }
         return false;
     }
@@ -395,7 +395,7 @@ internal partial class Module1
         uint num = (uint)(*(int*)((nint)p + 4L));
         if (num != 0)
         {
-            return GetLLeap((ap*)((nint)p + 4L)).getParameter_double(name, param, isModel);
+            return GetLLeap((LLeapHandle*)((nint)p + 4L)).getParameter_double(name, param, isModel);
         }
         return false;
     }
@@ -405,7 +405,7 @@ internal partial class Module1
     /// offset 0, the size at +16 and the capacity at +20. A capacity of 15 marks the empty inline
     /// state.
     /// </summary>
-    internal unsafe static an* ConstructString(an* p, sbyte* _Ptr)
+    internal unsafe static StdString* ConstructString(StdString* p, sbyte* _Ptr)
     {
         *(int*)((nint)p + 20L) = 15;
         *(int*)((nint)p + 16L) = 0;
@@ -429,7 +429,7 @@ internal partial class Module1
     /// Heap storage exists only when the capacity is 16 or more. Afterwards the string is left
     /// empty and inline, so a second destroy frees nothing.
     /// </summary>
-    internal unsafe static void DestroyString(an* p)
+    internal unsafe static void DestroyString(StdString* p)
     {
         if (16u <= (uint)(*(int*)((nint)p + 20L)))
         {
@@ -440,7 +440,7 @@ internal partial class Module1
         *(sbyte*)p = 0;
     }
 
-    internal unsafe static an* AssignString(an* p, sbyte* _Ptr)
+    internal unsafe static StdString* AssignString(StdString* p, sbyte* _Ptr)
     {
         sbyte* ptr = _Ptr;
         if (*_Ptr != 0)
@@ -459,7 +459,7 @@ internal partial class Module1
     /// The wide form holds 8 UTF-16 units (16 bytes) inline, so its inline capacity is 7 and heap
     /// storage starts at 8.
     /// </summary>
-    internal unsafe static void DestroyWideString(w* p)
+    internal unsafe static void DestroyWideString(StdWideString* p)
     {
         if (8u <= (uint)(*(int*)((nint)p + 20L)))
         {
@@ -470,28 +470,28 @@ internal partial class Module1
         *(short*)p = 0;
     }
 
-    internal unsafe static void FreeMarshalBuffer(msclr.interop.details.aw* p) => DeleteArray(*(void**)p);
+    internal unsafe static void FreeMarshalBuffer(msclr.interop.details.char_buffer* p) => DeleteArray(*(void**)p);
 
     /// <summary>
     /// The head node pointer at +4 serves as the end position.
     /// </summary>
-    internal unsafe static ay* GetEndIterator(ax* p, ay* q)
+    internal unsafe static ay* GetEndIterator(MapTree* p, ay* q)
     {
         *(int*)q = *(int*)((nint)p + 4L);
         return q;
     }
 
-    internal unsafe static az* DereferenceIterator(ay* p) => (az*)(*(int*)p + 12);
+    internal unsafe static MapValue* DereferenceIterator(ay* p) => (MapValue*)(*(int*)p + 12);
 
     [return: MarshalAs(UnmanagedType.U1)]
-    internal unsafe static bool IteratorsDiffer(al* p, al* _Right) => *(int*)p != *(int*)_Right;
+    internal unsafe static bool IteratorsDiffer(MapIterator* p, MapIterator* _Right) => *(int*)p != *(int*)_Right;
 
     /// <summary>
     /// Zeroing after Free leaves the interface in the detached state that the wrappers test for.
     /// </summary>
     [DebuggerStepThrough]
     [SecurityCritical]
-    internal unsafe static void FreeHandle(ap* p)
+    internal unsafe static void FreeHandle(LLeapHandle* p)
     {
         IntPtr intPtr = new IntPtr(*(int*)p);
         GCHandle gCHandle = (GCHandle)intPtr;
@@ -504,16 +504,16 @@ internal partial class Module1
     /// InvalidOperationException.
     /// </summary>
     [SecuritySafeCritical]
-    internal unsafe static LLeap GetLLeap(ap* p)
+    internal unsafe static LLeap GetLLeap(LLeapHandle* p)
     {
         IntPtr intPtr = new IntPtr(*(int*)p);
         GCHandle gCHandle = (GCHandle)intPtr;
         return (LLeap)gCHandle.Target;
     }
 
-    internal unsafe static void DestroyValue(az* p) => DestroyPair((bb*)p);
+    internal unsafe static void DestroyValue(MapValue* p) => DestroyPair((StringPair*)p);
 
-    internal unsafe static an* MoveAssignString(an* p, an* _Right)
+    internal unsafe static StdString* MoveAssignString(StdString* p, StdString* _Right)
     {
         // Self-assignment is skipped because clearing p first would also clear the source.
         if (p != _Right)
@@ -550,14 +550,14 @@ internal partial class Module1
 
     internal unsafe static void FreeBuffer(bi* p) => delete(*(void**)((nint)p + 4L));
 
-    internal unsafe static an* NodeKey(bh._Node* _Pnode) => (an*)((nint)_Pnode + 12);
+    internal unsafe static StdString* NodeKey(bh._Node* _Pnode) => (StdString*)((nint)_Pnode + 12);
 
     /// <summary>
     /// The right key's data is picked by the same inline-or-heap rule. A negative CompareChars result over
     /// the left key's full size counts as less-than.
     /// </summary>
     [return: MarshalAs(UnmanagedType.U1)]
-    internal unsafe static bool LessThan(am* p, an* _Left, an* _Right)
+    internal unsafe static bool LessThan(am* p, StdString* _Left, StdString* _Right)
     {
         uint num = (uint)(*(int*)((nint)_Right + 16L));
         sbyte* ptr5;
@@ -573,12 +573,12 @@ internal partial class Module1
     }
 
     [return: MarshalAs(UnmanagedType.U1)]
-    internal unsafe static bool IteratorsEqual(al* p, al* _Right) => *(int*)p == *(int*)_Right;
+    internal unsafe static bool IteratorsEqual(MapIterator* p, MapIterator* _Right) => *(int*)p == *(int*)_Right;
 
     internal unsafe static bh._Node* IteratorNode(bj* p) => *(bh._Node**)p;
 
     [return: MarshalAs(UnmanagedType.U1)]
-    internal unsafe static bool IsInsideWideString(w* p, char* _Ptr)
+    internal unsafe static bool IsInsideWideString(StdWideString* p, char* _Ptr)
     {
         if (_Ptr == null)
         {
@@ -606,11 +606,11 @@ internal partial class Module1
 
     internal unsafe static bh._Node** LeftLink(bh._Node* _Pnode) => (bh._Node**)_Pnode;
 
-    internal unsafe static az* NodeValue(bh._Node* _Pnode) => (az*)((nint)_Pnode + 12);
+    internal unsafe static MapValue* NodeValue(bh._Node* _Pnode) => (MapValue*)((nint)_Pnode + 12);
 
     internal unsafe static void DeallocateNode(bk* p, bh._Node* _Ptr, uint __unnamed001) => delete((void*)_Ptr);
 
-    internal unsafe static al* MoveNext(al* p)
+    internal unsafe static MapIterator* MoveNext(MapIterator* p)
     {
         IncrementIterator((bj*)p);
         return p;
@@ -621,7 +621,7 @@ internal partial class Module1
     /// the terminator's address gives false, and so does null.
     /// </summary>
     [return: MarshalAs(UnmanagedType.U1)]
-    internal unsafe static bool IsInsideString(an* p, sbyte* _Ptr)
+    internal unsafe static bool IsInsideString(StdString* p, sbyte* _Ptr)
     {
         if (_Ptr == null)
         {
@@ -650,7 +650,7 @@ internal partial class Module1
     /// <summary>
     /// The root is kept in the head node's parent link, so this reads through the head at +4.
     /// </summary>
-    internal unsafe static bh._Node** RootLink(ax* p) => (bh._Node**)(*(int*)((nint)p + 4L) + 4);
+    internal unsafe static bh._Node** RootLink(MapTree* p) => (bh._Node**)(*(int*)((nint)p + 4L) + 4);
 
     /// <summary>
     /// Node layout: left link at 0, parent at +4, right at +8, stored value from +12, colour byte
@@ -668,7 +668,7 @@ internal partial class Module1
     /// Frees a subtree without rebalancing. Right children go through recursion and the left chain
     /// through the loop, so stack depth follows the tree height, not the node count.
     /// </summary>
-    internal unsafe static void EraseSubtree(ax* p, bh._Node* _Rootnode)
+    internal unsafe static void EraseSubtree(MapTree* p, bh._Node* _Rootnode)
     {
         bh._Node* ptr = _Rootnode;
         // A nonzero byte at +69 marks the nil node, which ends the walk.
@@ -678,14 +678,14 @@ internal partial class Module1
             // The left link is read before the node is freed, and the value is destroyed before
             // its node.
             ptr = *(bh._Node**)ptr;
-            az* ptr5 = (az*)((nint)_Rootnode + 12);
-            DestroyPair((bb*)ptr5);
+            MapValue* ptr5 = (MapValue*)((nint)_Rootnode + 12);
+            DestroyPair((StringPair*)ptr5);
             delete((void*)_Rootnode);
             _Rootnode = ptr;
         }
     }
 
-    internal unsafe static an* ValueKey(az* _Val) => (an*)_Val;
+    internal unsafe static StdString* ValueKey(MapValue* _Val) => (StdString*)_Val;
 
     internal unsafe static void SwapBytes(sbyte* _Left, sbyte* _Right)
     {
@@ -694,11 +694,11 @@ internal partial class Module1
         *_Right = result;
     }
 
-    internal unsafe static az* PassValue(az* _Val) => _Val;
+    internal unsafe static MapValue* PassValue(MapValue* _Val) => _Val;
 
-    internal unsafe static void DestroyAt(bg* _Alval, az* _Pdest) => DestroyPair((bb*)_Pdest);
+    internal unsafe static void DestroyAt(bg* _Alval, MapValue* _Pdest) => DestroyPair((StringPair*)_Pdest);
 
-    internal unsafe static al* MovePrevious(al* p)
+    internal unsafe static MapIterator* MovePrevious(MapIterator* p)
     {
         DecrementIterator((bj*)p);
         return p;
@@ -708,9 +708,9 @@ internal partial class Module1
     /// A null destination constructs nothing. If ConstructPair throws, flag stays false and the finally block
     /// runs the two-argument delete that pairs with placement construction.
     /// </summary>
-    internal unsafe static void ConstructAt(bg* _Alval, az* _Pdest, az* _Src)
+    internal unsafe static void ConstructAt(bg* _Alval, MapValue* _Pdest, MapValue* _Src)
     {
-        az* ptr = _Pdest;
+        MapValue* ptr = _Pdest;
         bool flag = false;
         try
         {
@@ -720,7 +720,7 @@ internal partial class Module1
                 return;
             }
             // The second member of the value starts 28 bytes after the key.
-            ConstructPair((bb*)_Pdest, (an*)_Src, (an*)((nint)_Src + 28));
+            ConstructPair((StringPair*)_Pdest, (StdString*)_Src, (StdString*)((nint)_Src + 28));
             flag = true;
         }
         finally
@@ -1494,7 +1494,7 @@ internal partial class Module1
     [SecurityCritical]
     internal unsafe static void InitializeDefaultDomain(LanguageSupport* p)
     {
-        SetMessage((cn*)p, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
+        SetMessage((MessageHandle*)p, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
         vf();
     }
 
@@ -1502,7 +1502,7 @@ internal partial class Module1
     [DebuggerStepThrough]
     internal unsafe static void RegisterUnloadEvents(LanguageSupport* p)
     {
-        SetMessage((cn*)p, "The C++ module failed to load during registration for the unload events.\n");
+        SetMessage((MessageHandle*)p, "The C++ module failed to load during registration for the unload events.\n");
         RegisterModuleUninitializer(DomainUnload);
     }
 
@@ -1584,14 +1584,14 @@ internal partial class Module1
     [SecurityCritical]
     internal unsafe static LanguageSupport* ConstructLanguageSupport(LanguageSupport* p)
     {
-        AllocateHandle((cn*)p);
+        AllocateHandle((MessageHandle*)p);
         return p;
     }
 
     [SecurityCritical]
     internal unsafe static void DestroyLanguageSupport(LanguageSupport* p)
     {
-        FreeMessageHandle((cn*)p);
+        FreeMessageHandle((MessageHandle*)p);
     }
 
     [ReliabilityContract(Consistency.WillNotCorruptState, Cer.Success)]
@@ -1607,7 +1607,7 @@ internal partial class Module1
         {
             // The message is set before each phase, so a failure reports the last phase started.
             // InitializeDefaultDomain and RegisterUnloadEvents replace it with their own.
-            SetMessage((cn*)p, "The C++ module failed to load.\n");
+            SetMessage((MessageHandle*)p, "The C++ module failed to load.\n");
             RuntimeHelpers.PrepareConstrainedRegions();
             try
             {
@@ -1628,7 +1628,7 @@ internal partial class Module1
                 Cleanup(p, innerException);
             }
             // Both handlers always throw ModuleLoadException carrying the message last set.
-            ThrowModuleLoadException(GetMessage((cn*)p), innerException);
+            ThrowModuleLoadException(GetMessage((MessageHandle*)p), innerException);
         }
         catch
         {
@@ -1636,7 +1636,7 @@ internal partial class Module1
             {
                 Cleanup(p, null);
             }
-            ThrowModuleLoadException(GetMessage((cn*)p), null);
+            ThrowModuleLoadException(GetMessage((MessageHandle*)p), null);
         }
     }
 
@@ -1646,7 +1646,7 @@ internal partial class Module1
     /// </summary>
     [SecuritySafeCritical]
     [DebuggerStepThrough]
-    internal unsafe static cn* AllocateHandle(cn* p)
+    internal unsafe static MessageHandle* AllocateHandle(MessageHandle* p)
     {
         IntPtr intPtr = (IntPtr)GCHandle.Alloc(null);
         *(void**)p = intPtr.ToPointer();
@@ -1655,7 +1655,7 @@ internal partial class Module1
 
     [SecurityCritical]
     [DebuggerStepThrough]
-    internal unsafe static void FreeMessageHandle(cn* p)
+    internal unsafe static void FreeMessageHandle(MessageHandle* p)
     {
         IntPtr intPtr = new IntPtr(*(int*)p);
         GCHandle gCHandle = (GCHandle)intPtr;
@@ -1665,7 +1665,7 @@ internal partial class Module1
 
     [SecurityCritical]
     [DebuggerStepThrough]
-    internal unsafe static cn* SetMessage(cn* p, string t)
+    internal unsafe static MessageHandle* SetMessage(MessageHandle* p, string t)
     {
         IntPtr intPtr = new IntPtr(*(int*)p);
         GCHandle gCHandle = (GCHandle)intPtr;
@@ -1674,7 +1674,7 @@ internal partial class Module1
     }
 
     [SecuritySafeCritical]
-    internal unsafe static string GetMessage(cn* p)
+    internal unsafe static string GetMessage(MessageHandle* p)
     {
         IntPtr intPtr = new IntPtr(*(int*)p);
         GCHandle gCHandle = (GCHandle)intPtr;

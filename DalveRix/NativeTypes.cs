@@ -4,22 +4,22 @@ using System.Runtime.InteropServices;
 // Native types that Module1 only points at, and the C++ runtime's own managed types that a
 // mixed-mode module carries.
 
-namespace b
+namespace Native
 {
-    internal struct an { }
-    internal struct w { }
-    internal struct al { }
+    internal struct StdString { }
+    internal struct StdWideString { }
+    internal struct MapIterator { }
     internal struct am { }
-    internal struct ao { }
-    internal struct ap { }
+    internal struct StringMap { }
+    internal struct LLeapHandle { }
     internal struct aq { }
     internal struct ar { }
     internal struct at { }
     internal struct au { }
-    internal struct ax { }
+    internal struct MapTree { }
     internal struct ay { }
-    internal struct az { }
-    internal struct bb { }
+    internal struct MapValue { }
+    internal struct StringPair { }
     internal struct bc { }
     internal struct bd { }
     internal struct be { }
@@ -29,7 +29,7 @@ namespace b
     internal struct bi { }
     internal struct bj { }
     internal struct bk { }
-    internal struct cn { }
+    internal struct MessageHandle { }
 }
 
 namespace std
@@ -52,7 +52,7 @@ namespace tinyxml2
 
 namespace msclr.interop.details
 {
-    internal struct aw { }
+    internal struct char_buffer { }
 }
 
 internal struct LLeapInterface { }
