@@ -169,17 +169,17 @@ internal partial class Module1
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern void vf();
+    internal static extern void DoInitializeDefaultDomain();
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void vt(LanguageSupport* p0);
+    internal static extern unsafe void DoInitialize(LanguageSupport* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern void vw();
+    internal static extern void UninitializeDefaultDomain();
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.Cdecl, SetLastError = true)]

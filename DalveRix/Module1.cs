@@ -557,7 +557,7 @@ internal partial class Module1
     /// the left key's full size counts as less-than.
     /// </summary>
     [return: MarshalAs(UnmanagedType.U1)]
-    internal unsafe static bool LessThan(am* p, StdString* _Left, StdString* _Right)
+    internal unsafe static bool LessThan(StringLess* p, StdString* _Left, StdString* _Right)
     {
         uint num = (uint)(*(int*)((nint)_Right + 16L));
         sbyte* ptr5;
@@ -1495,7 +1495,7 @@ internal partial class Module1
     internal unsafe static void InitializeDefaultDomain(LanguageSupport* p)
     {
         SetMessage((MessageHandle*)p, "The C++ module failed to load while attempting to initialize the default appdomain.\n");
-        vf();
+        DoInitializeDefaultDomain();
     }
 
     [SecurityCritical]
@@ -1543,12 +1543,12 @@ internal partial class Module1
         if (initialized != 0 && Interlocked.Exchange(ref uninitialized, 1) == 0)
         {
             // domainCount counts successful entries through Initialize. The decrement comes before the exit
-            // callbacks so the last one out is known, and only that one runs vw.
+            // callbacks so the last one out is known, and only that one runs UninitializeDefaultDomain.
             bool flag = Interlocked.Decrement(ref domainCount) == 0;
             RunAppExitCallbacks();
             if (flag)
             {
-                vw();
+                UninitializeDefaultDomain();
             }
         }
     }
@@ -1568,7 +1568,7 @@ internal partial class Module1
             RunAppExitCallbacks();
             if (flag)
             {
-                vw();
+                UninitializeDefaultDomain();
             }
         }
         catch (Exception nestedException)
@@ -1619,7 +1619,7 @@ internal partial class Module1
                 Interlocked.Increment(ref domainCount);
                 flag = true;
             }
-            vt(p);
+            DoInitialize(p);
         }
         catch (Exception innerException)
         {

@@ -9,7 +9,7 @@ namespace Native
     internal struct StdString { }
     internal struct StdWideString { }
     internal struct MapIterator { }
-    internal struct am { }
+    internal struct StringLess { }
     internal struct StringMap { }
     internal struct LLeapHandle { }
     internal struct aq { }
