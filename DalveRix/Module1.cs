@@ -1757,10 +1757,9 @@ internal partial class Module1
     [DebuggerStepThrough]
     internal unsafe static int _initatexit_m()
     {
-        bool num = true;
         int result = 0;
         // Returns 0 when Enter does not report the lock, leaving the list unset.
-        if (Enter() == num)
+        if (Enter())
         {
             // 128 bytes hold 32 four-byte function pointers, which matches __exit_list_size = 32. The head is
             // stored encoded and must pass through DecodePointer before use. Begin equal to end
@@ -1778,8 +1777,7 @@ internal partial class Module1
     [DebuggerStepThrough]
     internal unsafe static int _initatexit_app_domain()
     {
-        bool num = true;
-        if (Enter() == num)
+        if (Enter())
         {
             IntPtr intPtr = Marshal.AllocHGlobal(128);
             __onexitbegin_app_domain = (delegate*<void>*)EncodePointer(intPtr.ToPointer());
