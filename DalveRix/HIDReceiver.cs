@@ -211,13 +211,13 @@ public partial class HIDReceiver : IDisposable
         Module1.SetThreadPriority(Module1.GetCurrentThread(), 256);
         oLargePackets = new SortedList<string, PacketData>();
         oLastLargeSend = new SortedList<string, DateTime>();
-        MainThread = new Thread(new ThreadStart(MessageReader));
+        ReadThread = new Thread(new ThreadStart(MessageReader));
         WriteThread = new Thread(new ThreadStart(MessageWriter));
         // Callers, the reader thread and the writer thread all use the queue at once.
         oMessages = Queue.Synchronized(new Queue());
         bIsPolling = false;
-        MainThread.IsBackground = true;
-        MainThread.Start();
+        ReadThread.IsBackground = true;
+        ReadThread.Start();
         WriteThread.IsBackground = true;
         WriteThread.Start();
         RIVersion = 0.0;
@@ -283,8 +283,8 @@ public partial class HIDReceiver : IDisposable
             {
                 string channel = Encoding.ASCII.GetString(IRBuffer, 7, 3);
                 string deviceID2 = Encoding.ASCII.GetString(IRBuffer, 1, 6);
-                string questionData = Encoding.ASCII.GetString(IRBuffer, 13, IRBufferCount - 13);
-                HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID2, channel, questionData, 0);
+                string answers = Encoding.ASCII.GetString(IRBuffer, 13, IRBufferCount - 13);
+                HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID2, channel, answers, 0);
                 SingleDigitTestData(value2);
                 IRBufferCount = 0;
             }
@@ -331,8 +331,8 @@ public partial class HIDReceiver : IDisposable
             i2++;
         }
         while (i2 < 15);
-        string questionData = aSCII.GetString(array, 0, 15);
-        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, questionData);
+        string idData = aSCII.GetString(array, 0, 15);
+        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, idData);
         IDDataData(value);
         if (messageType != 132)
         {
@@ -522,17 +522,17 @@ public partial class HIDReceiver : IDisposable
         }
         else if (num == 65535)
         {
-            int num3 = 0;
+            int checksum = 0;
             if (value.Length < value.FinalLength)
             {
                 value.PacketCount = -1;
             }
             int packetCount = value.PacketCount;
-            bool flag2;
+            bool checksumMatches;
             if (packetCount == -1)
             {
-                num3 = 0;
-                flag2 = false;
+                checksum = 0;
+                checksumMatches = false;
             }
             else
             {
@@ -543,15 +543,15 @@ public partial class HIDReceiver : IDisposable
                     byte[] buffer = value.Buffer;
                     do
                     {
-                        num3 = (int)buffer[m] + num3;
+                        checksum = (int)buffer[m] + checksum;
                         m++;
                     }
                     while (m < finalLength);
                 }
-                num3 %= 256;
-                flag2 = (num3 == (int)data[14]);
+                checksum %= 256;
+                checksumMatches = (checksum == (int)data[14]);
             }
-            if (flag2 && packetCount != -1)
+            if (checksumMatches && packetCount != -1)
             {
                 for (int n = 0; n < 24; n++)
                 {
@@ -605,9 +605,9 @@ public partial class HIDReceiver : IDisposable
                     num7++;
                 }
                 while (num7 < 25);
-                if (num3 > 6)
+                if (checksum > 6)
                 {
-                    array4[10] = (byte)num3;
+                    array4[10] = (byte)checksum;
                 }
                 else
                 {
@@ -833,8 +833,8 @@ public partial class HIDReceiver : IDisposable
             j++;
         }
         while (j < 16);
-        string questionData = new string(array2, 0, 16);
-        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, questionData);
+        string alphaData = new string(array2, 0, 16);
+        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, alphaData);
         AlphaDataData(value);
     }
 
@@ -985,11 +985,11 @@ public partial class HIDReceiver : IDisposable
             }
             if (checksum == (int)data[14] && packetCount2 != -1)
             {
-                int num4 = 0;
-                int num5 = 0;
-                string key = "";
-                string key2 = key;
-                string lastField = key;
+                int fieldIndex = 0;
+                int fieldStart = 0;
+                string firstField = "";
+                string secondField = firstField;
+                string lastField = firstField;
                 int j = 0;
                 if (0 < packetData.FinalLength)
                 {
@@ -998,27 +998,27 @@ public partial class HIDReceiver : IDisposable
                         byte[] buffer2 = packetData.Buffer;
                         if (buffer2[j] == 9)
                         {
-                            if (num4 == 0)
+                            if (fieldIndex == 0)
                             {
-                                key = Encoding.ASCII.GetString(buffer2, num5, j - num5);
+                                firstField = Encoding.ASCII.GetString(buffer2, fieldStart, j - fieldStart);
                             }
-                            else if (num4 == 1)
+                            else if (fieldIndex == 1)
                             {
-                                key2 = Encoding.ASCII.GetString(buffer2, num5, j - num5);
+                                secondField = Encoding.ASCII.GetString(buffer2, fieldStart, j - fieldStart);
                             }
-                            else if (num4 == 2)
+                            else if (fieldIndex == 2)
                             {
-                                Encoding.ASCII.GetString(buffer2, num5, j - num5);
+                                Encoding.ASCII.GetString(buffer2, fieldStart, j - fieldStart);
                             }
-                            num5 = j + 1;
-                            num4++;
+                            fieldStart = j + 1;
+                            fieldIndex++;
                         }
                         j++;
                     }
                     while (j < packetData.FinalLength);
                 }
-                lastField = Encoding.ASCII.GetString(packetData.Buffer, num5, j - num5);
-                HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID, key + "\t" + key2 + "\t" + lastField);
+                lastField = Encoding.ASCII.GetString(packetData.Buffer, fieldStart, j - fieldStart);
+                HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID, firstField + "\t" + secondField + "\t" + lastField);
                 UserDataData(value2);
             }
             oLargePackets.Remove(deviceID);
@@ -1634,7 +1634,7 @@ public partial class HIDReceiver : IDisposable
 
     private byte[] CommandResponse;
 
-    private Thread MainThread;
+    private Thread ReadThread;
 
     private Thread WriteThread;
 
