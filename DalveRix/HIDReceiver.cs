@@ -293,7 +293,6 @@ public partial class HIDReceiver : IDisposable
 
     public unsafe void BuildStdPollingMessage(byte* data)
     {
-        Encoding aSCII = Encoding.ASCII;
         byte[] array = new byte[6];
         int i = 0;
         byte* ptr = data + 3;
@@ -303,16 +302,15 @@ public partial class HIDReceiver : IDisposable
             i++;
         }
         while (i < 6);
-        string deviceID = aSCII.GetString(array, 0, 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
         array[0] = data[9];
-        string responseData = aSCII.GetString(array, 0, 1);
+        string responseData = Encoding.ASCII.GetString(array, 0, 1);
         HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
         ReceiverResponse(value);
     }
 
     public unsafe void BuildEnhStdPollingMessage(int messageType, byte* data)
     {
-        Encoding aSCII = Encoding.ASCII;
         byte[] array = new byte[15];
         int i = 0;
         byte* ptr = data + 3;
@@ -322,7 +320,7 @@ public partial class HIDReceiver : IDisposable
             i++;
         }
         while (i < 6);
-        string deviceID = aSCII.GetString(array, 0, 6);
+        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
         int i2 = 0;
         byte* ptr2 = data + 11;
         do
@@ -331,7 +329,7 @@ public partial class HIDReceiver : IDisposable
             i2++;
         }
         while (i2 < 15);
-        string idData = aSCII.GetString(array, 0, 15);
+        string idData = Encoding.ASCII.GetString(array, 0, 15);
         HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, idData);
         IDDataData(value);
         if (messageType != 132)
@@ -339,7 +337,7 @@ public partial class HIDReceiver : IDisposable
             return;
         }
         array[0] = data[26];
-        string responseData = aSCII.GetString(array, 0, 1);
+        string responseData = Encoding.ASCII.GetString(array, 0, 1);
         HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
         ReceiverResponse(value2);
     }
@@ -440,7 +438,7 @@ public partial class HIDReceiver : IDisposable
         }
         while (i < 6);
         string deviceID = Encoding.ASCII.GetString(array, 0, 6);
-        int num = (int)(data[9] * 256 + data[10]);
+        int num = data[9] * 256 + data[10];
         if (!oLargePackets.ContainsKey(deviceID))
         {
             if (num == 65535)
@@ -516,7 +514,7 @@ public partial class HIDReceiver : IDisposable
                 num2++;
             }
             while (num2 < 12);
-            value.FinalLength = (int)((array[8] * 16 + array[9]) * 16 + array[10]) * 16 + (int)array[11];
+            value.FinalLength = ((array[8] * 16 + array[9]) * 16 + array[10]) * 16 + array[11];
             value.Code = Encoding.ASCII.GetString(array, 12, 6);
             value.Buffer = new byte[value.FinalLength + 16];
         }
@@ -543,13 +541,13 @@ public partial class HIDReceiver : IDisposable
                     byte[] buffer = value.Buffer;
                     do
                     {
-                        checksum = (int)buffer[m] + checksum;
+                        checksum = buffer[m] + checksum;
                         m++;
                     }
                     while (m < finalLength);
                 }
                 checksum %= 256;
-                checksumMatches = (checksum == (int)data[14]);
+                checksumMatches = (checksum == data[14]);
             }
             if (checksumMatches && packetCount != -1)
             {
@@ -557,7 +555,6 @@ public partial class HIDReceiver : IDisposable
                 {
                     array[n] = data[n];
                 }
-                Encoding.ASCII.GetString(value.Buffer, 0, value.FinalLength);
                 NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, value.Buffer, 1, value.FinalLength);
                 NXTTestSend(e2);
                 byte[] array3 = new byte[36];
@@ -650,7 +647,7 @@ public partial class HIDReceiver : IDisposable
     public unsafe void BuildNXTTestResponse(byte* data)
     {
         PacketData packetData = null;
-        int num = (int)(data[9] * 100 + data[10]);
+        int num = data[9] * 100 + data[10];
         byte[] array = new byte[16];
         int i = 0;
         byte* ptr = data + 3;
@@ -667,7 +664,7 @@ public partial class HIDReceiver : IDisposable
             {
                 array[j] = data[11 + j];
             }
-            NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, array, data[9], (int)data[10]);
+            NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, array, data[9], data[10]);
             NXTTestResponse(e2);
             return;
         }
@@ -703,7 +700,7 @@ public partial class HIDReceiver : IDisposable
                 packetData.FinalLength = 0;
                 packetData.PacketCount = -1;
             }
-            packetData.Location = (int)array[12];
+            packetData.Location = array[12];
             packetData.Buffer = new byte[packetData.FinalLength + 16];
             return;
         }
@@ -755,7 +752,6 @@ public partial class HIDReceiver : IDisposable
                 {
                     array[m] = data[m];
                 }
-                Encoding.ASCII.GetString(packetData.Buffer, 0, packetData.FinalLength);
                 NXTTestResponseEventArgs e3 = new NXTTestResponseEventArgs(serialNumber, deviceID, packetData.Buffer, 246, packetData.Location);
                 NXTTestResponse(e3);
                 oLargePackets.Remove(deviceID);
@@ -820,14 +816,7 @@ public partial class HIDReceiver : IDisposable
                     array2[j] = '€';
                     break;
                 default:
-                    if (b > 128)
-                    {
-                        array2[j] = (char)b;
-                    }
-                    else
-                    {
-                        array2[j] = (char)b;
-                    }
+                    array2[j] = (char)b;
                     break;
             }
             j++;
@@ -891,7 +880,7 @@ public partial class HIDReceiver : IDisposable
     public unsafe void BuildUserDataMsg2(byte* data, int length, int type)
     {
         PacketData packetData = null;
-        int num = (int)(data[9] * 100 + data[10]);
+        int num = data[9] * 100 + data[10];
         byte[] array = new byte[16];
         int i = 0;
         do
@@ -952,7 +941,7 @@ public partial class HIDReceiver : IDisposable
             int packetCount = packetData.PacketCount;
             if (packetCount > -1)
             {
-                int num2 = (int)(data[9] * 100 + data[10]);
+                int num2 = data[9] * 100 + data[10];
                 if (packetCount == num2 - 1)
                 {
                     packetData.PacketCount = num2;
@@ -979,11 +968,11 @@ public partial class HIDReceiver : IDisposable
                 byte[] buffer = packetData.Buffer;
                 for (int k = 0; k < bufferLength; k++)
                 {
-                    checksum = (int)buffer[k] + checksum;
+                    checksum = buffer[k] + checksum;
                 }
                 checksum %= 256;
             }
-            if (checksum == (int)data[14] && packetCount2 != -1)
+            if (checksum == data[14] && packetCount2 != -1)
             {
                 int fieldIndex = 0;
                 int fieldStart = 0;
@@ -1029,7 +1018,7 @@ public partial class HIDReceiver : IDisposable
     public unsafe void BuildSingleDataMsg(byte* data, int length, int type)
     {
         PacketData packetData = null;
-        int num = (int)(data[9] * 100 + data[10]);
+        int num = data[9] * 100 + data[10];
         byte[] array = new byte[24];
         int i = 0;
         do
@@ -1091,7 +1080,7 @@ public partial class HIDReceiver : IDisposable
             int packetCount = packetData.PacketCount;
             if (packetCount > -1)
             {
-                int num2 = (int)(data[9] * 100 + data[10]);
+                int num2 = data[9] * 100 + data[10];
                 if (packetCount == num2 - 1)
                 {
                     packetData.PacketCount = num2;
@@ -1114,11 +1103,11 @@ public partial class HIDReceiver : IDisposable
                 byte[] buffer = packetData.Buffer;
                 for (int k = 0; k < bufferLength; k++)
                 {
-                    checksum = (int)buffer[k] + checksum;
+                    checksum = buffer[k] + checksum;
                 }
                 checksum %= 256;
             }
-            if (checksum == (int)data[14] && packetCount2 != -1)
+            if (checksum == data[14] && packetCount2 != -1)
             {
                 string responseData = Encoding.ASCII.GetString(packetData.Buffer, 0, packetData.FinalLength);
                 HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID, responseData, packetData.Code, 0);
@@ -1132,7 +1121,7 @@ public partial class HIDReceiver : IDisposable
     public unsafe void BuildLargePacketMsg(int messageType, byte* data, int length, int type)
     {
         PacketData packetData = null;
-        int num = (int)(data[9] * 100 + data[10]);
+        int num = data[9] * 100 + data[10];
         byte[] array = new byte[24];
         int i = 0;
         do
@@ -1225,7 +1214,7 @@ public partial class HIDReceiver : IDisposable
             byte[] buffer = packetData.Buffer;
             for (int k = 0; k < finalLength; k++)
             {
-                checksum = (int)buffer[k] + checksum;
+                checksum = buffer[k] + checksum;
             }
             checksum %= 256;
         }
@@ -1235,7 +1224,7 @@ public partial class HIDReceiver : IDisposable
         }
         string responseText = Encoding.ASCII.GetString(packetData.Buffer, 0, packetData.FinalLength);
         HIDResponseEventArgs responseData;
-        if (checksum == (int)data[14] && packetData.PacketCount != -1)
+        if (checksum == data[14] && packetData.PacketCount != -1)
         {
             responseData = new HIDResponseEventArgs(serialNumber, deviceID, responseText, packetData.Code, 0);
         }
@@ -1393,7 +1382,6 @@ public partial class HIDReceiver : IDisposable
     {
         int num = 0;
         byte[] array = new byte[Length];
-        num = 0;
         if (0 < Length)
         {
             byte* ptr = Buffer + 2;
