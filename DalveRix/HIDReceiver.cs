@@ -5,6 +5,7 @@ using System.Runtime.InteropServices;
 using System.Text;
 using System.Threading;
 using AlvaTra;
+using DalveRix;
 
 public partial class HIDReceiver : IDisposable
 {
@@ -1285,19 +1286,19 @@ public partial class HIDReceiver : IDisposable
         }
         else
         {
-            if ((ReceiveMode & 1) != 0)
+            if ((ReceiveMode & HIDDevice.recvKeyData) != 0)
             {
                 SetPollingMode(107, true);
             }
-            if ((ReceiveMode & 4) != 0)
+            if ((ReceiveMode & HIDDevice.recvAlphaData) != 0)
             {
                 SetPollingMode(97, true);
             }
-            if ((ReceiveMode & 128) != 0)
+            if ((ReceiveMode & HIDDevice.recvMultiDigitTestData) != 0)
             {
                 SetPollingMode(109, true);
             }
-            if ((ReceiveMode & 8) != 0)
+            if ((ReceiveMode & HIDDevice.recvMultiDigitData) != 0)
             {
                 SetPollingMode(109, true);
                 _InMultiAnswerMode = true;
@@ -1307,19 +1308,19 @@ public partial class HIDReceiver : IDisposable
                 _InMultiAnswerMode = false;
             }
         }
-        if ((ReceiveMode & 256) != 0)
+        if ((ReceiveMode & HIDDevice.recvSingleDigitTestData) != 0)
         {
             SetPollingMode(116, true);
         }
-        if ((ReceiveMode & 2) != 0)
+        if ((ReceiveMode & HIDDevice.recvUserData) != 0)
         {
             SetPollingMode(101, true);
         }
-        if ((ReceiveMode & 16) != 0)
+        if ((ReceiveMode & HIDDevice.recvQuestionData) != 0)
         {
             SetPollingMode(113, true);
         }
-        if ((ReceiveMode & 16) != 0)
+        if ((ReceiveMode & HIDDevice.recvQuestionData) != 0)
         {
             SetPollingMode(128, true);
         }
