@@ -483,9 +483,9 @@ namespace DalveRix
 
         public void EnumerateReceiversArrayList(IEnumerable myList)
         {
-            foreach (object obj2 in myList)
+            foreach (object item in myList)
             {
-                Console.Write("   {0}", obj2);
+                Console.Write("   {0}", item);
             }
             Console.WriteLine();
         }
@@ -537,23 +537,23 @@ namespace DalveRix
 
         public string GetRFChannel(string SerialNumber)
         {
-            string emptyString;
+            string channel;
             HIDReceiver receiver = this.FindHIDReceiver(SerialNumber);
             // Legacy receivers report no channel, so they get the same empty string as an unknown
             // serial.
             if (receiver == NullReceiver)
             {
-                emptyString = "";
+                channel = "";
             }
             else if (receiver.Legacy)
             {
-                emptyString = "";
+                channel = "";
             }
             else
             {
-                emptyString = receiver.Channel;
+                channel = receiver.Channel;
             }
-            return emptyString;
+            return channel;
         }
 
         public string GetSerialNumber(string SerialNumber)
@@ -998,10 +998,9 @@ namespace DalveRix
             array[0] = 2;
             array[1] = 0x54;
             array[8] = 0x87;
-            int num3 = 5;
             // DeviceID must have at least 6 chars, or indexing throws. Only the low byte of each
             // char is sent.
-            for (int i = 0; i <= num3; i++)
+            for (int i = 0; i <= 5; i++)
             {
                 array[i + 2] = (byte) DeviceID[i];
             }
@@ -1011,20 +1010,19 @@ namespace DalveRix
             array[9] = (byte) (iBlock + 0x80);
             // Byte offset of this block in oData. For example, with block 2 and 60 bytes of data,
             // the offset is 50, 10 bytes are copied to bytes 10-19, and the rest stay zero.
-            int num4 = iBlock * 0x19;
+            int offset = iBlock * 0x19;
             int length = oData.Length;
-            int num5 = length - num4;
-            if (num5 > 0x19)
+            int count = length - offset;
+            if (count > 0x19)
             {
-                num5 = 0x19;
+                count = 0x19;
             }
             // A block past the end of oData copies nothing, so the payload stays zero.
-            if (num5 > 0)
+            if (count > 0)
             {
-                int num = num5 - 1;
-                for (int j = 0; j <= num; j++)
+                for (int j = 0; j < count; j++)
                 {
-                    array[j + 10] = oData[j + num4];
+                    array[j + 10] = oData[j + offset];
                 }
             }
             if (length < 0x19)
@@ -1049,8 +1047,7 @@ namespace DalveRix
             bMessage[0] = 2;
             bMessage[1] = 0x54;
             bMessage[8] = 0xf5;
-            int num4 = 5;
-            for (int i = 0; i <= num4; i++)
+            for (int i = 0; i <= 5; i++)
             {
                 bMessage[i + 2] = (byte) DeviceID[i];
             }
@@ -1076,8 +1073,7 @@ namespace DalveRix
             {
                 length = 0x18;
             }
-            int num3 = length - 1;
-            for (int j = 0; j <= num3; j++)
+            for (int j = 0; j < length; j++)
             {
                 bMessage[j + 11] = (byte) Description[j];
             }
@@ -1103,8 +1099,7 @@ namespace DalveRix
             bMessage[0] = 2;
             bMessage[1] = 0x54;
             bMessage[8] = 0xf4;
-            int num4 = 5;
-            for (int i = 0; i <= num4; i++)
+            for (int i = 0; i <= 5; i++)
             {
                 bMessage[i + 2] = (byte) DeviceID[i];
             }
@@ -1125,8 +1120,7 @@ namespace DalveRix
             long num2 = TotalQuestions / 10;
             bMessage[12] = (byte) ((num2 % 10L) + 0x30L);
             bMessage[13] = (byte) (TotalQuestions - ((int) (num2 * 10L)) + 0x30);
-            int num3 = 34;
-            for (int j = 14; j <= num3; j++)
+            for (int j = 14; j <= 34; j++)
             {
                 bMessage[j] = 0;
             }
@@ -1138,35 +1132,31 @@ namespace DalveRix
         [return: MarshalAs(UnmanagedType.U1)]
         public bool SendTestResults(string DeviceID, string sLine1, string sLine2)
         {
-            int num4;
             byte[] bMessage = new byte[0x24];
             bMessage[0] = 2;
             bMessage[1] = 0x54;
-            int num5 = 5;
-            for (int i = 0; i <= num5; i++)
+            for (int i = 0; i <= 5; i++)
             {
                 bMessage[i + 2] = (byte) DeviceID[i];
             }
             bMessage[8] = 0xf6;
             // Line 1 uses bytes 9-24 (up to 16 chars) and line 2 uses bytes 25-34 (up to 10
             // chars). Longer text is cut off, and short lines are zero-padded to their full width.
-            int it = sLine1.Length;
-            if (it > 0x10)
+            int length1 = sLine1.Length;
+            if (length1 > 0x10)
             {
-                it = 0x10;
+                length1 = 0x10;
             }
-            if (it > 0)
+            if (length1 > 0)
             {
-                int num3 = it - 1;
-                for (int j = 0; j <= num3; j++)
+                for (int j = 0; j < length1; j++)
                 {
                     bMessage[j + 9] = (byte) sLine1[j];
                 }
             }
-            if (it < 0x10)
+            if (length1 < 0x10)
             {
-                num4 = 0x10;
-                for (int j = it; j < num4; j++)
+                for (int j = length1; j < 0x10; j++)
                 {
                     bMessage[j + 9] = 0;
                 }
@@ -1178,16 +1168,14 @@ namespace DalveRix
             }
             if (length > 0)
             {
-                int num2 = length - 1;
-                for (int j = 0; j <= num2; j++)
+                for (int j = 0; j < length; j++)
                 {
                     bMessage[j + 0x19] = (byte) sLine2[j];
                 }
             }
             if (length < 10)
             {
-                num4 = 10;
-                for (int j = length; j < num4; j++)
+                for (int j = length; j < 10; j++)
                 {
                     bMessage[j + 0x19] = 0;
                 }
@@ -1204,8 +1192,7 @@ namespace DalveRix
             bMessage[0] = 2;
             bMessage[1] = 0x54;
             bMessage[8] = 0xf1;
-            int num3 = 5;
-            for (int i = 0; i <= num3; i++)
+            for (int i = 0; i <= 5; i++)
             {
                 bMessage[i + 2] = (byte) DeviceID[i];
             }
@@ -1233,8 +1220,7 @@ namespace DalveRix
             while (index > -1);
             // Bytes 17-34 are space-filled (0x20) rather than zero-filled, unlike the other test
             // frames.
-            int num4 = 0x11;
-            for (int j = 0; j <= num4; j++)
+            for (int j = 0; j <= 0x11; j++)
             {
                 bMessage[j + 17] = 0x20;
             }
@@ -1250,8 +1236,7 @@ namespace DalveRix
             bMessage[0] = 2;
             bMessage[1] = 0x54;
             bMessage[8] = 0xf3;
-            int num3 = 5;
-            for (int i = 0; i <= num3; i++)
+            for (int i = 0; i <= 5; i++)
             {
                 bMessage[i + 2] = (byte) DeviceID[i];
             }
@@ -1274,8 +1259,7 @@ namespace DalveRix
             long num2 = TotalQuestions / 10;
             bMessage[12] = (byte) ((num2 % 10L) + 0x30L);
             bMessage[13] = (byte) (TotalQuestions - ((int) (num2 * 10L)) + 0x30);
-            int num4 = 34;
-            for (int j = 14; j <= num4; j++)
+            for (int j = 14; j <= 34; j++)
             {
                 bMessage[j] = 0;
             }
@@ -1291,8 +1275,7 @@ namespace DalveRix
             bMessage[0] = 2;
             bMessage[1] = 0x54;
             bMessage[8] = 0xf2;
-            int num3 = 5;
-            for (int i = 0; i <= num3; i++)
+            for (int i = 0; i <= 5; i++)
             {
                 bMessage[i + 2] = (byte) DeviceID[i];
             }
@@ -1315,8 +1298,7 @@ namespace DalveRix
             long num2 = TotalQuestions / 10;
             bMessage[12] = (byte) ((num2 % 10L) + 0x30L);
             bMessage[13] = (byte) (TotalQuestions - ((int) (num2 * 10L)) + 0x30);
-            int num4 = 34;
-            for (int j = 14; j <= num4; j++)
+            for (int j = 14; j <= 34; j++)
             {
                 bMessage[j] = 0;
             }
