@@ -79,10 +79,10 @@ public partial class HIDReceiver : IDisposable
 
     protected void raise_OnIDData(object value0, HIDResponseEventArgs value1)
     {
-        IDDataEventHandler iDDataEventHandler = this.OnIDData;
-        if (iDDataEventHandler != null)
+        IDDataEventHandler idDataEventHandler = this.OnIDData;
+        if (idDataEventHandler != null)
         {
-            iDDataEventHandler(value0, value1);
+            idDataEventHandler(value0, value1);
         }
     }
 
@@ -112,10 +112,10 @@ public partial class HIDReceiver : IDisposable
 
     protected void raise_OnHeartBeat(string value0, string value1)
     {
-        HIDEventHandler hIDEventHandler = this.OnHeartBeat;
-        if (hIDEventHandler != null)
+        HIDEventHandler hidEventHandler = this.OnHeartBeat;
+        if (hidEventHandler != null)
         {
-            hIDEventHandler(value0, value1);
+            hidEventHandler(value0, value1);
         }
     }
 
@@ -123,10 +123,10 @@ public partial class HIDReceiver : IDisposable
 
     protected void raise_OnNXTTestMessage(object value0, NXTTestResponseEventArgs value1)
     {
-        NXTTestMessageHandler nXTTestMessageHandler = this.OnNXTTestMessage;
-        if (nXTTestMessageHandler != null)
+        NXTTestMessageHandler nxtTestMessageHandler = this.OnNXTTestMessage;
+        if (nxtTestMessageHandler != null)
         {
-            nXTTestMessageHandler(value0, value1);
+            nxtTestMessageHandler(value0, value1);
         }
     }
 
@@ -134,10 +134,10 @@ public partial class HIDReceiver : IDisposable
 
     protected void raise_OnNXTTestBlock(object value0, NXTTestResponseEventArgs value1)
     {
-        NXTTestBlockHandler nXTTestBlockHandler = this.OnNXTTestBlock;
-        if (nXTTestBlockHandler != null)
+        NXTTestBlockHandler nxtTestBlockHandler = this.OnNXTTestBlock;
+        if (nxtTestBlockHandler != null)
         {
-            nXTTestBlockHandler(value0, value1);
+            nxtTestBlockHandler(value0, value1);
         }
     }
 
@@ -145,10 +145,10 @@ public partial class HIDReceiver : IDisposable
 
     protected void raise_OnNXTTestResponse(object value0, NXTTestResponseEventArgs value1)
     {
-        NXTTestResponseHandler nXTTestResponseHandler = this.OnNXTTestResponse;
-        if (nXTTestResponseHandler != null)
+        NXTTestResponseHandler nxtTestResponseHandler = this.OnNXTTestResponse;
+        if (nxtTestResponseHandler != null)
         {
-            nXTTestResponseHandler(value0, value1);
+            nxtTestResponseHandler(value0, value1);
         }
     }
 
@@ -156,10 +156,10 @@ public partial class HIDReceiver : IDisposable
 
     protected void raise_OnNXTTestSend(object value0, NXTTestResponseEventArgs value1)
     {
-        NXTTestSendHandler nXTTestSendHandler = this.OnNXTTestSend;
-        if (nXTTestSendHandler != null)
+        NXTTestSendHandler nxtTestSendHandler = this.OnNXTTestSend;
+        if (nxtTestSendHandler != null)
         {
-            nXTTestSendHandler(value0, value1);
+            nxtTestSendHandler(value0, value1);
         }
     }
 
@@ -1452,10 +1452,10 @@ public partial class HIDReceiver : IDisposable
 
     public virtual void IDDataData(HIDResponseEventArgs e)
     {
-        IDDataEventHandler iDDataEventHandler = this.OnIDData;
-        if (iDDataEventHandler != null)
+        IDDataEventHandler idDataEventHandler = this.OnIDData;
+        if (idDataEventHandler != null)
         {
-            iDDataEventHandler(this, e);
+            idDataEventHandler(this, e);
         }
     }
 
@@ -1479,46 +1479,46 @@ public partial class HIDReceiver : IDisposable
 
     public virtual void HIDHeartBeat(string HIDError, string SerialNumber)
     {
-        HIDEventHandler hIDEventHandler = this.OnHeartBeat;
-        if (hIDEventHandler != null)
+        HIDEventHandler hidEventHandler = this.OnHeartBeat;
+        if (hidEventHandler != null)
         {
-            hIDEventHandler(HIDError, SerialNumber);
+            hidEventHandler(HIDError, SerialNumber);
         }
     }
 
     public virtual void NXTTestBlock(NXTTestResponseEventArgs e)
     {
-        NXTTestBlockHandler nXTTestBlockHandler = this.OnNXTTestBlock;
-        if (nXTTestBlockHandler != null)
+        NXTTestBlockHandler nxtTestBlockHandler = this.OnNXTTestBlock;
+        if (nxtTestBlockHandler != null)
         {
-            nXTTestBlockHandler(this, e);
+            nxtTestBlockHandler(this, e);
         }
     }
 
     public virtual void NXTTestMessage(NXTTestResponseEventArgs e)
     {
-        NXTTestMessageHandler nXTTestMessageHandler = this.OnNXTTestMessage;
-        if (nXTTestMessageHandler != null)
+        NXTTestMessageHandler nxtTestMessageHandler = this.OnNXTTestMessage;
+        if (nxtTestMessageHandler != null)
         {
-            nXTTestMessageHandler(this, e);
+            nxtTestMessageHandler(this, e);
         }
     }
 
     public virtual void NXTTestResponse(NXTTestResponseEventArgs e)
     {
-        NXTTestResponseHandler nXTTestResponseHandler = this.OnNXTTestResponse;
-        if (nXTTestResponseHandler != null)
+        NXTTestResponseHandler nxtTestResponseHandler = this.OnNXTTestResponse;
+        if (nxtTestResponseHandler != null)
         {
-            nXTTestResponseHandler(this, e);
+            nxtTestResponseHandler(this, e);
         }
     }
 
     public virtual void NXTTestSend(NXTTestResponseEventArgs e)
     {
-        NXTTestSendHandler nXTTestSendHandler = this.OnNXTTestSend;
-        if (nXTTestSendHandler != null)
+        NXTTestSendHandler nxtTestSendHandler = this.OnNXTTestSend;
+        if (nxtTestSendHandler != null)
         {
-            nXTTestSendHandler(this, e);
+            nxtTestSendHandler(this, e);
         }
     }
 

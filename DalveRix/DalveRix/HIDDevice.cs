@@ -601,10 +601,10 @@ namespace DalveRix
 
         public virtual void IDDataHandler(object sender, HIDResponseEventArgs e)
         {
-            idDataEventHandler iDData_EventHandler = this.DeviceIDData_EventHandler;
-            if ((iDData_EventHandler != null))
+            idDataEventHandler idData_EventHandler = this.DeviceIDData_EventHandler;
+            if ((idData_EventHandler != null))
             {
-                iDData_EventHandler(this, e);
+                idData_EventHandler(this, e);
             }
         }
 
@@ -707,37 +707,37 @@ namespace DalveRix
 
         public virtual void OnNXTTestBlock(object sender, NXTTestResponseEventArgs e)
         {
-            NXTTestBlockHandler nXTTestBlock_EventHandler = this.NXTTestBlock_EventHandler;
-            if ((nXTTestBlock_EventHandler != null))
+            NXTTestBlockHandler nxtTestBlock_EventHandler = this.NXTTestBlock_EventHandler;
+            if ((nxtTestBlock_EventHandler != null))
             {
-                nXTTestBlock_EventHandler(this, e);
+                nxtTestBlock_EventHandler(this, e);
             }
         }
 
         public virtual void OnNXTTestMessage(object sender, NXTTestResponseEventArgs e)
         {
-            NXTTestMessageHandler nXTTestMessage_EventHandler = this.NXTTestMessage_EventHandler;
-            if ((nXTTestMessage_EventHandler != null))
+            NXTTestMessageHandler nxtTestMessage_EventHandler = this.NXTTestMessage_EventHandler;
+            if ((nxtTestMessage_EventHandler != null))
             {
-                nXTTestMessage_EventHandler(this, e);
+                nxtTestMessage_EventHandler(this, e);
             }
         }
 
         public virtual void OnNXTTestResponse(object sender, NXTTestResponseEventArgs e)
         {
-            NXTTestResponseHandler nXTTestResponse_EventHandler = this.NXTTestResponse_EventHandler;
-            if ((nXTTestResponse_EventHandler != null))
+            NXTTestResponseHandler nxtTestResponse_EventHandler = this.NXTTestResponse_EventHandler;
+            if ((nxtTestResponse_EventHandler != null))
             {
-                nXTTestResponse_EventHandler(this, e);
+                nxtTestResponse_EventHandler(this, e);
             }
         }
 
         public virtual void OnNXTTestSend(object sender, NXTTestResponseEventArgs e)
         {
-            NXTTestSendHandler nXTTestSend_EventHandler = this.NXTTestSend_EventHandler;
-            if ((nXTTestSend_EventHandler != null))
+            NXTTestSendHandler nxtTestSend_EventHandler = this.NXTTestSend_EventHandler;
+            if ((nxtTestSend_EventHandler != null))
             {
-                nXTTestSend_EventHandler(this, e);
+                nxtTestSend_EventHandler(this, e);
             }
         }
 
@@ -806,10 +806,10 @@ namespace DalveRix
 
         protected void raise_IDData(object value0, HIDResponseEventArgs value1)
         {
-            idDataEventHandler iDData_EventHandler = this.DeviceIDData_EventHandler;
-            if ((iDData_EventHandler != null))
+            idDataEventHandler idData_EventHandler = this.DeviceIDData_EventHandler;
+            if ((idData_EventHandler != null))
             {
-                iDData_EventHandler(value0, value1);
+                idData_EventHandler(value0, value1);
             }
         }
 
