@@ -11,188 +11,188 @@ public partial class HIDReceiver : IDisposable
 {
     public event ResponseEventHandler OnReceiverResponse;
 
-    protected void raise_OnReceiverResponse(object value0, HIDResponseEventArgs value1)
+    protected void raise_OnReceiverResponse(object sender, HIDResponseEventArgs e)
     {
         ResponseEventHandler responseEventHandler = this.OnReceiverResponse;
         if (responseEventHandler != null)
         {
-            responseEventHandler(value0, value1);
+            responseEventHandler(sender, e);
         }
     }
 
     public event UserDataEventHandler OnUserData;
 
-    protected void raise_OnUserData(object value0, HIDResponseEventArgs value1)
+    protected void raise_OnUserData(object sender, HIDResponseEventArgs e)
     {
         UserDataEventHandler userDataEventHandler = this.OnUserData;
         if (userDataEventHandler != null)
         {
-            userDataEventHandler(value0, value1);
+            userDataEventHandler(sender, e);
         }
     }
 
     public event PresentationEventHandler OnPresentation;
 
-    protected void raise_OnPresentation(object value0, HIDResponseEventArgs value1)
+    protected void raise_OnPresentation(object sender, HIDResponseEventArgs e)
     {
         PresentationEventHandler presentationEventHandler = this.OnPresentation;
         if (presentationEventHandler != null)
         {
-            presentationEventHandler(value0, value1);
+            presentationEventHandler(sender, e);
         }
     }
 
     public event QuestionEventHandler OnQuestion;
 
-    protected void raise_OnQuestion(object value0, HIDResponseEventArgs value1)
+    protected void raise_OnQuestion(object sender, HIDResponseEventArgs e)
     {
         QuestionEventHandler questionEventHandler = this.OnQuestion;
         if (questionEventHandler != null)
         {
-            questionEventHandler(value0, value1);
+            questionEventHandler(sender, e);
         }
     }
 
     public event MultiDigitEventHandler OnMultiDigitData;
 
-    protected void raise_OnMultiDigitData(object value0, HIDResponseEventArgs value1)
+    protected void raise_OnMultiDigitData(object sender, HIDResponseEventArgs e)
     {
         MultiDigitEventHandler multiDigitEventHandler = this.OnMultiDigitData;
         if (multiDigitEventHandler != null)
         {
-            multiDigitEventHandler(value0, value1);
+            multiDigitEventHandler(sender, e);
         }
     }
 
     public event AlphaDataEventHandler OnAlphaData;
 
-    protected void raise_OnAlphaData(object value0, HIDResponseEventArgs value1)
+    protected void raise_OnAlphaData(object sender, HIDResponseEventArgs e)
     {
         AlphaDataEventHandler alphaDataEventHandler = this.OnAlphaData;
         if (alphaDataEventHandler != null)
         {
-            alphaDataEventHandler(value0, value1);
+            alphaDataEventHandler(sender, e);
         }
     }
 
     public event IDDataEventHandler OnIDData;
 
-    protected void raise_OnIDData(object value0, HIDResponseEventArgs value1)
+    protected void raise_OnIDData(object sender, HIDResponseEventArgs e)
     {
         IDDataEventHandler idDataEventHandler = this.OnIDData;
         if (idDataEventHandler != null)
         {
-            idDataEventHandler(value0, value1);
+            idDataEventHandler(sender, e);
         }
     }
 
     public event SingleDigitTestDataEventHandler OnSingleDigitTestData;
 
-    protected void raise_OnSingleDigitTestData(object value0, HIDResponseEventArgs value1)
+    protected void raise_OnSingleDigitTestData(object sender, HIDResponseEventArgs e)
     {
         SingleDigitTestDataEventHandler singleDigitTestDataEventHandler = this.OnSingleDigitTestData;
         if (singleDigitTestDataEventHandler != null)
         {
-            singleDigitTestDataEventHandler(value0, value1);
+            singleDigitTestDataEventHandler(sender, e);
         }
     }
 
     public event MultiDigitTestDataEventHandler OnMultiDigitTestData;
 
-    protected void raise_OnMultiDigitTestData(object value0, HIDResponseEventArgs value1)
+    protected void raise_OnMultiDigitTestData(object sender, HIDResponseEventArgs e)
     {
         MultiDigitTestDataEventHandler multiDigitTestDataEventHandler = this.OnMultiDigitTestData;
         if (multiDigitTestDataEventHandler != null)
         {
-            multiDigitTestDataEventHandler(value0, value1);
+            multiDigitTestDataEventHandler(sender, e);
         }
     }
 
     public event HIDEventHandler OnHeartBeat;
 
-    protected void raise_OnHeartBeat(string value0, string value1)
+    protected void raise_OnHeartBeat(string HIDError, string SerialNumber)
     {
         HIDEventHandler hidEventHandler = this.OnHeartBeat;
         if (hidEventHandler != null)
         {
-            hidEventHandler(value0, value1);
+            hidEventHandler(HIDError, SerialNumber);
         }
     }
 
     public event NXTTestMessageHandler OnNXTTestMessage;
 
-    protected void raise_OnNXTTestMessage(object value0, NXTTestResponseEventArgs value1)
+    protected void raise_OnNXTTestMessage(object sender, NXTTestResponseEventArgs e)
     {
         NXTTestMessageHandler nxtTestMessageHandler = this.OnNXTTestMessage;
         if (nxtTestMessageHandler != null)
         {
-            nxtTestMessageHandler(value0, value1);
+            nxtTestMessageHandler(sender, e);
         }
     }
 
     public event NXTTestBlockHandler OnNXTTestBlock;
 
-    protected void raise_OnNXTTestBlock(object value0, NXTTestResponseEventArgs value1)
+    protected void raise_OnNXTTestBlock(object sender, NXTTestResponseEventArgs e)
     {
         NXTTestBlockHandler nxtTestBlockHandler = this.OnNXTTestBlock;
         if (nxtTestBlockHandler != null)
         {
-            nxtTestBlockHandler(value0, value1);
+            nxtTestBlockHandler(sender, e);
         }
     }
 
     public event NXTTestResponseHandler OnNXTTestResponse;
 
-    protected void raise_OnNXTTestResponse(object value0, NXTTestResponseEventArgs value1)
+    protected void raise_OnNXTTestResponse(object sender, NXTTestResponseEventArgs e)
     {
         NXTTestResponseHandler nxtTestResponseHandler = this.OnNXTTestResponse;
         if (nxtTestResponseHandler != null)
         {
-            nxtTestResponseHandler(value0, value1);
+            nxtTestResponseHandler(sender, e);
         }
     }
 
     public event NXTTestSendHandler OnNXTTestSend;
 
-    protected void raise_OnNXTTestSend(object value0, NXTTestResponseEventArgs value1)
+    protected void raise_OnNXTTestSend(object sender, NXTTestResponseEventArgs e)
     {
         NXTTestSendHandler nxtTestSendHandler = this.OnNXTTestSend;
         if (nxtTestSendHandler != null)
         {
-            nxtTestSendHandler(value0, value1);
+            nxtTestSendHandler(sender, e);
         }
     }
 
     public event SentDataHandler OnSentData;
 
-    protected void raise_OnSentData(object value0, byte[] value1)
+    protected void raise_OnSentData(object sender, byte[] Data)
     {
         SentDataHandler sentDataHandler = this.OnSentData;
         if (sentDataHandler != null)
         {
-            sentDataHandler(value0, value1);
+            sentDataHandler(sender, Data);
         }
     }
 
     public event ReceivedDataHandler OnReceivedData;
 
-    protected void raise_OnReceivedData(object value0, byte[] value1)
+    protected void raise_OnReceivedData(object sender, byte[] Data)
     {
         ReceivedDataHandler receivedDataHandler = this.OnReceivedData;
         if (receivedDataHandler != null)
         {
-            receivedDataHandler(value0, value1);
+            receivedDataHandler(sender, Data);
         }
     }
 
     public event GarbageDataHandler OnGarbageData;
 
-    protected void raise_OnGarbageData(object value0, byte[] value1)
+    protected void raise_OnGarbageData(object sender, byte[] Data)
     {
         GarbageDataHandler garbageDataHandler = this.OnGarbageData;
         if (garbageDataHandler != null)
         {
-            garbageDataHandler(value0, value1);
+            garbageDataHandler(sender, Data);
         }
     }
 

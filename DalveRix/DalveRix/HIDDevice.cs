@@ -656,26 +656,26 @@ namespace DalveRix
             return ((receiver != NullReceiver) && receiver.SetPollingMode((byte) iMode, bState));
         }
 
-        protected void raise_NXTTestBlock(object value0, NXTTestResponseEventArgs value1)
+        protected void raise_NXTTestBlock(object sender, NXTTestResponseEventArgs e)
         {
             // raise_* methods forward the caller's sender unchanged. The On* methods instead pass
             // this HIDDevice as sender.
-            this.NXTTestBlock_EventHandler?.Invoke(value0, value1);
+            this.NXTTestBlock_EventHandler?.Invoke(sender, e);
         }
 
-        protected void raise_NXTTestMessage(object value0, NXTTestResponseEventArgs value1)
+        protected void raise_NXTTestMessage(object sender, NXTTestResponseEventArgs e)
         {
-            this.NXTTestMessage_EventHandler?.Invoke(value0, value1);
+            this.NXTTestMessage_EventHandler?.Invoke(sender, e);
         }
 
-        protected void raise_NXTTestResponse(object value0, NXTTestResponseEventArgs value1)
+        protected void raise_NXTTestResponse(object sender, NXTTestResponseEventArgs e)
         {
-            this.NXTTestResponse_EventHandler?.Invoke(value0, value1);
+            this.NXTTestResponse_EventHandler?.Invoke(sender, e);
         }
 
-        protected void raise_NXTTestSend(object value0, NXTTestResponseEventArgs value1)
+        protected void raise_NXTTestSend(object sender, NXTTestResponseEventArgs e)
         {
-            this.NXTTestSend_EventHandler?.Invoke(value0, value1);
+            this.NXTTestSend_EventHandler?.Invoke(sender, e);
         }
 
         public virtual void OnDeviceUserData(object sender, HIDResponseEventArgs e)
@@ -786,120 +786,120 @@ namespace DalveRix
             }
         }
 
-        protected void raise_AlphaData(object value0, HIDResponseEventArgs value1)
+        protected void raise_AlphaData(object sender, HIDResponseEventArgs e)
         {
             alphaDataEventHandler deviceAlphaData_EventHandler = this.DeviceAlphaData_EventHandler;
             if ((deviceAlphaData_EventHandler != null))
             {
-                deviceAlphaData_EventHandler(value0, value1);
+                deviceAlphaData_EventHandler(sender, e);
             }
         }
 
-        protected void raise_GarbageData(object value0, byte[] value1)
+        protected void raise_GarbageData(object sender, byte[] Data)
         {
             GarbageDataHandler garbageData_EventHandler = this.GarbageData_EventHandler;
             if ((garbageData_EventHandler != null))
             {
-                garbageData_EventHandler(value0, value1);
+                garbageData_EventHandler(sender, Data);
             }
         }
 
-        protected void raise_IDData(object value0, HIDResponseEventArgs value1)
+        protected void raise_IDData(object sender, HIDResponseEventArgs e)
         {
             idDataEventHandler idData_EventHandler = this.DeviceIDData_EventHandler;
             if ((idData_EventHandler != null))
             {
-                idData_EventHandler(value0, value1);
+                idData_EventHandler(sender, e);
             }
         }
 
-        protected void raise_MultiDigitData(object value0, HIDResponseEventArgs value1)
+        protected void raise_MultiDigitData(object sender, HIDResponseEventArgs e)
         {
             multiDigitEventHandler multiDigit_EventHandler = this.DeviceMultiDigit_EventHandler;
             if ((multiDigit_EventHandler != null))
             {
-                multiDigit_EventHandler(value0, value1);
+                multiDigit_EventHandler(sender, e);
             }
         }
 
-        protected void raise_MultiDigitTestData(object value0, HIDResponseEventArgs value1)
+        protected void raise_MultiDigitTestData(object sender, HIDResponseEventArgs e)
         {
             multiDigitTestDataEventHandler multiDigitTestData_EventHandler = this.DeviceMultiDigitTestData_EventHandler;
             if ((multiDigitTestData_EventHandler != null))
             {
-                multiDigitTestData_EventHandler(value0, value1);
+                multiDigitTestData_EventHandler(sender, e);
             }
         }
 
-        protected void raise_PresentationData(object value0, HIDResponseEventArgs value1)
+        protected void raise_PresentationData(object sender, HIDResponseEventArgs e)
         {
             presentationEventHandler devicePresentation_EventHandler = this.DevicePresentation_EventHandler;
             if ((devicePresentation_EventHandler != null))
             {
-                devicePresentation_EventHandler(value0, value1);
+                devicePresentation_EventHandler(sender, e);
             }
         }
 
-        protected void raise_QuestionData(object value0, HIDResponseEventArgs value1)
+        protected void raise_QuestionData(object sender, HIDResponseEventArgs e)
         {
             questionEventHandler deviceQuestion_EventHandler = this.DeviceQuestion_EventHandler;
             if ((deviceQuestion_EventHandler != null))
             {
-                deviceQuestion_EventHandler(value0, value1);
+                deviceQuestion_EventHandler(sender, e);
             }
         }
 
-        protected void raise_ReceivedData(object value0, byte[] value1)
+        protected void raise_ReceivedData(object sender, byte[] Data)
         {
             ReceivedDataHandler receivedData_EventHandler = this.ReceivedData_EventHandler;
             if ((receivedData_EventHandler != null))
             {
-                receivedData_EventHandler(value0, value1);
+                receivedData_EventHandler(sender, Data);
             }
         }
 
-        protected void raise_Response(object value0, HIDResponseEventArgs value1)
+        protected void raise_Response(object sender, HIDResponseEventArgs e)
         {
             StdResponseEventHandler response = this.DeviceResponse_EventHandler;
             if ((response != null))
             {
-                response(value0, value1);
+                response(sender, e);
             }
         }
 
-        protected void raise_UserData(object value0, HIDResponseEventArgs value1)
+        protected void raise_UserData(object sender, HIDResponseEventArgs e)
         {
             userDataEventHandler deviceUserData_EventHandler = this.DeviceUserData_EventHandler;
             if ((deviceUserData_EventHandler != null))
             {
-                deviceUserData_EventHandler(value0, value1);
+                deviceUserData_EventHandler(sender, e);
             }
         }
 
-        protected void raise_SentData(object value0, byte[] value1)
+        protected void raise_SentData(object sender, byte[] Data)
         {
             SentDataHandler sentData_EventHandler = this.SentData_EventHandler;
             if ((sentData_EventHandler != null))
             {
-                sentData_EventHandler(value0, value1);
+                sentData_EventHandler(sender, Data);
             }
         }
 
-        protected void raise_HeartBeat(string value0, string value1)
+        protected void raise_HeartBeat(string HIDError, string SerialNumber)
         {
             HIDHeartBeatEventHandler heartBeat_EventHandler = this.HeartBeat_EventHandler;
             if ((heartBeat_EventHandler != null))
             {
-                heartBeat_EventHandler(value0, value1);
+                heartBeat_EventHandler(HIDError, SerialNumber);
             }
         }
 
-        protected void raise_SingleDigitTestData(object value0, HIDResponseEventArgs value1)
+        protected void raise_SingleDigitTestData(object sender, HIDResponseEventArgs e)
         {
             singleDigitTestDataEventHandler singleDigitTestData_EventHandler = this.DeviceSingleDigitTestData_EventHandler;
             if ((singleDigitTestData_EventHandler != null))
             {
-                singleDigitTestData_EventHandler(value0, value1);
+                singleDigitTestData_EventHandler(sender, e);
             }
         }
 
