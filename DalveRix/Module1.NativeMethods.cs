@@ -77,12 +77,12 @@ internal partial class Module1
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void IncrementIterator(bj* p0);
+    internal static extern unsafe void IncrementIterator(MapIteratorBase* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]
     [SuppressUnmanagedCodeSecurity]
-    internal static extern unsafe void DecrementIterator(bj* p0);
+    internal static extern unsafe void DecrementIterator(MapIteratorBase* p0);
 
     [MethodImpl(MethodImplOptions.Unmanaged)]
     [DllImport("DalveRix", CallingConvention = CallingConvention.ThisCall, SetLastError = true)]

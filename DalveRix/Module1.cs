@@ -550,7 +550,7 @@ internal partial class Module1
 
     internal unsafe static void FreeBuffer(bi* p) => delete(*(void**)((nint)p + 4L));
 
-    internal unsafe static StdString* NodeKey(bh._Node* _Pnode) => (StdString*)((nint)_Pnode + 12);
+    internal unsafe static StdString* NodeKey(MapTreeNode._Node* _Pnode) => (StdString*)((nint)_Pnode + 12);
 
     /// <summary>
     /// The right key's data is picked by the same inline-or-heap rule. A negative CompareChars result over
@@ -575,7 +575,7 @@ internal partial class Module1
     [return: MarshalAs(UnmanagedType.U1)]
     internal unsafe static bool IteratorsEqual(MapIterator* p, MapIterator* _Right) => *(int*)p == *(int*)_Right;
 
-    internal unsafe static bh._Node* IteratorNode(bj* p) => *(bh._Node**)p;
+    internal unsafe static MapTreeNode._Node* IteratorNode(MapIteratorBase* p) => *(MapTreeNode._Node**)p;
 
     [return: MarshalAs(UnmanagedType.U1)]
     internal unsafe static bool IsInsideWideString(StdWideString* p, char* _Ptr)
@@ -604,15 +604,15 @@ internal partial class Module1
         return false;
     }
 
-    internal unsafe static bh._Node** LeftLink(bh._Node* _Pnode) => (bh._Node**)_Pnode;
+    internal unsafe static MapTreeNode._Node** LeftLink(MapTreeNode._Node* _Pnode) => (MapTreeNode._Node**)_Pnode;
 
-    internal unsafe static MapValue* NodeValue(bh._Node* _Pnode) => (MapValue*)((nint)_Pnode + 12);
+    internal unsafe static MapValue* NodeValue(MapTreeNode._Node* _Pnode) => (MapValue*)((nint)_Pnode + 12);
 
-    internal unsafe static void DeallocateNode(bk* p, bh._Node* _Ptr, uint __unnamed001) => delete((void*)_Ptr);
+    internal unsafe static void DeallocateNode(MapNodeAllocator* p, MapTreeNode._Node* _Ptr, uint __unnamed001) => delete((void*)_Ptr);
 
     internal unsafe static MapIterator* MoveNext(MapIterator* p)
     {
-        IncrementIterator((bj*)p);
+        IncrementIterator((MapIteratorBase*)p);
         return p;
     }
 
@@ -650,34 +650,34 @@ internal partial class Module1
     /// <summary>
     /// The root is kept in the head node's parent link, so this reads through the head at +4.
     /// </summary>
-    internal unsafe static bh._Node** RootLink(MapTree* p) => (bh._Node**)(*(int*)((nint)p + 4L) + 4);
+    internal unsafe static MapTreeNode._Node** RootLink(MapTree* p) => (MapTreeNode._Node**)(*(int*)((nint)p + 4L) + 4);
 
     /// <summary>
     /// Node layout: left link at 0, parent at +4, right at +8, stored value from +12, colour byte
     /// at +68 and the nil marker at +69.
     /// </summary>
-    internal unsafe static sbyte* NodeColor(bh._Node* _Pnode) => (sbyte*)((nint)_Pnode + 68);
+    internal unsafe static sbyte* NodeColor(MapTreeNode._Node* _Pnode) => (sbyte*)((nint)_Pnode + 68);
 
-    internal unsafe static sbyte* NodeIsNil(bh._Node* _Pnode) => (sbyte*)((nint)_Pnode + 69);
+    internal unsafe static sbyte* NodeIsNil(MapTreeNode._Node* _Pnode) => (sbyte*)((nint)_Pnode + 69);
 
-    internal unsafe static bh._Node** ParentLink(bh._Node* _Pnode) => (bh._Node**)((nint)_Pnode + 4);
+    internal unsafe static MapTreeNode._Node** ParentLink(MapTreeNode._Node* _Pnode) => (MapTreeNode._Node**)((nint)_Pnode + 4);
 
-    internal unsafe static bh._Node** RightLink(bh._Node* _Pnode) => (bh._Node**)((nint)_Pnode + 8);
+    internal unsafe static MapTreeNode._Node** RightLink(MapTreeNode._Node* _Pnode) => (MapTreeNode._Node**)((nint)_Pnode + 8);
 
     /// <summary>
     /// Frees a subtree without rebalancing. Right children go through recursion and the left chain
     /// through the loop, so stack depth follows the tree height, not the node count.
     /// </summary>
-    internal unsafe static void EraseSubtree(MapTree* p, bh._Node* _Rootnode)
+    internal unsafe static void EraseSubtree(MapTree* p, MapTreeNode._Node* _Rootnode)
     {
-        bh._Node* ptr = _Rootnode;
+        MapTreeNode._Node* ptr = _Rootnode;
         // A nonzero byte at +69 marks the nil node, which ends the walk.
         while (*(sbyte*)((nint)ptr + 69) == 0)
         {
-            EraseSubtree(p, *(bh._Node**)((nint)ptr + 8));
+            EraseSubtree(p, *(MapTreeNode._Node**)((nint)ptr + 8));
             // The left link is read before the node is freed, and the value is destroyed before
             // its node.
-            ptr = *(bh._Node**)ptr;
+            ptr = *(MapTreeNode._Node**)ptr;
             MapValue* ptr5 = (MapValue*)((nint)_Rootnode + 12);
             DestroyPair((StringPair*)ptr5);
             delete((void*)_Rootnode);
@@ -696,11 +696,11 @@ internal partial class Module1
 
     internal unsafe static MapValue* PassValue(MapValue* _Val) => _Val;
 
-    internal unsafe static void DestroyAt(bg* _Alval, MapValue* _Pdest) => DestroyPair((StringPair*)_Pdest);
+    internal unsafe static void DestroyAt(MapAllocator* _Alval, MapValue* _Pdest) => DestroyPair((StringPair*)_Pdest);
 
     internal unsafe static MapIterator* MovePrevious(MapIterator* p)
     {
-        DecrementIterator((bj*)p);
+        DecrementIterator((MapIteratorBase*)p);
         return p;
     }
 
@@ -708,7 +708,7 @@ internal partial class Module1
     /// A null destination constructs nothing. If ConstructPair throws, flag stays false and the finally block
     /// runs the two-argument delete that pairs with placement construction.
     /// </summary>
-    internal unsafe static void ConstructAt(bg* _Alval, MapValue* _Pdest, MapValue* _Src)
+    internal unsafe static void ConstructAt(MapAllocator* _Alval, MapValue* _Pdest, MapValue* _Src)
     {
         MapValue* ptr = _Pdest;
         bool flag = false;
@@ -1289,14 +1289,14 @@ internal partial class Module1
     /// This is the block size in bytes for this pool. Release overwrites the first 4 bytes of a
     /// block with the list link.
     /// </summary>
-    internal unsafe static int ItemSize(aq* p) => 52;
+    internal unsafe static int ItemSize(MemPoolT52* p) => 52;
 
     /// <summary>
     /// Pushes mem onto the free list whose head is at +56, storing the old head in the block's
     /// first word, and lowers the count at +60. A null block is ignored. The head is kept as a
     /// 32-bit int, which holds a pointer only in a 32-bit process.
     /// </summary>
-    internal unsafe static void Release(aq* p, void* mem)
+    internal unsafe static void Release(MemPoolT52* p, void* mem)
     {
         if (mem != null)
         {
@@ -1306,11 +1306,11 @@ internal partial class Module1
         }
     }
 
-    internal unsafe static void SetTracked(aq* p) => *(int*)((nint)p + 72L) += -1;
+    internal unsafe static void SetTracked(MemPoolT52* p) => *(int*)((nint)p + 72L) += -1;
 
-    internal unsafe static int ItemSize(ar* p) => 36;
+    internal unsafe static int ItemSize(MemPoolT36* p) => 36;
 
-    internal unsafe static void Release(ar* p, void* mem)
+    internal unsafe static void Release(MemPoolT36* p, void* mem)
     {
         if (mem != null)
         {
@@ -1320,11 +1320,11 @@ internal partial class Module1
         }
     }
 
-    internal unsafe static void SetTracked(ar* p) => *(int*)((nint)p + 72L) += -1;
+    internal unsafe static void SetTracked(MemPoolT36* p) => *(int*)((nint)p + 72L) += -1;
 
-    internal unsafe static int ItemSize(at* p) => 48;
+    internal unsafe static int ItemSize(MemPoolT48* p) => 48;
 
-    internal unsafe static void Release(at* p, void* mem)
+    internal unsafe static void Release(MemPoolT48* p, void* mem)
     {
         if (mem != null)
         {
@@ -1334,11 +1334,11 @@ internal partial class Module1
         }
     }
 
-    internal unsafe static void SetTracked(at* p) => *(int*)((nint)p + 72L) += -1;
+    internal unsafe static void SetTracked(MemPoolT48* p) => *(int*)((nint)p + 72L) += -1;
 
-    internal unsafe static int ItemSize(au* p) => 44;
+    internal unsafe static int ItemSize(MemPoolT44* p) => 44;
 
-    internal unsafe static void Release(au* p, void* mem)
+    internal unsafe static void Release(MemPoolT44* p, void* mem)
     {
         if (mem != null)
         {
@@ -1348,7 +1348,7 @@ internal partial class Module1
         }
     }
 
-    internal unsafe static void SetTracked(au* p) => *(int*)((nint)p + 72L) += -1;
+    internal unsafe static void SetTracked(MemPoolT44* p) => *(int*)((nint)p + 72L) += -1;
 
     /// <summary>
     /// The first word points either at inline storage starting at +4 or at a separate buffer. Only

@@ -12,10 +12,10 @@ namespace Native
     internal struct StringLess { }
     internal struct StringMap { }
     internal struct LLeapHandle { }
-    internal struct aq { }
-    internal struct ar { }
-    internal struct at { }
-    internal struct au { }
+    internal struct MemPoolT52 { }
+    internal struct MemPoolT36 { }
+    internal struct MemPoolT48 { }
+    internal struct MemPoolT44 { }
     internal struct MapTree { }
     internal struct ay { }
     internal struct MapValue { }
@@ -24,11 +24,11 @@ namespace Native
     internal struct bd { }
     internal struct be { }
     internal struct bf { }
-    internal struct bg { }
-    internal struct bh { internal struct _Node { } }
+    internal struct MapAllocator { }
+    internal struct MapTreeNode { internal struct _Node { } }
     internal struct bi { }
-    internal struct bj { }
-    internal struct bk { }
+    internal struct MapIteratorBase { }
+    internal struct MapNodeAllocator { }
     internal struct MessageHandle { }
 }
 
