@@ -1276,8 +1276,7 @@ public partial class HIDReceiver : IDisposable
             }
         }
         int advReceiveMode = AdvReceiveMode;
-        int num = (advReceiveMode > 0) ? 1 : 0;
-        if (1 == (((RIVersion > 2.8) ? 1 : 0) & num))
+        if (RIVersion > 2.8 && advReceiveMode > 0)
         {
             SetPollingMode((byte)advReceiveMode, true);
             _InMultiAnswerMode = advReceiveMode == 109;
