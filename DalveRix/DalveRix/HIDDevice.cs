@@ -1117,9 +1117,9 @@ namespace DalveRix
             // 125 gives '1','2','5'. The hundreds digit is not reduced mod 10, so values of 1000
             // and above produce a non-digit byte, and negative values produce bytes below '0'.
             bMessage[11] = (byte) ((TotalQuestions / 100) + 0x30);
-            long num2 = TotalQuestions / 10;
-            bMessage[12] = (byte) ((num2 % 10L) + 0x30L);
-            bMessage[13] = (byte) (TotalQuestions - ((int) (num2 * 10L)) + 0x30);
+            long tens = TotalQuestions / 10;
+            bMessage[12] = (byte) ((tens % 10L) + 0x30L);
+            bMessage[13] = (byte) (TotalQuestions - ((int) (tens * 10L)) + 0x30);
             for (int j = 14; j <= 34; j++)
             {
                 bMessage[j] = 0;
@@ -1256,9 +1256,9 @@ namespace DalveRix
                 bMessage[9] = 0x40;
             }
             bMessage[11] = (byte) ((TotalQuestions / 100) + 0x30);
-            long num2 = TotalQuestions / 10;
-            bMessage[12] = (byte) ((num2 % 10L) + 0x30L);
-            bMessage[13] = (byte) (TotalQuestions - ((int) (num2 * 10L)) + 0x30);
+            long tens = TotalQuestions / 10;
+            bMessage[12] = (byte) ((tens % 10L) + 0x30L);
+            bMessage[13] = (byte) (TotalQuestions - ((int) (tens * 10L)) + 0x30);
             for (int j = 14; j <= 34; j++)
             {
                 bMessage[j] = 0;
@@ -1295,9 +1295,9 @@ namespace DalveRix
                 bMessage[9] = 0x40;
             }
             bMessage[11] = (byte) ((TotalQuestions / 100) + 0x30);
-            long num2 = TotalQuestions / 10;
-            bMessage[12] = (byte) ((num2 % 10L) + 0x30L);
-            bMessage[13] = (byte) (TotalQuestions - ((int) (num2 * 10L)) + 0x30);
+            long tens = TotalQuestions / 10;
+            bMessage[12] = (byte) ((tens % 10L) + 0x30L);
+            bMessage[13] = (byte) (TotalQuestions - ((int) (tens * 10L)) + 0x30);
             for (int j = 14; j <= 34; j++)
             {
                 bMessage[j] = 0;
