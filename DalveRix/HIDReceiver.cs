@@ -428,7 +428,7 @@ public partial class HIDReceiver : IDisposable
 
     public unsafe void BuildNXTTestSend(byte* data)
     {
-        PacketData value = null;
+        PacketData packetData = null;
         byte[] array = new byte[24];
         int i = 0;
         byte* ptr = data + 3;
@@ -474,20 +474,20 @@ public partial class HIDReceiver : IDisposable
             {
                 oLastLargeSend.Remove(deviceID);
             }
-            value = new PacketData();
-            value.Buffer = new byte[2048];
-            value.Length = 0;
-            value.FinalLength = 0;
-            value.PacketCount = -1;
-            oLargePackets.Add(deviceID, value);
+            packetData = new PacketData();
+            packetData.Buffer = new byte[2048];
+            packetData.Length = 0;
+            packetData.FinalLength = 0;
+            packetData.PacketCount = -1;
+            oLargePackets.Add(deviceID, packetData);
         }
         else
         {
-            oLargePackets.TryGetValue(deviceID, out value);
+            oLargePackets.TryGetValue(deviceID, out packetData);
         }
         if (num == 0)
         {
-            value.Length = 0;
+            packetData.Length = 0;
             int l = 6;
             do
             {
@@ -495,7 +495,7 @@ public partial class HIDReceiver : IDisposable
                 l++;
             }
             while (l < 20);
-            value.PacketCount = 0;
+            packetData.PacketCount = 0;
             int num2 = 8;
             do
             {
@@ -515,18 +515,18 @@ public partial class HIDReceiver : IDisposable
                 num2++;
             }
             while (num2 < 12);
-            value.FinalLength = ((array[8] * 16 + array[9]) * 16 + array[10]) * 16 + array[11];
-            value.Code = Encoding.ASCII.GetString(array, 12, 6);
-            value.Buffer = new byte[value.FinalLength + 16];
+            packetData.FinalLength = ((array[8] * 16 + array[9]) * 16 + array[10]) * 16 + array[11];
+            packetData.Code = Encoding.ASCII.GetString(array, 12, 6);
+            packetData.Buffer = new byte[packetData.FinalLength + 16];
         }
         else if (num == 65535)
         {
             int checksum = 0;
-            if (value.Length < value.FinalLength)
+            if (packetData.Length < packetData.FinalLength)
             {
-                value.PacketCount = -1;
+                packetData.PacketCount = -1;
             }
-            int packetCount = value.PacketCount;
+            int packetCount = packetData.PacketCount;
             bool checksumMatches;
             if (packetCount == -1)
             {
@@ -536,10 +536,10 @@ public partial class HIDReceiver : IDisposable
             else
             {
                 int m = 0;
-                int finalLength = value.FinalLength;
+                int finalLength = packetData.FinalLength;
                 if (0 < finalLength)
                 {
-                    byte[] buffer = value.Buffer;
+                    byte[] buffer = packetData.Buffer;
                     do
                     {
                         checksum = buffer[m] + checksum;
@@ -556,7 +556,7 @@ public partial class HIDReceiver : IDisposable
                 {
                     array[n] = data[n];
                 }
-                NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, value.Buffer, 1, value.FinalLength);
+                NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, packetData.Buffer, 1, packetData.FinalLength);
                 NXTTestSend(e2);
                 byte[] array3 = new byte[36];
                 array3[0] = 2;
@@ -579,8 +579,7 @@ public partial class HIDReceiver : IDisposable
                 while (num5 < 25);
                 array3[35] = 3;
                 oMessages.Enqueue(array3);
-                DateTime value2 = DateTime.Now;
-                oLastLargeSend.Add(deviceID, value2);
+                oLastLargeSend.Add(deviceID, DateTime.Now);
             }
             else
             {
@@ -611,35 +610,35 @@ public partial class HIDReceiver : IDisposable
                 {
                     array4[10] = byte.MaxValue;
                 }
-                array4[11] = (byte)(value.PacketCount / 256 + 128);
-                array4[12] = (byte)(value.PacketCount % 256);
+                array4[11] = (byte)(packetData.PacketCount / 256 + 128);
+                array4[12] = (byte)(packetData.PacketCount % 256);
                 array4[35] = 3;
                 oMessages.Enqueue(array4);
             }
             oLargePackets.Remove(deviceID);
         }
-        else if (value.Length <= value.FinalLength)
+        else if (packetData.Length <= packetData.FinalLength)
         {
-            int packetCount2 = value.PacketCount;
+            int packetCount2 = packetData.PacketCount;
             if (packetCount2 > -1)
             {
                 if (packetCount2 == num - 1)
                 {
-                    value.PacketCount = num;
+                    packetData.PacketCount = num;
                     int num8 = 0;
                     byte* ptr2 = data + 11;
                     int num9 = num * 16 - 16;
                     do
                     {
-                        value.Buffer[num9 + num8] = ptr2[num8];
+                        packetData.Buffer[num9 + num8] = ptr2[num8];
                         num8++;
                     }
                     while (num8 < 16);
-                    value.Length += 16;
+                    packetData.Length += 16;
                 }
                 else if (packetCount2 < num)
                 {
-                    value.PacketCount = -1;
+                    packetData.PacketCount = -1;
                 }
             }
         }
