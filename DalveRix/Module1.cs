@@ -1254,8 +1254,8 @@ internal partial class Module1
             return null;
         }
         p = ParseAttributes(q, p);
-        // Content is parsed by ParseDeep only when ParseAttributes left input, that input is not at its end, and the
-        // state at +44 is still 0.
+        // Content is parsed by ParseDeep only when ParseAttributes left input, that input is not at
+        // its end, and the state at +44 is still 0.
         if (p != null && *p != 0 && *(int*)((nint)q + 44L) == 0)
         {
             return ParseDeep((XMLNode*)q, p, endTag);
@@ -1513,8 +1513,8 @@ internal partial class Module1
     }
 
     /// <summary>
-    /// Clears the startup flags. _cexit and the native state reset run only while initializedNativeFromCCTOR is set, and initializedNativeFromCCTOR
-    /// is cleared so they run once.
+    /// Clears the startup flags. _cexit and the native state reset run only while
+    /// initializedNativeFromCCTOR is set, and initializedNativeFromCCTOR is cleared so they run once.
     /// </summary>
     [SecurityCritical]
     internal unsafe static int ExitCallback(void* cookie)
