@@ -6,8 +6,6 @@ using InterruptedException = java.lang.InterruptedException;
 namespace com.garbeno.responsecardsdk.@internal
 {
 	
-	// Generated from HidReceiver.java
-	
 	[global::IKVM.Attributes.Implements(new string[] {"com.garbeno.responsecardsdk.receiver.Receiver", "com.garbeno.responsecardsdk.internal.MessageProperties"})]
 	abstract internal class HidReceiver : java.lang.Object, com.garbeno.responsecardsdk.receiver.Receiver, MessageProperties
 	{
@@ -113,8 +111,6 @@ namespace com.garbeno.responsecardsdk.@internal
 		
 		internal abstract void setSeed(byte[] seed);
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 74, 203, 107, 114, 104, 114, 104, 255, 10, 73, 226, 57, 129, 241, 69, 226, 61, 129, 145 })]
         internal virtual void close()
         {
@@ -147,8 +143,6 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.Throws(new string[] {"java.lang.InterruptedException"})]
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 162, 19, 109 })]
         internal virtual void acquireHidSemaphore()
@@ -156,15 +150,11 @@ namespace com.garbeno.responsecardsdk.@internal
             hidSemaphore.acquire();
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 162, 24, 109 })]
         internal virtual void releaseHidSemaphore()
         {
             hidSemaphore.release();
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 171, 136, 171, 103, 140, 211, 255, 10, 69, 226, 61, 129, 177 })]
         internal virtual bool isChannelInUse(int chan)
@@ -193,14 +183,10 @@ namespace com.garbeno.responsecardsdk.@internal
             return channelInUse;
         }
 
-        // Generated from HidReceiver.java
-
         public virtual int getChannel()
         {
             return channel;
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 106, 103, 114, 104, 114, 136, 136, 114, 138 })]
         internal virtual void enableParticipantMessages()
@@ -217,8 +203,6 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 121, 103, 114, 104, 114, 136, 136, 114, 138 })]
         internal virtual void disableParticipantMessages()
         {
@@ -234,8 +218,6 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 136, 103, 114, 106 })]
         internal virtual void enablePresenterCard()
         {
@@ -244,8 +226,6 @@ namespace com.garbeno.responsecardsdk.@internal
             waitIfRequired(DEFAULT_WAIT_TIME_MILLIS);
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 143, 103, 114, 106 })]
         internal virtual void disablePresenterCard()
         {
@@ -253,8 +233,6 @@ namespace com.garbeno.responsecardsdk.@internal
             writeQueue.offer(getDisablePresenterCardMessage());
             waitIfRequired(DEFAULT_WAIT_TIME_MILLIS);
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 5, 139, 135, 135, 136, 114, 138 })]
         internal virtual void startPresentation(Question question)
@@ -270,8 +248,6 @@ namespace com.garbeno.responsecardsdk.@internal
                 waitIfRequired(DEFAULT_WAIT_TIME_MILLIS);
             }
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 20, 141, 135, 136, 114, 168, 141 })]
         internal virtual void stopPresentation()
@@ -289,8 +265,6 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 150, 103, 106, 114, 106 })]
         internal virtual void enablePresentationLogin()
         {
@@ -302,8 +276,6 @@ namespace com.garbeno.responsecardsdk.@internal
             waitIfRequired(DEFAULT_WAIT_TIME_MILLIS);
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 158, 103, 114, 106 })]
         internal virtual void disablePresentationLogin()
         {
@@ -312,21 +284,15 @@ namespace com.garbeno.responsecardsdk.@internal
             waitIfRequired(DEFAULT_WAIT_TIME_MILLIS);
         }
 
-        // Generated from HidReceiver.java
-
         internal static void setPresentationListener(com.garbeno.responsecardsdk.presentation.PresentationListener listener)
         {
             presentationListener = listener;
         }
 
-        // Generated from HidReceiver.java
-
         internal static void setSelfPacedSetting(com.garbeno.responsecardsdk.selfpaced.SelfPacedSetting setting)
         {
             selfPacedSetting = setting;
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 59, 107, 114, 106 })]
         internal virtual void startSelfPacedLogins()
@@ -335,8 +301,6 @@ namespace com.garbeno.responsecardsdk.@internal
             writeQueue.offer(getStartSelfPacedLoginsMessage());
             waitIfRequired(DEFAULT_WAIT_TIME_MILLIS);
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 66, 141, 114, 138 })]
         internal virtual void startSelfPacedQuestions()
@@ -349,16 +313,12 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 75, 114, 106 })]
         internal virtual void stopSelfPacedQuestions()
         {
             writeQueue.offer(getStopSelfPacedQuestionsMessage());
             waitIfRequired(DEFAULT_WAIT_TIME_MILLIS);
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 81, 141, 114, 104, 141 })]
         internal virtual void stopSelfPacedLogins()
@@ -372,21 +332,15 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         internal static void setSelfPacedListener(com.garbeno.responsecardsdk.selfpaced.SelfPacedListener listener)
         {
             selfPacedListener = listener;
         }
 
-        // Generated from HidReceiver.java
-
         internal virtual ReceiverState getReceiverState()
         {
             return receiverState;
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 102, 109 })]
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
@@ -394,8 +348,6 @@ namespace com.garbeno.responsecardsdk.@internal
         {
             readWriteLatch.countDown();
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 117, 102, 134, 140, 104 })]
         private void initialize()
@@ -406,8 +358,6 @@ namespace com.garbeno.responsecardsdk.@internal
             startThreads();
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 127, 102, 114 })]
         private void open()
         {
@@ -416,8 +366,6 @@ namespace com.garbeno.responsecardsdk.@internal
             @lock();
             writeQueue.offer(getDeviceIdMessage());
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 135, 255, 10, 69, 226, 61, 129, 145 })]
         private void waitForChannel()
@@ -432,8 +380,6 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 153, 107, 107, 107, 107 })]
         private void initializeQueues()
         {
@@ -442,8 +388,6 @@ namespace com.garbeno.responsecardsdk.@internal
             rawQueue = new java.util.concurrent.LinkedBlockingQueue();
             responseQueue = new java.util.concurrent.LinkedBlockingQueue();
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 145, 107, 108, 107, 108 })]
         private void initializeThreadPools()
@@ -456,8 +400,6 @@ namespace com.garbeno.responsecardsdk.@internal
             parseMessageThreadPool = java.util.concurrent.Executors.newCachedThreadPool();
             responseThreadPool = java.util.concurrent.Executors.newFixedThreadPool(1);
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 161, 140, 108, 140, 125, 146, 108, 140, 134, 18, 230, 69, 125, 125 })]
         private void startThreads()
@@ -486,15 +428,11 @@ namespace com.garbeno.responsecardsdk.@internal
             responseThreadPool.submit(new ListenerEventRunnable(this, responseQueue));
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 191, 114 })]
         private void @lock()
         {
             writeQueue.offer(getLockMessage());
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 198, 127, 3, 136, 104, 255, 5, 74, 226, 57, 129, 255, 11, 69, 226, 61, 129, 145 })]
         private void unlock()
@@ -522,8 +460,6 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 105, 103, 191, 2, 108, 108, 130, 108, 130, 172 })]
         internal virtual void setReceiverState(ReceiverState receiverState)
         {
@@ -546,8 +482,6 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 205, 200, 249, 69, 226, 61, 129, 177 })]
         private void waitIfRequired(int waitTime)
         {
@@ -566,14 +500,10 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         protected internal virtual bool is02Receiver()
         {
             return false;
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 226, 114, 104, 114 })]
         private void getVersionAndChannel()
@@ -582,8 +512,6 @@ namespace com.garbeno.responsecardsdk.@internal
             waitIfRequired(DEFAULT_WAIT_TIME_MILLIS);
             writeQueue.offer(getChannelMessage());
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 159, 41, 130, 136, 108, 147, 117, 232, 61, 232, 70 })]
         private void setQuestionModes(bool status)
@@ -601,8 +529,6 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable((ushort)590)]
         private bool isEnableInvalidResponses()
         {
@@ -610,8 +536,6 @@ namespace com.garbeno.responsecardsdk.@internal
             // true/false questions. With no question, none are sent.
             return question != null && (question is com.garbeno.responsecardsdk.question.SingleResponseMultipleChoice || question is com.garbeno.responsecardsdk.question.TrueFalse);
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 40, 232, 15, 237, 74, 107, 103, 231, 102, 103, 102, 102, 102, 104 })]
         protected internal HidReceiver(com.codeminders.hidapi.HIDDevice hidDevice) : base()
@@ -633,8 +557,6 @@ namespace com.garbeno.responsecardsdk.@internal
             initializeReceiverMode();
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 183, 114, 104, 114, 106 })]
         private void initializeReceiverMode()
         {
@@ -645,8 +567,6 @@ namespace com.garbeno.responsecardsdk.@internal
             writeQueue.offer(getStartPresentationMessage());
             waitIfRequired(DEFAULT_WAIT_TIME_MILLIS);
         }
-
-        // Generated from HidReceiver.java
 
         public virtual string getFirmwareVersion()
         {
@@ -671,8 +591,6 @@ namespace com.garbeno.responsecardsdk.@internal
             return 0;
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 55, 127, 5, 103 })]
         internal virtual void setFirmwareVersion(string firmwareVersion)
         {
@@ -680,14 +598,10 @@ namespace com.garbeno.responsecardsdk.@internal
             this.firmwareVersion = firmwareVersion;
         }
 
-        // Generated from HidReceiver.java
-
         public virtual string getId()
         {
             return id;
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 66, 127, 5, 108, 104 })]
         internal virtual void setId(string id)
@@ -698,8 +612,6 @@ namespace com.garbeno.responsecardsdk.@internal
             this.id = id.ToUpper();
             unlock();
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 78, 137, 144, 115, 103 })]
         public virtual void setChannel(int channel)
@@ -714,8 +626,6 @@ namespace com.garbeno.responsecardsdk.@internal
             this.channel = channel;
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 88, 127, 5, 103, 109 })]
         internal virtual void setChannelInternally(int channel)
         {
@@ -726,35 +636,25 @@ namespace com.garbeno.responsecardsdk.@internal
             setChannelLatch.countDown();
         }
 
-        // Generated from HidReceiver.java
-
         internal virtual bool isQuestion()
         {
             return question != null;
         }
-
-        // Generated from HidReceiver.java
 
         internal virtual bool isParticipantMessageEnabled()
         {
             return participantMessageEnabled;
         }
 
-        // Generated from HidReceiver.java
-
         internal virtual bool isPresenterCardEnabled()
         {
             return presenterCardEnabled;
         }
 
-        // Generated from HidReceiver.java
-
         protected internal virtual byte[] getSessionId()
         {
             return sessionId;
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 97, 109 })]
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
@@ -763,14 +663,10 @@ namespace com.garbeno.responsecardsdk.@internal
             readMessageParsersLatch.countDown();
         }
 
-        // Generated from HidReceiver.java
-
         internal virtual Question getQuestion()
         {
             return question;
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 159, 86, 140, 102 })]
         [global::IKVM.Attributes.Modifiers(global::IKVM.Attributes.Modifiers.Static | global::IKVM.Attributes.Modifiers.Synchronized)]
@@ -784,8 +680,6 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 159, 60, 162, 127, 5, 131, 136 })]
         internal virtual void lockEvent(bool locked)
         {
@@ -797,15 +691,11 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 238, 109 })]
         internal virtual void queueListenerEvent(com.garbeno.responsecardsdk.@internal.ListenerEvent listenerEvent)
         {
             responseQueue.offer(listenerEvent);
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 243, 107, 109 })]
         internal virtual void queueSelfPacedEvent(SelfPacedEvent selfPacedEvent)
@@ -816,16 +706,12 @@ namespace com.garbeno.responsecardsdk.@internal
             responseQueue.offer(selfPacedEvent);
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 249, 109, 106 })]
         internal virtual void queueWriteMessage(byte[] message)
         {
             writeQueue.offer(message);
             waitIfRequired(DEFAULT_WAIT_TIME_MILLIS);
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 255, 107, 109 })]
         internal virtual void responseThreadTerminated()
@@ -836,21 +722,15 @@ namespace com.garbeno.responsecardsdk.@internal
             setReceiverState(ReceiverState.STOPPED);
         }
 
-        // Generated from HidReceiver.java
-
         internal static com.garbeno.responsecardsdk.presentation.PresentationListener getPresentationListener()
         {
             return presentationListener;
         }
 
-        // Generated from HidReceiver.java
-
         internal static com.garbeno.responsecardsdk.selfpaced.SelfPacedListener getSelfPacedListener()
         {
             return selfPacedListener;
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 159, 9, 162, 103, 109 })]
         internal virtual void setChannelInUse(bool channelInUse)
@@ -861,8 +741,6 @@ namespace com.garbeno.responsecardsdk.@internal
             channelInUseLatch.countDown();
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable((ushort)565)]
         public virtual bool isCurrentChannelInUse()
         {
@@ -870,15 +748,11 @@ namespace com.garbeno.responsecardsdk.@internal
             return isChannelInUse(channel);
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable((ushort)570)]
         public virtual bool isChannelInUseSupported()
         {
             return isValidChannelCheckReceiver();
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 242, 130, 198, 107, 210, 73, 98, 130 })]
         [global::IKVM.Attributes.Throws(new string[] {"java.io.IOException", "java.lang.InterruptedException"})]
@@ -898,8 +772,6 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 162, 5, 198, 209, 73, 98, 98 })]
         [global::IKVM.Attributes.Throws(new string[] {"java.io.IOException", "java.lang.InterruptedException"})]
         internal virtual void writeHidMessage(byte[] outBuf)
@@ -915,15 +787,11 @@ namespace com.garbeno.responsecardsdk.@internal
             }
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.LineNumberTable(20)]
         static HidReceiver()
         {
             HidReceiver.LOGGER = org.slf4j.LoggerFactory.getLogger(ikvm.@internal.ClassLiteral<com.garbeno.responsecardsdk.@internal.HidReceiver>.Value);
         }
-
-        // Generated from HidReceiver.java
 
         [global::IKVM.Attributes.InnerClass(null, global::IKVM.Attributes.Modifiers.Private)]
         [global::IKVM.Attributes.SourceFile("HidReceiver.java")]
@@ -931,20 +799,14 @@ namespace com.garbeno.responsecardsdk.@internal
         internal sealed class ReadMessageParserLatchThread : java.lang.Thread
         {
 
-            // Generated from HidReceiver.java
-
             [global::IKVM.Attributes.Modifiers(global::IKVM.Attributes.Modifiers.Final | global::IKVM.Attributes.Modifiers.Synthetic)]
             internal com.garbeno.responsecardsdk.@internal.HidReceiver receiver;
-
-            // Generated from HidReceiver.java
 
             [global::IKVM.Attributes.LineNumberTable((ushort)593)]
             internal ReadMessageParserLatchThread(com.garbeno.responsecardsdk.@internal.HidReceiver receiver) : base()
             {
                 this.receiver = receiver;
             }
-
-            // Generated from HidReceiver.java
 
             [global::IKVM.Attributes.LineNumberTable(new byte[] { 161, 230, 255, 3, 69, 226, 61, 129, 145, 112 })]
             public override void run()
@@ -964,28 +826,20 @@ namespace com.garbeno.responsecardsdk.@internal
 
         }
 
-        // Generated from HidReceiver.java
-
         [global::IKVM.Attributes.InnerClass(null, global::IKVM.Attributes.Modifiers.Private)]
         [global::IKVM.Attributes.SourceFile("HidReceiver.java")]
         [global::IKVM.Attributes.Modifiers(global::IKVM.Attributes.Modifiers.Super)]
         internal sealed class ReadWriteLatchThread : java.lang.Thread
         {
 
-            // Generated from HidReceiver.java
-
             [global::IKVM.Attributes.Modifiers(global::IKVM.Attributes.Modifiers.Final | global::IKVM.Attributes.Modifiers.Synthetic)]
             internal com.garbeno.responsecardsdk.@internal.HidReceiver receiver;
-
-            // Generated from HidReceiver.java
 
             [global::IKVM.Attributes.LineNumberTable((ushort)653)]
             internal ReadWriteLatchThread(com.garbeno.responsecardsdk.@internal.HidReceiver receiver) : base()
             {
                 this.receiver = receiver;
             }
-
-            // Generated from HidReceiver.java
 
             [global::IKVM.Attributes.LineNumberTable(new byte[] { 162, 34, 255, 3, 69, 226, 61, 129, 145, 112 })]
             public override void run()
