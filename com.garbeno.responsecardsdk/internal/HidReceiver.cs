@@ -413,10 +413,8 @@ namespace com.garbeno.responsecardsdk.@internal
             new HidReceiver.ReadWriteLatchThread(this).start();
             threadPool.submit(new ReadRawMessages(rawQueue, this));
             createMessageThreadPool.submit(getCreateReadMessage());
-            // The count of 5 matches READ_QUEUE_POOL_SIZE, one per parser submitted below. If the
-            // pool size changes and this does not, the response thread is either never stopped or
-            // stopped while parsers still run.
-            readMessageParsersLatch = new java.util.concurrent.CountDownLatch(5);
+            // One count per parser submitted below.
+            readMessageParsersLatch = new java.util.concurrent.CountDownLatch(READ_QUEUE_POOL_SIZE);
             new HidReceiver.ReadMessageParserLatchThread(this).start();
             {
                 for (int i = 0; i < READ_QUEUE_POOL_SIZE; i++)
