@@ -22,7 +22,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		[SpecialName]
-		public static void ac()
+		public static new void initializeClass()
 		{
 		}
 		
@@ -337,7 +337,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		static CreateReadMessage02()
 		{
 			// This runs the base class static setup before this class's logger is created.
-			CreateReadMessage.ab();
+			CreateReadMessage.initializeClass();
 			LOGGER = LoggerFactory.getLogger(ikvm.@internal.ClassLiteral<com.garbeno.responsecardsdk.@internal.CreateReadMessage02>.Value);
 		}
 	}

@@ -18,7 +18,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		[SpecialName]
-		public static void ad()
+		public static new void initializeClass()
 		{
 		}
 		
@@ -83,7 +83,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		[LineNumberTable(14)]
 		static CreateReadMessage03()
 		{
-			CreateReadMessage02.ac();
+			CreateReadMessage02.initializeClass();
 			LOGGER = LoggerFactory.getLogger(ikvm.@internal.ClassLiteral<com.garbeno.responsecardsdk.@internal.CreateReadMessage03>.Value);
 		}
 	}

@@ -10,7 +10,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		[SpecialName]
-		public static void ae()
+		public static new void initializeClass()
 		{
 		}
 		
@@ -29,7 +29,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		[HideFromJava]
 		static CreateReadMessage04()
 		{
-			CreateReadMessage03.ad();
+			CreateReadMessage03.initializeClass();
 		}
 	}
 }
