@@ -8,7 +8,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		/// </summary>
 		internal class HidReceiver02:HidReceiver
 		{
-			public HidReceiver02(com.codeminders.hidapi.HIDDevice d):base(d)
+			public HidReceiver02(com.codeminders.hidapi.HIDDevice hidDevice):base(hidDevice)
 			{
 			}
 			
@@ -78,26 +78,26 @@ namespace com.garbeno.responsecardsdk.@internal
 			private const int SESSION_ID_RANGE_END_RESERVED = 16;
 			
 			/// <summary>
-			/// Returns 9 bytes as hex text: 3 random bytes, then 3 bytes of d masked with both keys
-			/// and both random groups, then 3 more random bytes. That gives 18 ASCII characters. d
+			/// Returns 9 bytes as hex text: 3 random bytes, then 3 bytes of deviceId masked with both keys
+			/// and both random groups, then 3 more random bytes. That gives 18 ASCII characters. deviceId
 			/// must hold at least 3 bytes.
 			/// </summary>
-			private byte[] getUnlockData(byte[] d)
+			private byte[] getUnlockData(byte[] deviceId)
 			{
-				byte[] i = new byte[9];
-				java.util.Random l = new java.util.Random();
-				for (int p = 0; p < 3; p++)
+				byte[] unlockData = new byte[9];
+				java.util.Random random = new java.util.Random();
+				for (int i = 0; i < 3; i++)
 				{
-					i[p] = (byte) unchecked((sbyte) l.nextInt());
-					i[p + 6] = (byte) unchecked((sbyte) l.nextInt());
+					unlockData[i] = (byte) unchecked((sbyte) random.nextInt());
+					unlockData[i + 6] = (byte) unchecked((sbyte) random.nextInt());
 					// The middle byte is the ID byte XOR key 1 XOR the first random byte, plus
 					// (key 2 XOR the trailing random byte). The addition wraps around at 8 bits.
-					i[p + 3] = (byte) (unchecked((sbyte) d[p]) ^ (unchecked((sbyte) SECRET_KEY_1[p]) ^ unchecked((sbyte) i[p])));
-					i[p + 3] = (byte) unchecked((sbyte) ((sbyte) i[p + 3] + (unchecked((sbyte) SECRET_KEY_2[p]) ^ unchecked((sbyte) i[p + 6]))));
+					unlockData[i + 3] = (byte) (unchecked((sbyte) deviceId[i]) ^ (unchecked((sbyte) SECRET_KEY_1[i]) ^ unchecked((sbyte) unlockData[i])));
+					unlockData[i + 3] = (byte) unchecked((sbyte) ((sbyte) unlockData[i + 3] + (unchecked((sbyte) SECRET_KEY_2[i]) ^ unchecked((sbyte) unlockData[i + 6]))));
 				}
 				// Hex text makes the payload 18 bytes. With the 6-byte header and the end byte
 				// that is 25 bytes, which matches the length byte 23 in MESSAGE_UNLOCK.
-				return (java.lang.String.instancehelper_getBytes(org.apache.commons.codec.binary.Hex.encodeHexString(i)));
+				return (java.lang.String.instancehelper_getBytes(org.apache.commons.codec.binary.Hex.encodeHexString(unlockData)));
 			}
 			
 			/// <summary>
@@ -209,14 +209,14 @@ namespace com.garbeno.responsecardsdk.@internal
 				return MESSAGE_LOCK;
 			}
 			
-			protected internal override byte[] getUnlockMessage(byte[] d)
+			protected internal override byte[] getUnlockMessage(byte[] deviceId)
 			{
 				byte[] result;
 				try
 				{
 					java.io.ByteArrayOutputStream ros = new java.io.ByteArrayOutputStream();
 					ros.write(MESSAGE_UNLOCK);
-					ros.write(getUnlockData(d));
+					ros.write(getUnlockData(deviceId));
 					ros.write(3);
 					result = ros.toByteArray();
 				}

@@ -6,7 +6,7 @@ namespace com.garbeno.responsecardsdk.@internal
 	/// <summary>Receiver implementation for the RRRF-03 model </summary>
 		internal class HidReceiver03:HidReceiver02
 		{
-			public HidReceiver03(com.codeminders.hidapi.HIDDevice d):base(d)
+			public HidReceiver03(com.codeminders.hidapi.HIDDevice hidDevice):base(hidDevice)
 			{
 			}
 			
@@ -36,23 +36,23 @@ namespace com.garbeno.responsecardsdk.@internal
 			/// <summary>
 			/// Returns 12 raw bytes: masked random group A, the masked ID, and masked random group
 			/// B. setSeed must be called first with at least 4 bytes, otherwise seed is null and
-			/// the call fails. d needs at least 4 bytes.
+			/// the call fails. deviceId needs at least 4 bytes.
 			/// </summary>
-			private byte[] getUnlockData(byte[] d)
+			private byte[] getUnlockData(byte[] deviceId)
 			{
-				byte[] i = new byte[12];
-				java.util.Random l = new java.util.Random();
-				for (int p = 0; p < 4; p++)
+				byte[] unlockData = new byte[12];
+				java.util.Random random = new java.util.Random();
+				for (int i = 0; i < 4; i++)
 				{
-					i[p] = (byte) unchecked((sbyte) l.nextInt());
-					i[p + 8] = (byte) unchecked((sbyte) l.nextInt());
+					unlockData[i] = (byte) unchecked((sbyte) random.nextInt());
+					unlockData[i + 8] = (byte) unchecked((sbyte) random.nextInt());
 					// The ID byte is computed from the unmasked random bytes. Only after that are
 					// both random bytes masked with the seed and a key, so this order must stay.
-					i[p + 4] = (byte) ((unchecked((sbyte) d[p]) ^ unchecked((sbyte) i[p])) + unchecked((sbyte) i[p + 8]));
-					i[p] = (byte) (unchecked((sbyte) i[p]) ^ unchecked((sbyte) seed[p]) ^ unchecked((sbyte) SECRET_KEY_1[p]));
-					i[p + 8] = (byte) (unchecked((sbyte) i[p + 8]) ^ unchecked((sbyte) seed[p]) ^ unchecked((sbyte) SECRET_KEY_2[p]));
+					unlockData[i + 4] = (byte) ((unchecked((sbyte) deviceId[i]) ^ unchecked((sbyte) unlockData[i])) + unchecked((sbyte) unlockData[i + 8]));
+					unlockData[i] = (byte) (unchecked((sbyte) unlockData[i]) ^ unchecked((sbyte) seed[i]) ^ unchecked((sbyte) SECRET_KEY_1[i]));
+					unlockData[i + 8] = (byte) (unchecked((sbyte) unlockData[i + 8]) ^ unchecked((sbyte) seed[i]) ^ unchecked((sbyte) SECRET_KEY_2[i]));
 				}
-				return i;
+				return unlockData;
 			}
 			
 			public override string getModel()
@@ -75,9 +75,9 @@ namespace com.garbeno.responsecardsdk.@internal
 				return new ReadMessageParser03(this, readQueue);
 			}
 			
-			internal override void  setSeed(byte[] sd)
+			internal override void  setSeed(byte[] seed)
 			{
-				seed = sd;
+				this.seed = seed;
 			}
 			
 			protected internal override byte[] getLockMessage()
@@ -85,14 +85,14 @@ namespace com.garbeno.responsecardsdk.@internal
 				return MESSAGE_LOCK;
 			}
 			
-			protected internal override byte[] getUnlockMessage(byte[] unlockDataId)
+			protected internal override byte[] getUnlockMessage(byte[] deviceId)
 			{
 				byte[] result;
 				try
 				{
 					java.io.ByteArrayOutputStream ros = new java.io.ByteArrayOutputStream();
 					ros.write(MESSAGE_UNLOCK);
-					ros.write(getUnlockData(unlockDataId));
+					ros.write(getUnlockData(deviceId));
 					// Unlike the RRRF-02 unlock, there is no end byte 3. The 5-byte header plus 12
 					// data bytes gives 17 bytes, which matches the length byte 15.
 					result = ros.toByteArray();

@@ -18,7 +18,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		
 		private const System.String MODEL = "RRRF-04";
 		
-		public  HidReceiver04(HIDDevice d):base(d)
+		public  HidReceiver04(HIDDevice hidDevice):base(hidDevice)
 		{
 		}
 		
