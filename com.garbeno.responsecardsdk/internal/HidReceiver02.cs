@@ -110,8 +110,8 @@ namespace com.garbeno.responsecardsdk.@internal
 			    int max = SESSION_ID_RANGE_END - SESSION_ID_RANGE_END_RESERVED;  // the top IDs of the range are reserved
 			    
 				java.util.Random random = new java.util.Random();
-				int range = random.nextInt(max - min) + min; 
-				sessionId = java.nio.ByteBuffer.allocate(4).putInt(range).array();
+				int id = random.nextInt(max - min) + min; 
+				sessionId = java.nio.ByteBuffer.allocate(4).putInt(id).array();
 				sessionId = java.util.Arrays.copyOfRange(sessionId, 2, 4);
 			}
 			
@@ -120,9 +120,8 @@ namespace com.garbeno.responsecardsdk.@internal
 			/// there are no valid responses, for example when the question is neither multiple
 			/// choice nor true/false.
 			/// </summary>
-			private byte[] getInvalidResponsesMessage(bool d)
+			private byte[] getInvalidResponsesMessage(bool enable)
 			{
-				int modifier = d?1:0;
 				byte[] message = null;
 				byte[] responseBytes = getValidResponseBytes();
 				int length = responseBytes.Length;
@@ -137,7 +136,7 @@ namespace com.garbeno.responsecardsdk.@internal
 					invalidResponsesMessage[3] = unchecked((byte) 112);
 					invalidResponsesMessage[4] = unchecked((byte) 100);
 					// ASCII '1' enables the list and '0' disables it.
-					invalidResponsesMessage[5] = unchecked((byte) (modifier == 0?48:49));
+					invalidResponsesMessage[5] = unchecked((byte) (enable?49:48));
 					// The key count is sent as an ASCII digit, so 4 keys becomes '4'. Counts of 10
 					// or more go past '9'.
 					invalidResponsesMessage[6] = unchecked((byte) unchecked((sbyte) (48 + length)));
@@ -280,19 +279,17 @@ namespace com.garbeno.responsecardsdk.@internal
 				return bytes;
 			}
 			
-			protected internal override byte[] getPresentationModeMessage(byte mode, bool accessibility)
+			protected internal override byte[] getPresentationModeMessage(byte mode, bool status)
 			{
-				int modifier = mode;
-				int accessibilityModifier = accessibility?1:0;
 				byte[] bytes;
 				try
 				{
 					java.io.ByteArrayOutputStream ros = new java.io.ByteArrayOutputStream();
 					ros.write(MESSAGE_PRESENTATION_MODE);
-					// The mode goes out as a raw byte. The accessibility flag goes out as ASCII
+					// The mode goes out as a raw byte. The status flag goes out as ASCII
 					// '0' or '1'.
-					ros.write(modifier);
-					ros.write(accessibilityModifier == 0?48:49);
+					ros.write(mode);
+					ros.write(status?49:48);
 					ros.write(3);
 					bytes = ros.toByteArray();
 				}
