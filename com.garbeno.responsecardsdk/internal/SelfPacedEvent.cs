@@ -52,17 +52,17 @@ namespace com.garbeno.responsecardsdk.@internal
             int bits = 0;
             if (this.selfPacedSetting.getVersionKeypadInputMode() == global::com.garbeno.responsecardsdk.selfpaced.KeypadInputMode.ALPHA_NUMERIC)
             {
-                bits |= 4;
+                bits |= VERSION_ALPHA_NUMERIC;
             }
             // The lookup goes through SwitchMaps so that a constant absent from KeypadInputMode
             // leaves its slot 0 and adds no bit.
             switch (global::com.garbeno.responsecardsdk.@internal.SelfPacedEvent.SwitchMaps.keypadInputMode[this.selfPacedSetting.getUserIdKeypadInputMode().ordinal()])
             {
                 case 1:
-                    bits |= 32;
+                    bits |= USER_ID_ALPHA_NUMERIC;
                     break;
                 case 2:
-                    bits |= 48;
+                    bits |= USER_ID_NUMERIC;
                     break;
             }
             return bits;
@@ -90,10 +90,9 @@ namespace com.garbeno.responsecardsdk.@internal
 
         protected internal virtual byte[] getSelfPacedResponseMessage(byte status)
         {
-            int value = status;
             // 38-byte frame: status goes in byte 10, bytes 11 to 36 are spaces, byte 37 ends it,
             // and bytes 4 to 9 are overwritten with the device ID.
-            byte[] message = new byte[] { 0, 36, 2, 84, 0, 0, 0, 0, 0, 0, (byte)value, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 3 };
+            byte[] message = new byte[] { 0, 36, 2, 84, 0, 0, 0, 0, 0, 0, status, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 32, 3 };
             java.lang.System.arraycopy(this.getDeviceIdBytes(), 0, message, 4, 6);
             return message;
         }
@@ -106,30 +105,30 @@ namespace com.garbeno.responsecardsdk.@internal
             int bits = 0;
             if (this.selfPacedSetting.isDisplayInitialMessage())
             {
-                bits |= 2;
+                bits |= DISPLAY_INITIAL_MESSAGE;
             }
             switch (global::com.garbeno.responsecardsdk.@internal.SelfPacedEvent.SwitchMaps.finalMessageMode[this.selfPacedSetting.isDisplayFinalMessage().ordinal()])
             {
                 case 1:
-                    bits |= 8;
+                    bits |= DISPLAY_FINAL_MESSAGE_WITH_PROMPT;
                     break;
                 case 2:
-                    bits |= 4;
+                    bits |= DISPLAY_FINAL_MESSAGE_WITH_OUT_PROMPT;
                     break;
             }
             // Bit 16 is always set, whatever the settings.
-            bits |= 16;
+            bits |= NOT_DELAY_SELF_PACED_TOKEN;
             if (this.selfPacedSetting.isDisplayVersionPrompt())
             {
-                bits |= 32;
+                bits |= DISPLAY_VERSION_PROMPT;
             }
             switch (global::com.garbeno.responsecardsdk.@internal.SelfPacedEvent.SwitchMaps.userIdPromptMode[this.selfPacedSetting.isDisplayUserIdPrompt().ordinal()])
             {
                 case 1:
-                    bits |= 64;
+                    bits |= DISPLAY_USER_ID_PROMPT_WITH_PREVIOUS_ID;
                     break;
                 case 2:
-                    bits |= 128;
+                    bits |= DISPLAY_USER_ID_PROMPT_BLANK;
                     break;
             }
             return (byte)bits;
@@ -143,13 +142,13 @@ namespace com.garbeno.responsecardsdk.@internal
             switch (global::com.garbeno.responsecardsdk.@internal.SelfPacedEvent.SwitchMaps.selfPacedMode[mode.ordinal()])
             {
                 case 1:
-                    bits |= 128;
+                    bits |= START_NEW;
                     break;
                 case 2:
-                    bits |= 64;
+                    bits |= RESEND;
                     break;
                 case 3:
-                    bits |= 192;
+                    bits |= INELIGIBLE;
                     break;
             }
             return (byte)bits;
@@ -160,15 +159,10 @@ namespace com.garbeno.responsecardsdk.@internal
         /// </summary>
         protected internal virtual byte getSettingHighBits(bool accepted)
         {
-            int flag = 0;
+            int bits = getSettingHighBits();
             if (accepted)
             {
-                flag = 1;
-            }
-            int bits = getSettingHighBits();
-            if (flag != 0)
-            {
-                bits |= 64;
+                bits |= ACCEPTED;
             }
             return (byte)bits;
         }
