@@ -34,47 +34,45 @@ namespace com.garbeno.responsecardsdk.@internal
 		{
 			// Only the byte at offset 27 of the first message is read; any value other than the
 			// seven listed leaves command unchanged, so it stays null on a fresh event.
-			switch ((sbyte)data[INDEX_COMMAND])
+			switch (data[INDEX_COMMAND])
 			{
-				// Case labels repeat the COMMAND_BYTE_ constants; keep both in step if a code
-				// changes.
-				case 50:
+				case COMMAND_BYTE_START_STOP:
 				{
 					command = PresenterCardCommand.START_STOP;
 					break;
 				}
 
-				case 52:
+				case COMMAND_BYTE_BACK:
 				{
 					command = PresenterCardCommand.BACK;
 					break;
 				}
 
-				case 54:
+				case COMMAND_BYTE_FORWARD:
 				{
 					command = PresenterCardCommand.FORWARD;
 					break;
 				}
 
-				case 55:
+				case COMMAND_BYTE_PROGRAMMABLE_1:
 				{
 					command = PresenterCardCommand.PROGRAMMABLE_1;
 					break;
 				}
 
-				case 56:
+				case COMMAND_BYTE_PROGRAMMABLE_2:
 				{
 					command = PresenterCardCommand.PROGRAMMABLE_2;
 					break;
 				}
 
-				case 57:
+				case COMMAND_BYTE_PROGRAMMABLE_3:
 				{
 					command = PresenterCardCommand.PROGRAMMABLE_3;
 					break;
 				}
 
-				case 58:
+				case COMMAND_BYTE_SHOW_HIDE:
 				{
 					command = PresenterCardCommand.SHOW_HIDE;
 					break;
