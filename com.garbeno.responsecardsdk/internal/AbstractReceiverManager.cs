@@ -166,7 +166,7 @@ namespace com.garbeno.responsecardsdk.@internal
 			HidReceiver02 hidReceiver = null;
 			// A device already attached only has its UID recorded, keeping it from being removed;
 			// it is not opened again.
-			if (isReceiverSupported(1240, 65199, d))
+			if (isReceiverSupported(HidReceiver02.VID, HidReceiver02.PID, d))
 			{
 				text = generateReceiverUid(d);
 				receiverUids.add(text);
@@ -182,7 +182,7 @@ namespace com.garbeno.responsecardsdk.@internal
 					}
 				}
 			}
-			else if (isReceiverSupported(10136, 2, d))
+			else if (isReceiverSupported(HidReceiver03.VID, HidReceiver03.PID, d))
 			{
 				text = generateReceiverUid(d);
 				receiverUids.add(text);
@@ -196,7 +196,7 @@ namespace com.garbeno.responsecardsdk.@internal
 					}
 				}
 			}
-			else if (isReceiverSupported(10136, 1, d))
+			else if (isReceiverSupported(HidReceiver04.VID, HidReceiver04.PID, d))
 			{
 				text = generateReceiverUid(d);
 				receiverUids.add(text);
