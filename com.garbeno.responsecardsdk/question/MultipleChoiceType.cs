@@ -39,7 +39,7 @@ namespace com.garbeno.responsecardsdk.question
 		[global::System.Runtime.CompilerServices.MethodImpl(global::System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
 		[global::IKVM.Attributes.Signature("()V")]
 		[global::IKVM.Attributes.LineNumberTable(8)]
-        private MultipleChoiceType(string d, int i) : base(d, i)
+        private MultipleChoiceType(string name, int ordinal) : base(name, ordinal)
         {
             global::System.GC.KeepAlive(this);
         }
@@ -48,7 +48,7 @@ namespace com.garbeno.responsecardsdk.question
 		[global::IKVM.Attributes.LineNumberTable(8)]
 		public static MultipleChoiceType valueOf(string name)
 		{
-			return (MultipleChoiceType) (object) global::java.lang.Enum.valueOf(global::ikvm.@internal.ClassLiteral<MultipleChoiceType>.Value, name);
+			return (MultipleChoiceType) global::java.lang.Enum.valueOf(global::ikvm.@internal.ClassLiteral<MultipleChoiceType>.Value, name);
 		}
         
         [global::System.Serializable]

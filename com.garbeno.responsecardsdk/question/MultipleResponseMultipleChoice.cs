@@ -60,10 +60,9 @@ namespace com.garbeno.responsecardsdk.question
 		[global::IKVM.Attributes.LineNumberTable(new byte[] { 159, 128, 162, 232, 22, 231, 107, 103, 103 })]
         public MultipleResponseMultipleChoice(MultipleChoiceType multipleChoiceType, bool allowDuplicates)
         {
-            int i = allowDuplicates ? 1 : 0;
             this.responseCount = 2;
             base.setType(multipleChoiceType);
-            this.allowDuplicates = ((int)((sbyte)i)) != 0;
+            this.allowDuplicates = allowDuplicates;
         }
 		
 		/// <summary>
@@ -97,8 +96,7 @@ namespace com.garbeno.responsecardsdk.question
 		
 		public void setAllowDuplicates(bool allowDuplicates)
 		{
-			int i = allowDuplicates ? 1 : 0;
-			this.allowDuplicates = ((int)((sbyte)i)) != 0;
+			this.allowDuplicates = allowDuplicates;
 		}
 		
 		public int getResponseCount()
@@ -171,27 +169,27 @@ namespace com.garbeno.responsecardsdk.question
 		[global::IKVM.Attributes.LineNumberTable(new byte[] { 160, 72, 136, 191, 7, 99, 162, 98, 162, 98, 162, 99, 226, 69, 191, 7, 99, 162, 99, 162, 99, 162, 227, 69, 142 })]
         protected internal override byte getByteValue()
         {
-            int num;
+            int typeValue;
             if (this.isAllowDuplicates())
             {
                 switch (MultipleResponseMultipleChoice.MultipleChoiceTypeSwitch.typeOrdinals[base.getType().ordinal()])
                 {
                     case 1:
-                        num = 11;
+                        typeValue = ALPHA_ALLOW_DUPLICATES_TYPE_VALUE;
                         break;
 
                     case 2:
-                        num = 8;
+                        typeValue = NUMERIC_ALLOW_DUPLICATES_TYPE_VALUE;
                         break;
 
                     case 3:
-                        num = 7;
+                        typeValue = ZERO_BASED_ALLOW_DUPLICATES_TYPE_VALUE;
                         break;
 
                     // If the type is not in the table, it falls back to the alpha code, 11 with
                     // duplicates or 12 without.
                     default:
-                        num = 11;
+                        typeValue = ALPHA_ALLOW_DUPLICATES_TYPE_VALUE;
                         break;
                 }
             }
@@ -200,26 +198,23 @@ namespace com.garbeno.responsecardsdk.question
                 switch (MultipleResponseMultipleChoice.MultipleChoiceTypeSwitch.typeOrdinals[base.getType().ordinal()])
                 {
                     case 1:
-                        num = 12;
+                        typeValue = ALPHA_NO_DUPLICATES_TYPE_VALUE;
                         break;
 
                     case 2:
-                        num = 10;
+                        typeValue = NUMERIC_NO_DUPLICATES_TYPE_VALUE;
                         break;
 
                     case 3:
-                        num = 9;
+                        typeValue = ZERO_BASED_NO_DUPLICATES_TYPE_VALUE;
                         break;
 
                     default:
-                        num = 12;
+                        typeValue = ALPHA_NO_DUPLICATES_TYPE_VALUE;
                         break;
                 }
             }
-            // The sbyte casts wrap counts of 8 or more to negative values. The final byte cast
-            // restores the same bit pattern, so 171 stays 171.
-            int num2 = (sbyte)(num | (sbyte)(this.responseCount * 16));
-            return (byte)num2;
+            return (byte)(typeValue | this.responseCount * 16);
         }
         
         /// <summary>

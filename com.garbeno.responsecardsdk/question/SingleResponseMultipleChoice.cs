@@ -123,28 +123,26 @@ namespace com.garbeno.responsecardsdk.question
 		[global::IKVM.Attributes.LineNumberTable(new byte[] { 85, 191, 7, 98, 162, 98, 162, 98, 130, 194 })]
         protected internal override byte getByteValue()
         {
-            int num;
+            int typeValue;
             switch (SingleResponseMultipleChoice.MultipleChoiceTypeSwitch.typeOrdinals[base.getType().ordinal()])
             {
                 case 1:
-                    num = 0;
+                    typeValue = ALPHA_TYPE_VALUE;
                     break;
 
                 case 2:
-                    num = 2;
+                    typeValue = NUMERIC_TYPE_VALUE;
                     break;
 
                 case 3:
-                    num = 1;
+                    typeValue = ZERO_BASED_TYPE_VALUE;
                     break;
 
                 default:
-                    num = 0;
+                    typeValue = ALPHA_TYPE_VALUE;
                     break;
             }
-            // The sbyte casts wrap counts of 8 or more. The byte cast restores the same bit
-            // pattern, so 162 stays 162.
-            return (byte)(sbyte)(num | (sbyte)(this.answerChoiceCount * 16));
+            return (byte)(typeValue | this.answerChoiceCount * 16);
         }
         
         [global::IKVM.Attributes.LineNumberTable(new byte[] { 159, 137, 133, 112, 117 })]
