@@ -87,7 +87,6 @@ namespace com.garbeno.responsecardsdk.@internal
         /// </summary>
         virtual protected internal byte[] getMultiMessageBytes(java.util.List data, int totalLength, int start, int sizeHint)
         {
-            ListenerEvent enclosingInstance = this;
             byte[] responseBytes = new byte[getMultiMessageBytesSize(totalLength, sizeHint)];
             int messageID = 0;
             int responseBytesPosition = 0;
@@ -95,7 +94,7 @@ namespace com.garbeno.responsecardsdk.@internal
             while (iter.hasNext())
             {
                 byte[] block = (byte[])iter.next();
-                int blockID = enclosingInstance.getMultiMessageMessageId(block);
+                int blockID = getMultiMessageMessageId(block);
                 if (blockID == messageID + 1)
                 {
                     if (block.Length < start + sizeHint || responseBytesPosition + sizeHint > responseBytes.Length)

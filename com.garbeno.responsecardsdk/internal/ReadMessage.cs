@@ -34,10 +34,9 @@ namespace com.garbeno.responsecardsdk.@internal
 			})]
         public void addMessage(byte[] message, bool checkDuplicate)
 		{
-			int l = checkDuplicate ? 1 : 0;
 			// With checkDuplicate, a packet whose byte 11 equals the running count is skipped as a
 			// repeat; messages must be at least 12 bytes long.
-			if (l == 0 || (l != 0 && (sbyte)messageCount != (sbyte)message[11]))
+			if (!checkDuplicate || (sbyte)messageCount != (sbyte)message[11])
 			{
 				messages.add(message);
 				// Wraps from 255 to 0 on the first add, so the count goes 0, 1, 2 and repeats

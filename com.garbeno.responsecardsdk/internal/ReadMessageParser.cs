@@ -19,7 +19,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		protected internal HidReceiver hidReceiver;
 
 		[global::IKVM.Attributes.Signature("(Ljava/util/List<[B>;)V")]
-		protected internal abstract void parseMessages(global::java.util.List p0);
+		protected internal abstract void parseMessages(global::java.util.List messageList);
 
 		[global::System.Runtime.CompilerServices.MethodImpl(global::System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
 		[global::IKVM.Attributes.Signature("(Lcom/garbeno/responsecardsdk/internal/HidReceiver;Ljava/util/concurrent/BlockingQue" +
