@@ -19,7 +19,7 @@ namespace com.garbeno.responsecardsdk.presentation
 		/// Serialization constructor, so the exception can be rebuilt from serialized data.
 		/// </summary>
 		[global::IKVM.Attributes.HideFromJava]
-		protected PresentationQuestionMissingException(global::System.Runtime.Serialization.SerializationInfo d, global::System.Runtime.Serialization.StreamingContext i) : base(d, i)
+		protected PresentationQuestionMissingException(global::System.Runtime.Serialization.SerializationInfo info, global::System.Runtime.Serialization.StreamingContext context) : base(info, context)
 		{
 		}
 	}

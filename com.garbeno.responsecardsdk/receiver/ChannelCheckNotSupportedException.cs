@@ -15,7 +15,7 @@ namespace com.garbeno.responsecardsdk.receiver
 		}
 		
 		[global::IKVM.Attributes.HideFromJava]
-		protected ChannelCheckNotSupportedException(global::System.Runtime.Serialization.SerializationInfo d, global::System.Runtime.Serialization.StreamingContext i) : base(d, i)
+		protected ChannelCheckNotSupportedException(global::System.Runtime.Serialization.SerializationInfo info, global::System.Runtime.Serialization.StreamingContext context) : base(info, context)
 		{
 		}
 	}
