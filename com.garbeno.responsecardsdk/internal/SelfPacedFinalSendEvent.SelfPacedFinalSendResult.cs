@@ -17,9 +17,9 @@ namespace com.garbeno.responsecardsdk.@internal
             internal SelfPacedFinalSendEvent owner;
 
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-            public SelfPacedFinalSendResult(SelfPacedFinalSendEvent obj, bool valid) : base()
+            public SelfPacedFinalSendResult(SelfPacedFinalSendEvent owner, bool valid) : base()
             {
-                this.owner = obj;
+                this.owner = owner;
                 this.setValid(valid);
             }
 
@@ -32,7 +32,7 @@ namespace com.garbeno.responsecardsdk.@internal
             }
 
             [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
-            public SelfPacedFinalSendResult(SelfPacedFinalSendEvent event_) : this(event_, false)
+            public SelfPacedFinalSendResult(SelfPacedFinalSendEvent owner) : this(owner, false)
             {
             }
 
@@ -42,7 +42,7 @@ namespace com.garbeno.responsecardsdk.@internal
                 java.util.Date date = new java.util.Date();
                 // A valid verdict counts only for 3000 ms after it was set. An invalid or older
                 // verdict always reads false.
-                if (this.valid && date.getTime() - this.timestamp.getTime() < 3000L)
+                if (this.valid && date.getTime() - this.timestamp.getTime() < EXPIRATION_MILLISECONDS)
                 {
                     return true;
                 }

@@ -35,18 +35,18 @@ namespace com.garbeno.responsecardsdk.@internal
             if (bytes.Length > 2)
             {
                 parseStartMessage(bytes[0]);
-                byte[] array = bytes[bytes.Length - 1];
-                if (isFinalMessage(array))
+                byte[] finalMessage = bytes[bytes.Length - 1];
+                if (isFinalMessage(finalMessage))
                 {
-                    parseFinalMessage(array);
-                    java.util.List list = new java.util.ArrayList();
+                    parseFinalMessage(finalMessage);
+                    java.util.List responseMessages = new java.util.ArrayList();
                     // The frames between the first and the last are the payload, passed on in
                     // order.
                     for (int i = 1; i < bytes.Length - 1; i++)
                     {
-                        list.add(bytes[i]);
+                        responseMessages.add(bytes[i]);
                     }
-                    parseResponseMessages(list);
+                    parseResponseMessages(responseMessages);
                 }
             }
         }
@@ -78,11 +78,11 @@ namespace com.garbeno.responsecardsdk.@internal
         {
             // Rebuilds the payload to totalLength bytes from the response frames, starting each
             // frame at offset 12 or 16 as getMultiMessageBytes defines.
-            byte[] array = getMultiMessageBytes(responseMessages, totalLength, 12, 16);
-            validChecksum = isValidChecksum(array, (byte) checksum);
+            byte[] payload = getMultiMessageBytes(responseMessages, totalLength, 12, 16);
+            validChecksum = isValidChecksum(payload, checksum);
             // Responses are parsed only when the checksum holds, so responsesReady stays false and
             // no responses reach the listener for a corrupt payload.
-            parseResponses(array);
+            parseResponses(payload);
             responsesReady = validChecksum;
             // The verdict is stored per device id so a later lone final frame gets the same
             // answer.
@@ -101,7 +101,7 @@ namespace com.garbeno.responsecardsdk.@internal
 
         private void parseChecksum(byte[] bytes)
         {
-            checksum = (byte)((sbyte)bytes[15]);
+            checksum = bytes[15];
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
@@ -110,26 +110,26 @@ namespace com.garbeno.responsecardsdk.@internal
             if (bytes != null && validChecksum)
             {
                 com.garbeno.responsecardsdk.selfpaced.QuestionList questionList = (com.garbeno.responsecardsdk.selfpaced.QuestionList)SelfPacedEvent.QUESTION_LIST_MAP.get(device.getId());
-                int num = 0;
-                int num2 = 0;
+                int responseStart = 0;
+                int questionIndex = 0;
                 // A separator byte 28 is appended so the last answer is closed like the others.
                 // For example, "A",28,"B" gives two responses, A and B.
-                byte[] array2 = java.util.Arrays.copyOf(bytes, bytes.Length + 1);
-                array2[array2.Length - 1] = 28;
-                for (int i = 0; i < array2.Length; i++)
+                byte[] separatedBytes = java.util.Arrays.copyOf(bytes, bytes.Length + 1);
+                separatedBytes[separatedBytes.Length - 1] = 28;
+                for (int i = 0; i < separatedBytes.Length; i++)
                 {
-                    if ((sbyte)array2[i] == 28)
+                    if ((sbyte)separatedBytes[i] == 28)
                     {
                         // The question is chosen by the number of responses parsed so far, so
                         // answers must arrive in question order. This needs a question list
                         // already stored for the device and no more answers than questions.
                         com.garbeno.responsecardsdk.@internal.Question question = (com.garbeno.responsecardsdk.@internal.Question)questionList.getQuestions().get(responses.size());
-                        com.garbeno.responsecardsdk.Response response = SelfPacedResponseReceivedEvent.getResponse(java.util.Arrays.copyOfRange(array2, num, i), question);
+                        com.garbeno.responsecardsdk.Response response = SelfPacedResponseReceivedEvent.getResponse(java.util.Arrays.copyOfRange(separatedBytes, responseStart, i), question);
                         response.setDevice(device);
-                        response.setQuestionIndex(java.lang.Integer.valueOf(num2));
+                        response.setQuestionIndex(java.lang.Integer.valueOf(questionIndex));
                         responses.add(response);
-                        num = i + 1;
-                        num2++;
+                        responseStart = i + 1;
+                        questionIndex++;
                     }
                 }
             }
@@ -142,7 +142,7 @@ namespace com.garbeno.responsecardsdk.@internal
 
         public byte getChecksum()
         {
-            return (byte) checksum;
+            return checksum;
         }
 
         [S("()Ljava/util/List<Lcom/garbeno/responsecardsdk/Response;>;")]
@@ -177,12 +177,11 @@ namespace com.garbeno.responsecardsdk.@internal
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         public override byte[] getWriteMessage()
         {
-            byte[] array = getSelfPacedResponseMessage((byte) 118);
+            byte[] message = getSelfPacedResponseMessage((byte) 118);
             // Byte 11 tells the keypad whether the payload was accepted: 1 if the checksum held, 0
             // if not.
-            sbyte b = (!validChecksum) ? unchecked((sbyte)0) : unchecked((sbyte)1);
-            array[11] = (byte)b;
-            return array;
+            message[11] = (byte) (validChecksum ? 1 : 0);
+            return message;
         }
 
         static SelfPacedFinalSendEvent()
