@@ -28,17 +28,17 @@ namespace com.garbeno.responsecardsdk.@internal
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         public override byte[] getWriteMessage()
         {
-            byte[] bs = getSelfPacedResponseMessage(unchecked((byte) -10));
+            byte[] message = getSelfPacedResponseMessage(unchecked((byte) -10));
             // Both texts are right-padded to fixed widths so the byte copies below always have
             // enough source bytes: 16 for the top line, 10 for the bottom. Text longer than that
             // is cut to the field width by the copy, not by the pad.
-            byte[] array = Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.rightPad(finalMessage.getTopMessage(), 16, ' '));
-            byte[] array2 = Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.rightPad(finalMessage.getBottomMessage(), 10, ' '));
+            byte[] topMessage = Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.rightPad(finalMessage.getTopMessage(), 16, ' '));
+            byte[] bottomMessage = Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.rightPad(finalMessage.getBottomMessage(), 10, ' '));
             // Top text fills bytes 11 to 26 and bottom text fills bytes 27 to 36, so the response
             // message must be at least 37 bytes long.
-            Array.Copy(array, 0, bs, 11, 16);
-            Array.Copy(array2, 0, bs, 27, 10);
-            return bs;
+            Array.Copy(topMessage, 0, message, 11, 16);
+            Array.Copy(bottomMessage, 0, message, 27, 10);
+            return message;
         }
     }
 }

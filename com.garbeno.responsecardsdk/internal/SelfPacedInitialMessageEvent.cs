@@ -24,12 +24,12 @@ namespace com.garbeno.responsecardsdk.@internal
         {
             // The layout is the reverse of the closing screen. The 16-byte bottom text goes at
             // bytes 11 to 26 and the 10-byte top text at bytes 27 to 36.
-            byte[] bs = getSelfPacedResponseMessage(unchecked((byte) -9));
-            byte[] array = Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.rightPad(displayMessage.getTopMessage(), 10, ' '));
-            byte[] array2 = Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.rightPad(displayMessage.getBottomMessage(), 16, ' '));
-            Array.Copy(array2, 0, bs, 11, 16);
-            Array.Copy(array, 0, bs, 27, 10);
-            return bs;
+            byte[] message = getSelfPacedResponseMessage(unchecked((byte) -9));
+            byte[] topMessage = Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.rightPad(displayMessage.getTopMessage(), 10, ' '));
+            byte[] bottomMessage = Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.rightPad(displayMessage.getBottomMessage(), 16, ' '));
+            Array.Copy(bottomMessage, 0, message, 11, 16);
+            Array.Copy(topMessage, 0, message, 27, 10);
+            return message;
         }
     }
 }

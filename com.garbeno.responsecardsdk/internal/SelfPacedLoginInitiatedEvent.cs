@@ -89,16 +89,16 @@ namespace com.garbeno.responsecardsdk.@internal
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         public override byte[] getWriteMessage()
         {
-            byte[] bs = getSelfPacedResponseMessage(unchecked((byte) -15));
-            sbyte b = (sbyte) getSettingHighBits(selfPacedMode);
-            sbyte b2 = (sbyte) getSettingLowBits();
+            byte[] message = getSelfPacedResponseMessage(unchecked((byte) -15));
+            byte highBits = getSettingHighBits(selfPacedMode);
+            byte lowBits = getSettingLowBits();
             // The token is left-padded with '0' to six characters; a token longer than six has its
             // extra characters dropped by the copy.
-            byte[] array = System.Text.Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.leftPad(selfPacedToken, 6, '0'));
-            bs[11] = (byte) b;
-            bs[12] = (byte) b2;
-            Array.Copy(array, 0, bs, 13, 6);
-            return bs;
+            byte[] token = System.Text.Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.leftPad(selfPacedToken, 6, '0'));
+            message[11] = highBits;
+            message[12] = lowBits;
+            Array.Copy(token, 0, message, 13, 6);
+            return message;
         }
     }
 }

@@ -23,23 +23,22 @@ namespace com.garbeno.responsecardsdk.@internal
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         private byte[] getQuestionBlock()
         {
-            int num = questionList.getQuestions().size();
+            int questionCount = questionList.getQuestions().size();
             // The range byte is read signed and offset by 128 to give the block index, and each
             // block holds 25 questions. A raw byte of 0x81 is -127 signed, so it is block 1,
             // starting at question 25.
-            int num2 = ((sbyte) questionRange - -128
-            ) * 25;
+            int firstQuestion = ((sbyte) questionRange + 128) * QUESTION_RANGE_SIZE;
             // A full block is sent when at least 25 questions remain. Otherwise the remainder is
             // sent: 60 questions give 25, 25, then 10. When the count is an exact multiple of 25,
             // asking past the last block gives an empty block.
-            int newSize = ((num >= num2 + 25) ? 25 : num % 25);
-            byte[] array = new byte[newSize];
+            int newSize = ((questionCount >= firstQuestion + QUESTION_RANGE_SIZE) ? QUESTION_RANGE_SIZE : questionCount % QUESTION_RANGE_SIZE);
+            byte[] block = new byte[newSize];
             for (int i = 0; i < newSize; i++)
             {
-                com.garbeno.responsecardsdk.@internal.Question question = (com.garbeno.responsecardsdk.@internal.Question)questionList.getQuestions().get(num2 + i);
-                array[i] = (byte)question.getByteValue();
+                com.garbeno.responsecardsdk.@internal.Question question = (com.garbeno.responsecardsdk.@internal.Question)questionList.getQuestions().get(firstQuestion + i);
+                block[i] = question.getByteValue();
             }
-            return array;
+            return block;
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
@@ -61,12 +60,12 @@ namespace com.garbeno.responsecardsdk.@internal
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         public override byte[] getWriteMessage()
         {
-            byte[] bs = getSelfPacedResponseMessage(unchecked((byte) -121));
-            byte[] array = getQuestionBlock();
+            byte[] message = getSelfPacedResponseMessage(unchecked((byte) -121));
+            byte[] block = getQuestionBlock();
             // The range byte is echoed back so the keypad can match the block to its request.
-            bs[11] = (byte) questionRange;
-            Array.Copy(array, 0, bs, 12, array.Length);
-            return bs;
+            message[11] = questionRange;
+            Array.Copy(block, 0, message, 12, block.Length);
+            return message;
         }
     }
 }

@@ -23,16 +23,16 @@ namespace com.garbeno.responsecardsdk.@internal
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
         public override byte[] getWriteMessage()
         {
-            byte[] bs = getSelfPacedResponseMessage(unchecked((byte) -12));
-            sbyte b = (sbyte) getSettingHighBits(com.garbeno.responsecardsdk.selfpaced.SelfPacedMode.RESEND);
-            sbyte b2 = (sbyte) getSettingLowBits();
+            byte[] message = getSelfPacedResponseMessage(unchecked((byte) -12));
+            byte highBits = getSettingHighBits(com.garbeno.responsecardsdk.selfpaced.SelfPacedMode.RESEND);
+            byte lowBits = getSettingLowBits();
             // The question count is sent as three zero-padded ASCII digits, so 7 becomes "007".
             // Counts over 999 lose their trailing digits in the 3-byte copy.
-            byte[] array = System.Text.Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.leftPad(System.Convert.ToString(questionList.getQuestions().size()), 3, '0'));
-            bs[11] = (byte) b;
-            bs[12] = (byte) b2;
-            Array.Copy(array, 0, bs, 13, 3);
-            return bs;
+            byte[] questionCount = System.Text.Encoding.ASCII.GetBytes(org.apache.commons.lang.StringUtils.leftPad(System.Convert.ToString(questionList.getQuestions().size()), 3, '0'));
+            message[11] = highBits;
+            message[12] = lowBits;
+            Array.Copy(questionCount, 0, message, 13, 3);
+            return message;
         }
     }
 }
