@@ -133,17 +133,14 @@ namespace com.garbeno.responsecardsdk.@internal
 			// Packets are added in argument order. With no arguments, an empty ReadMessage is
 			// returned.
 			com.garbeno.responsecardsdk.@internal.ReadMessage readMessage = new com.garbeno.responsecardsdk.@internal.ReadMessage();
-			byte[][] array = messages;
-			int num = array.Length;
 			int i = 0;
 			while (true)
 			{
-				if (i >= num)
+				if (i >= messages.Length)
 				{
 					break;
 				}
-				byte[] bs = array[i];
-				readMessage.addMessage(bs, false);
+				readMessage.addMessage(messages[i], false);
 				i++;
 			}
 			return readMessage;

@@ -24,13 +24,11 @@ namespace com.garbeno.responsecardsdk.selfpaced
 			}
 			if (selfPacedSetting.getReceivers() == null || selfPacedSetting.getReceivers().size() == 0)
 			{
-				string message = "Receiver is required!";
-				throw new SelfPacedSettingMissingException(message);
+				throw new SelfPacedSettingMissingException("Receiver is required!");
 			}
 			if (selfPacedSetting.getSelfPacedListener() == null)
 			{
-				string message2 = "SelfPacedListener is required!";
-				throw new SelfPacedSettingMissingException(message2);
+				throw new SelfPacedSettingMissingException("SelfPacedListener is required!");
 			}
 		}
 

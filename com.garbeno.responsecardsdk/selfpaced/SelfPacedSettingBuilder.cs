@@ -85,9 +85,7 @@ namespace com.garbeno.responsecardsdk.selfpaced
 
 		public virtual SelfPacedSettingBuilder setDisplayInitialMessage(bool displayInitialMessage)
 		{
-			// Round-trips the bool through an int; the stored value equals the argument.
-			int num = (displayInitialMessage ? 1 : 0);
-			this.displayInitialMessage = ((num != 0) ? true : false);
+			this.displayInitialMessage = displayInitialMessage;
 			return this;
 		}
 
@@ -98,8 +96,7 @@ namespace com.garbeno.responsecardsdk.selfpaced
 
 		public virtual SelfPacedSettingBuilder setDisplayVersionPrompt(bool displayVersionPrompt)
 		{
-			int num = (displayVersionPrompt ? 1 : 0);
-			this.displayVersionPrompt = ((num != 0) ? true : false);
+			this.displayVersionPrompt = displayVersionPrompt;
 			return this;
 		}
 
