@@ -31,12 +31,12 @@ namespace com.garbeno.responsecardsdk.@internal
 
 		public virtual bool isValidLogin() => validLogin;
 
-		private void parseParticipant(byte[] d)
+		private void parseParticipant(byte[] data)
 		{
 			participant = new Participant();
 			// Takes bytes 12-26 of the first packet as the participant ID, trimmed of padding; a
 			// packet shorter than 12 bytes throws.
-			participant.setId(java.lang.String.instancehelper_trim(java.lang.String.newhelper(Arrays.copyOfRange(d, 12, 27))));
+			participant.setId(java.lang.String.instancehelper_trim(java.lang.String.newhelper(Arrays.copyOfRange(data, 12, 27))));
 		}
 
 		public override void parse(params byte[][] messages)
@@ -102,12 +102,12 @@ namespace com.garbeno.responsecardsdk.@internal
 				32,
 				3
 			};
-			int num = (!validLogin) ? 1 : 2;
+			int verdict = (!validLogin) ? 1 : 2;
 			// Pads the keypad ID to six digits, e.g. "42" becomes "000042"; an ID longer than six
 			// characters is left whole and only its first six bytes are copied.
 			byte[] bytes = java.lang.String.instancehelper_getBytes(StringUtils.leftPad(device.getId(), 6, '0'));
 			Array.Copy(bytes, 0, array, 4, 6);
-			array[11] = (byte)num;
+			array[11] = (byte)verdict;
 			// Needs sessionId set first with at least two bytes, or Array.Copy throws.
 			Array.Copy(sessionId, 0, array, 12, 2);
 			return array;
