@@ -77,13 +77,13 @@ namespace com.garbeno.responsecardsdk.@internal
 		{
 			try
 			{
-				HIDDeviceInfo[] array = getAllHidDevices();
+				HIDDeviceInfo[] devices = getAllHidDevices();
 				Thread.sleep(HID_DEVICE_WAIT);
-				if (array != null)
+				if (devices != null)
 				{
-					for (int num = 0; num < array.Length; num++)
+					for (int i = 0; i < devices.Length; i++)
 					{
-						filterTurningReceiver(array[num]);
+						filterTurningReceiver(devices[i]);
 					}
 				}
 				// Must run after the scan, or every receiver would be reported removed on every
@@ -161,59 +161,59 @@ namespace com.garbeno.responsecardsdk.@internal
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		private void filterTurningReceiver(HIDDeviceInfo d)
 		{
-			int num = 0;
-			string text = null;
+			bool opened = false;
+			string uid = null;
 			HidReceiver02 hidReceiver = null;
 			// A device already attached only has its UID recorded, keeping it from being removed;
 			// it is not opened again.
 			if (isReceiverSupported(HidReceiver02.VID, HidReceiver02.PID, d))
 			{
-				text = generateReceiverUid(d);
-				receiverUids.add(text);
-				if (!attachedReceivers.containsKey(text))
+				uid = generateReceiverUid(d);
+				receiverUids.add(uid);
+				if (!attachedReceivers.containsKey(uid))
 				{
-					HIDDevice hIDDevice = d.open();
+					HIDDevice hidDevice = d.open();
 					// A device that fails to open is still marked seen, but nothing is added or
 					// announced.
-					if (hIDDevice != null)
+					if (hidDevice != null)
 					{
-						hidReceiver = new HidReceiver02(hIDDevice);
-						num = 1;
+						hidReceiver = new HidReceiver02(hidDevice);
+						opened = true;
 					}
 				}
 			}
 			else if (isReceiverSupported(HidReceiver03.VID, HidReceiver03.PID, d))
 			{
-				text = generateReceiverUid(d);
-				receiverUids.add(text);
-				if (!attachedReceivers.containsKey(text))
+				uid = generateReceiverUid(d);
+				receiverUids.add(uid);
+				if (!attachedReceivers.containsKey(uid))
 				{
-					HIDDevice hIDDevice2 = d.open();
-					if (hIDDevice2 != null)
+					HIDDevice hidDevice = d.open();
+					if (hidDevice != null)
 					{
-						hidReceiver = new HidReceiver03(hIDDevice2);
-						num = 1;
+						hidReceiver = new HidReceiver03(hidDevice);
+						opened = true;
 					}
 				}
 			}
 			else if (isReceiverSupported(HidReceiver04.VID, HidReceiver04.PID, d))
 			{
-				text = generateReceiverUid(d);
-				receiverUids.add(text);
-				if (!attachedReceivers.containsKey(text))
+				uid = generateReceiverUid(d);
+				receiverUids.add(uid);
+				if (!attachedReceivers.containsKey(uid))
 				{
-					HIDDevice hIDDevice3 = d.open();
-					if (hIDDevice3 != null)
+					HIDDevice hidDevice = d.open();
+					if (hidDevice != null)
 					{
-						hidReceiver = new HidReceiver04(hIDDevice3);
-						num = 1;
+						hidReceiver = new HidReceiver04(hidDevice);
+						opened = true;
 					}
 				}
 			}
-			// A nonzero num means a new receiver was opened this pass.
-			if (num != 0)
+			// opened is set when a new receiver was opened this pass.
+			if (opened)
 			{
-				attachedReceivers.put(text, hidReceiver);
+				attachedReceivers.put(uid, hidReceiver);
 				if (receiverListener != null)
 				{
 					receiverListener.receiverAdded(hidReceiver);
@@ -228,17 +228,15 @@ namespace com.garbeno.responsecardsdk.@internal
 		[MethodImpl(MethodImplOptions.NoInlining)]
 		private void removeAttachedReceivers()
 		{
-			string[] array = new string[attachedReceivers.size()];
-			attachedReceivers.keySet().toArray(array);
-			string[] array2 = array;
+			string[] uids = new string[attachedReceivers.size()];
+			attachedReceivers.keySet().toArray(uids);
 			int i = 0;
-			int num = array2.Length;
-			while (i < num)
+			while (i < uids.Length)
 			{
-				string text = array2[i];
-				if (!receiverUids.contains(text))
+				string uid = uids[i];
+				if (!receiverUids.contains(uid))
 				{
-					Receiver receiver = (Receiver)attachedReceivers.remove(text);
+					Receiver receiver = (Receiver)attachedReceivers.remove(uid);
 					if (receiverListener != null)
 					{
 						receiverListener.receiverRemoved(receiver);
