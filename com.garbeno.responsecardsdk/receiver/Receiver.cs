@@ -9,7 +9,7 @@ namespace com.garbeno.responsecardsdk.receiver
 		string getFirmwareVersion();
 		string getId();
 		int getChannel();
-		void setChannel(int i);
+		void setChannel(int channel);
 		/// <summary>
 		/// Check isChannelInUseSupported first.
 		/// </summary>

@@ -10,14 +10,14 @@ namespace com.garbeno.responsecardsdk.receiver
 		/// Triggered every time a Receiver is attached
 		/// or becomes connected. 
 		/// </summary>
-		/// <param name="r">The Receiver connected</param>
-		void receiverAdded(Receiver r);
+		/// <param name="receiver">The Receiver connected</param>
+		void receiverAdded(Receiver receiver);
 
 		/// <summary>
 		/// Triggered every time a Receiver is removed
 		/// or becomes in-active.
 		/// </summary>
-		/// <param name="r">The Receiver removed</param>
-		void receiverRemoved(Receiver r);
+		/// <param name="receiver">The Receiver removed</param>
+		void receiverRemoved(Receiver receiver);
 	}
 }
