@@ -78,7 +78,7 @@ namespace com.garbeno.responsecardsdk.@internal
 					}
 					// A Java exception from one packet is logged and the loop goes on, so one bad
 					// packet does not stop reading.
-					LOGGER.error(Throwable.instancehelper_getMessage(e), (global::System.Exception)e);
+					LOGGER.error(Throwable.instancehelper_getMessage(e), e);
 				}
 			}
 			// Tells the receiver this reader has finished; a disconnect may wait on this count.
@@ -120,7 +120,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		{
 			// offer does not block. If the queue is bounded and full, the result is ignored and
 			// the message is lost.
-			readMessageQueue.offer((object)readMessage);
+			readMessageQueue.offer(readMessage);
 		}
 
 		[MethodImpl(MethodImplOptions.NoInlining)]

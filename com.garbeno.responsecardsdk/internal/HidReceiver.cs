@@ -672,7 +672,7 @@ namespace com.garbeno.responsecardsdk.@internal
         {
             // Synchronized on the class, so events from every receiver instance reach listeners
             // one at a time.
-            lock ((object)ikvm.@internal.ClassLiteral<com.garbeno.responsecardsdk.@internal.HidReceiver>.Value)
+            lock (ikvm.@internal.ClassLiteral<com.garbeno.responsecardsdk.@internal.HidReceiver>.Value)
             {
                 listenerEvent.send();
             }

@@ -21,7 +21,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		
 		public byte getChecksum()
 		{
-			return (byte) checksum;
+			return checksum;
 		}
 		
 		public System.String getParticipantMessage()
@@ -94,7 +94,7 @@ namespace com.garbeno.responsecardsdk.@internal
             // Text starts at byte 12 of each block, with 16 bytes per block.
             byte[] participantMessageBytes = getMultiMessageBytes(data, totalLength, 12, 16);
             //check checksum
-            validChecksum = isValidChecksum(participantMessageBytes, (byte) checksum);
+            validChecksum = isValidChecksum(participantMessageBytes, checksum);
             //get participant message from data
             parseParticipantMessage(participantMessageBytes);
         }

@@ -112,7 +112,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		public override void send()
 		{
 			// With no recognised command byte, nothing is delivered to either listener.
-			if ((object)command != null)
+			if (command != null)
 			{
 				PresentationListener presentationListener = HidReceiver.getPresentationListener();
 				SelfPacedListener selfPacedListener = HidReceiver.getSelfPacedListener();

@@ -44,7 +44,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		{
 			// The state is checked only between items, so a worker blocked in take() notices
 			// shutdown only when a packet arrives or it is interrupted.
-			while ((object)hidReceiver.getReceiverState() != (object)ReceiverState.SHUTDOWN_READ_MESSAGE_PARSER_THREADS)
+			while (hidReceiver.getReceiverState() != ReceiverState.SHUTDOWN_READ_MESSAGE_PARSER_THREADS)
 			{
 				try
 				{

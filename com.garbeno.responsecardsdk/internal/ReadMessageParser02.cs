@@ -170,7 +170,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		protected internal virtual void  processSingleMessage(byte[] data)
 		{
 			// The sbyte casts let the case labels match the signed value of the byte.
-			sbyte messageType = (sbyte) (sbyte) (data[2]);
+			sbyte messageType = (sbyte) (data[2]);
 			switch (messageType)
 			{
 				

@@ -57,7 +57,7 @@ namespace com.garbeno.responsecardsdk.@internal
 			// Only packets with 0x00 at byte 2 are read here; the command code is at byte 3.
 			if (data[2] == 0x00)
 			{
-				sbyte messageType = (sbyte) (sbyte) (data[3]);
+				sbyte messageType = (sbyte) (data[3]);
 				switch (messageType)
 				{
 					

@@ -48,7 +48,7 @@ namespace com.garbeno.responsecardsdk.@internal
         private void parseLanguage(byte[] bytes)
         {
             bytes = java.util.Arrays.copyOfRange(bytes, 23, 26);
-            System.String str = System.Text.Encoding.ASCII.GetString((byte[])bytes);
+            System.String str = System.Text.Encoding.ASCII.GetString(bytes);
             device.setLanguage(str);
         }
 
@@ -58,7 +58,7 @@ namespace com.garbeno.responsecardsdk.@internal
             // Bytes 14 to 19 hold the six-character token the keypad last used, which is passed to
             // the listener in send.
             bytes = java.util.Arrays.copyOfRange(bytes, 14, 20);
-            lastSelfPacedToken = System.Text.Encoding.ASCII.GetString((byte[])bytes);
+            lastSelfPacedToken = System.Text.Encoding.ASCII.GetString(bytes);
         }
 
         [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]

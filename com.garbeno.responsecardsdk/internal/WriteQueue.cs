@@ -18,7 +18,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		/// </summary>
 		internal bool offer(byte[] message)
 		{
-			return base.offer((object)new WriteMessage(message));
+			return base.offer(new WriteMessage(message));
 		}
 	}
 }
