@@ -158,7 +158,7 @@ namespace com.garbeno.responsecardsdk.@internal
 		/// Static initialisation hook: calling it runs the static constructor above.
 		/// </summary>
 		[MethodImpl(MethodImplOptions.NoInlining)]
-		protected internal static void y()
+		protected internal static void initializeClass()
 		{
 		}
 	}

@@ -9,7 +9,7 @@ namespace com.garbeno.responsecardsdk.question
 	{
 		[global::System.Runtime.CompilerServices.MethodImpl(global::System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
 		[global::System.Runtime.CompilerServices.SpecialName]
-		protected internal static void initializeClass()
+		protected internal static new void initializeClass()
 		{
 		}
 		
@@ -39,7 +39,7 @@ namespace com.garbeno.responsecardsdk.question
 		[global::IKVM.Attributes.HideFromJava]
 		static MultipleChoice()
 		{
-			global::com.garbeno.responsecardsdk.@internal.BaseMultipleChoice.y();
+			global::com.garbeno.responsecardsdk.@internal.BaseMultipleChoice.initializeClass();
 		}
 	}
 }
