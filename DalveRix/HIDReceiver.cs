@@ -264,29 +264,28 @@ public partial class HIDReceiver : IDisposable
             i++;
         }
         IRBufferCount += length - 2;
-        int num = IRBufferCount - 1;
-        byte[] array3 = IRBuffer;
-        if (num >= 0 && array3[num] == 32)
+        int lastIndex = IRBufferCount - 1;
+        if (lastIndex >= 0 && IRBuffer[lastIndex] == 32)
         {
-            IRBufferCount = num;
+            IRBufferCount = lastIndex;
         }
-        if (array3[0] != 36)
+        if (IRBuffer[0] != 36)
         {
-            string deviceID = Encoding.ASCII.GetString(array3, 0, 6);
+            string deviceID = Encoding.ASCII.GetString(IRBuffer, 0, 6);
             string responseData = Encoding.ASCII.GetString(IRBuffer, 6, 1);
-            HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
-            ReceiverResponse(value);
+            HIDResponseEventArgs e = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
+            ReceiverResponse(e);
             IRBufferCount = 0;
         }
         else
         {
-            if (IRBufferCount >= 13 && IRBufferCount >= (Convert.ToInt32(Encoding.ASCII.GetString(array3, 10, 3)) - 1) / 10 * 11 + 24)
+            if (IRBufferCount >= 13 && IRBufferCount >= (Convert.ToInt32(Encoding.ASCII.GetString(IRBuffer, 10, 3)) - 1) / 10 * 11 + 24)
             {
                 string channel = Encoding.ASCII.GetString(IRBuffer, 7, 3);
-                string deviceID2 = Encoding.ASCII.GetString(IRBuffer, 1, 6);
+                string deviceID = Encoding.ASCII.GetString(IRBuffer, 1, 6);
                 string answers = Encoding.ASCII.GetString(IRBuffer, 13, IRBufferCount - 13);
-                HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID2, channel, answers, 0);
-                SingleDigitTestData(value2);
+                HIDResponseEventArgs e = new HIDResponseEventArgs(serialNumber, deviceID, channel, answers, 0);
+                SingleDigitTestData(e);
                 IRBufferCount = 0;
             }
         }
@@ -294,53 +293,52 @@ public partial class HIDReceiver : IDisposable
 
     public unsafe void BuildStdPollingMessage(byte* data)
     {
-        byte[] array = new byte[6];
+        byte[] bytes = new byte[6];
         int i = 0;
         byte* ptr = data + 3;
         do
         {
-            array[i] = ptr[i];
+            bytes[i] = ptr[i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
-        array[0] = data[9];
-        string responseData = Encoding.ASCII.GetString(array, 0, 1);
-        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
-        ReceiverResponse(value);
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
+        bytes[0] = data[9];
+        string responseData = Encoding.ASCII.GetString(bytes, 0, 1);
+        HIDResponseEventArgs e = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
+        ReceiverResponse(e);
     }
 
     public unsafe void BuildEnhStdPollingMessage(int messageType, byte* data)
     {
-        byte[] array = new byte[15];
+        byte[] bytes = new byte[15];
         int i = 0;
         byte* ptr = data + 3;
         do
         {
-            array[i] = ptr[i];
+            bytes[i] = ptr[i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
-        int i2 = 0;
-        byte* ptr2 = data + 11;
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
+        int j = 0;
         do
         {
-            array[i2] = ptr2[i2];
-            i2++;
+            bytes[j] = data[11 + j];
+            j++;
         }
-        while (i2 < 15);
-        string idData = Encoding.ASCII.GetString(array, 0, 15);
-        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, idData);
-        IDDataData(value);
+        while (j < 15);
+        string idData = Encoding.ASCII.GetString(bytes, 0, 15);
+        HIDResponseEventArgs idDataArgs = new HIDResponseEventArgs(serialNumber, deviceID, idData);
+        IDDataData(idDataArgs);
         if (messageType != 132)
         {
             return;
         }
-        array[0] = data[26];
-        string responseData = Encoding.ASCII.GetString(array, 0, 1);
-        HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
-        ReceiverResponse(value2);
+        bytes[0] = data[26];
+        string responseData = Encoding.ASCII.GetString(bytes, 0, 1);
+        HIDResponseEventArgs responseArgs = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
+        ReceiverResponse(responseArgs);
     }
 
     public unsafe void BuildUserAreaMessage(byte* data)
