@@ -370,101 +370,100 @@ public partial class HIDReceiver : IDisposable
 
     public unsafe void BuildNXTTestMessage(byte* data)
     {
-        byte[] array = new byte[16];
+        byte[] bytes = new byte[16];
         int i = 0;
         byte* ptr = data + 3;
         do
         {
-            array[i] = ptr[i];
+            bytes[i] = ptr[i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
         int j = 0;
-        byte* ptr2 = data + 11;
         do
         {
-            array[j] = ptr2[j];
+            bytes[j] = data[11 + j];
             j++;
         }
         while (j < 16);
-        int num = data[18] + ((((data[13] * 10 + data[14]) * 10 + data[15]) * 10 + data[16]) * 10 + data[17]) * 10 - 5333328;
-        if (num < 0)
+        int questionNumber = data[18] + ((((data[13] * 10 + data[14]) * 10 + data[15]) * 10 + data[16]) * 10 + data[17]) * 10 - 5333328;
+        if (questionNumber < 0)
         {
-            num = 0;
+            questionNumber = 0;
         }
-        else if (num > 999999)
+        else if (questionNumber > 999999)
         {
-            num = 0;
+            questionNumber = 0;
         }
-        NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, array, data[9], num);
-        NXTTestMessage(e2);
+        NXTTestResponseEventArgs e = new NXTTestResponseEventArgs(serialNumber, deviceID, bytes, data[9], questionNumber);
+        NXTTestMessage(e);
     }
 
     public unsafe void BuildNXTTestBlock(byte* data)
     {
-        byte[] array = new byte[16];
+        byte[] bytes = new byte[16];
         int i = 0;
         byte* ptr = data + 3;
         do
         {
-            array[i] = ptr[i];
+            bytes[i] = ptr[i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
         int j = 0;
         do
         {
-            array[j] = data[11 + j];
+            bytes[j] = data[11 + j];
             j++;
         }
         while (j < 16);
-        NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, array, data[11]);
-        NXTTestBlock(e2);
+        NXTTestResponseEventArgs e = new NXTTestResponseEventArgs(serialNumber, deviceID, bytes, data[11]);
+        NXTTestBlock(e);
     }
 
     public unsafe void BuildNXTTestSend(byte* data)
     {
         PacketData packetData = null;
-        byte[] array = new byte[24];
+        byte[] bytes = new byte[24];
         int i = 0;
         byte* ptr = data + 3;
         do
         {
-            array[i] = ptr[i];
+            bytes[i] = ptr[i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
-        int num = data[9] * 256 + data[10];
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
+        int packetNumber = data[9] * 256 + data[10];
         if (!oLargePackets.ContainsKey(deviceID))
         {
-            if (num == 65535)
+            if (packetNumber == 65535)
             {
                 if (oLastLargeSend.ContainsKey(deviceID))
                 {
-                    byte[] array2 = new byte[36];
-                    array2[0] = 2;
-                    array2[1] = 84;
+                    byte[] reply = new byte[36];
+                    reply[0] = 2;
+                    reply[1] = 84;
                     int j = 0;
                     do
                     {
-                        array2[j + 2] = (byte)deviceID[j];
+                        reply[j + 2] = (byte)deviceID[j];
                         j++;
                     }
                     while (j < 6);
-                    array2[8] = 118;
-                    array2[9] = 1;
+                    reply[8] = 118;
+                    reply[9] = 1;
                     int k = 0;
                     do
                     {
-                        array2[k + 10] = 0;
+                        reply[k + 10] = 0;
                         k++;
                     }
                     while (k < 25);
-                    array2[35] = 3;
-                    oMessages.Enqueue(array2);
+                    reply[35] = 3;
+                    oMessages.Enqueue(reply);
                     return;
                 }
             }
@@ -483,41 +482,41 @@ public partial class HIDReceiver : IDisposable
         {
             oLargePackets.TryGetValue(deviceID, out packetData);
         }
-        if (num == 0)
+        if (packetNumber == 0)
         {
             packetData.Length = 0;
             int l = 6;
             do
             {
-                array[l] = data[3 + l];
+                bytes[l] = data[3 + l];
                 l++;
             }
             while (l < 20);
             packetData.PacketCount = 0;
-            int num2 = 8;
+            int m = 8;
             do
             {
-                byte b = array[num2];
+                byte b = bytes[m];
                 if (b > 47 && b < 59)
                 {
-                    array[num2] = (byte)(b - 48);
+                    bytes[m] = (byte)(b - 48);
                 }
                 else if (b > 64 && b < 71)
                 {
-                    array[num2] = (byte)(b - 55);
+                    bytes[m] = (byte)(b - 55);
                 }
                 else
                 {
-                    array[num2] = 0;
+                    bytes[m] = 0;
                 }
-                num2++;
+                m++;
             }
-            while (num2 < 12);
-            packetData.FinalLength = ((array[8] * 16 + array[9]) * 16 + array[10]) * 16 + array[11];
-            packetData.Code = Encoding.ASCII.GetString(array, 12, 6);
+            while (m < 12);
+            packetData.FinalLength = ((bytes[8] * 16 + bytes[9]) * 16 + bytes[10]) * 16 + bytes[11];
+            packetData.Code = Encoding.ASCII.GetString(bytes, 12, 6);
             packetData.Buffer = new byte[packetData.FinalLength + 16];
         }
-        else if (num == 65535)
+        else if (packetNumber == 65535)
         {
             int checksum = 0;
             if (packetData.Length < packetData.FinalLength)
@@ -552,89 +551,88 @@ public partial class HIDReceiver : IDisposable
             {
                 for (int n = 0; n < 24; n++)
                 {
-                    array[n] = data[n];
+                    bytes[n] = data[n];
                 }
-                NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, packetData.Buffer, 1, packetData.FinalLength);
-                NXTTestSend(e2);
-                byte[] array3 = new byte[36];
-                array3[0] = 2;
-                array3[1] = 84;
-                int num4 = 0;
+                NXTTestResponseEventArgs e = new NXTTestResponseEventArgs(serialNumber, deviceID, packetData.Buffer, 1, packetData.FinalLength);
+                NXTTestSend(e);
+                byte[] reply = new byte[36];
+                reply[0] = 2;
+                reply[1] = 84;
+                int j = 0;
                 do
                 {
-                    array3[num4 + 2] = (byte)deviceID[num4];
-                    num4++;
+                    reply[j + 2] = (byte)deviceID[j];
+                    j++;
                 }
-                while (num4 < 6);
-                array3[8] = 118;
-                array3[9] = 1;
-                int num5 = 0;
+                while (j < 6);
+                reply[8] = 118;
+                reply[9] = 1;
+                int k = 0;
                 do
                 {
-                    array3[num5 + 10] = 0;
-                    num5++;
+                    reply[k + 10] = 0;
+                    k++;
                 }
-                while (num5 < 25);
-                array3[35] = 3;
-                oMessages.Enqueue(array3);
+                while (k < 25);
+                reply[35] = 3;
+                oMessages.Enqueue(reply);
                 oLastLargeSend.Add(deviceID, DateTime.Now);
             }
             else
             {
-                byte[] array4 = new byte[36];
-                array4[0] = 2;
-                array4[1] = 84;
-                int num6 = 0;
+                byte[] reply = new byte[36];
+                reply[0] = 2;
+                reply[1] = 84;
+                int j = 0;
                 do
                 {
-                    array4[num6 + 2] = (byte)deviceID[num6];
-                    num6++;
+                    reply[j + 2] = (byte)deviceID[j];
+                    j++;
                 }
-                while (num6 < 6);
-                array4[8] = 118;
-                array4[9] = 0;
-                int num7 = 0;
+                while (j < 6);
+                reply[8] = 118;
+                reply[9] = 0;
+                int k = 0;
                 do
                 {
-                    array4[num7 + 10] = 0;
-                    num7++;
+                    reply[k + 10] = 0;
+                    k++;
                 }
-                while (num7 < 25);
+                while (k < 25);
                 if (checksum > 6)
                 {
-                    array4[10] = (byte)checksum;
+                    reply[10] = (byte)checksum;
                 }
                 else
                 {
-                    array4[10] = byte.MaxValue;
+                    reply[10] = byte.MaxValue;
                 }
-                array4[11] = (byte)(packetData.PacketCount / 256 + 128);
-                array4[12] = (byte)(packetData.PacketCount % 256);
-                array4[35] = 3;
-                oMessages.Enqueue(array4);
+                reply[11] = (byte)(packetData.PacketCount / 256 + 128);
+                reply[12] = (byte)(packetData.PacketCount % 256);
+                reply[35] = 3;
+                oMessages.Enqueue(reply);
             }
             oLargePackets.Remove(deviceID);
         }
         else if (packetData.Length <= packetData.FinalLength)
         {
-            int packetCount2 = packetData.PacketCount;
-            if (packetCount2 > -1)
+            int packetCount = packetData.PacketCount;
+            if (packetCount > -1)
             {
-                if (packetCount2 == num - 1)
+                if (packetCount == packetNumber - 1)
                 {
-                    packetData.PacketCount = num;
-                    int num8 = 0;
-                    byte* ptr2 = data + 11;
-                    int num9 = num * 16 - 16;
+                    packetData.PacketCount = packetNumber;
+                    int j = 0;
+                    int offset = packetNumber * 16 - 16;
                     do
                     {
-                        packetData.Buffer[num9 + num8] = ptr2[num8];
-                        num8++;
+                        packetData.Buffer[offset + j] = data[11 + j];
+                        j++;
                     }
-                    while (num8 < 16);
+                    while (j < 16);
                     packetData.Length += 16;
                 }
-                else if (packetCount2 < num)
+                else if (packetCount < packetNumber)
                 {
                     packetData.PacketCount = -1;
                 }
@@ -645,25 +643,25 @@ public partial class HIDReceiver : IDisposable
     public unsafe void BuildNXTTestResponse(byte* data)
     {
         PacketData packetData = null;
-        int num = data[9] * 100 + data[10];
-        byte[] array = new byte[16];
+        int packetNumber = data[9] * 100 + data[10];
+        byte[] bytes = new byte[16];
         int i = 0;
         byte* ptr = data + 3;
         do
         {
-            array[i] = ptr[i];
+            bytes[i] = ptr[i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
         if (data[9] != 0 && data[10] != 255)
         {
             for (int j = 0; j < 16; j++)
             {
-                array[j] = data[11 + j];
+                bytes[j] = data[11 + j];
             }
-            NXTTestResponseEventArgs e2 = new NXTTestResponseEventArgs(serialNumber, deviceID, array, data[9], data[10]);
-            NXTTestResponse(e2);
+            NXTTestResponseEventArgs e = new NXTTestResponseEventArgs(serialNumber, deviceID, bytes, data[9], data[10]);
+            NXTTestResponse(e);
             return;
         }
         if (!oLargePackets.ContainsKey(deviceID))
@@ -680,29 +678,29 @@ public partial class HIDReceiver : IDisposable
         {
             oLargePackets.TryGetValue(deviceID, out packetData);
         }
-        if (num == 0)
+        if (packetNumber == 0)
         {
             packetData.Length = 0;
             int k = 6;
             do
             {
-                array[k] = data[3 + k];
+                bytes[k] = data[3 + k];
                 k++;
             }
             while (k < 16);
             packetData.PacketCount = 0;
-            string value = Encoding.ASCII.GetString(array, 8, 4);
+            string value = Encoding.ASCII.GetString(bytes, 8, 4);
             packetData.FinalLength = Convert.ToInt32(value);
             if (packetData.FinalLength < 0)
             {
                 packetData.FinalLength = 0;
                 packetData.PacketCount = -1;
             }
-            packetData.Location = array[12];
+            packetData.Location = bytes[12];
             packetData.Buffer = new byte[packetData.FinalLength + 16];
             return;
         }
-        if (num != 25755)
+        if (packetNumber != 25755)
         {
             if (packetData.Length > packetData.FinalLength)
             {
@@ -714,9 +712,9 @@ public partial class HIDReceiver : IDisposable
             {
                 return;
             }
-            if (packetCount != num - 1)
+            if (packetCount != packetNumber - 1)
             {
-                if (packetCount < num)
+                if (packetCount < packetNumber)
                 {
                     packetData.PacketCount = -1;
                     return;
@@ -724,13 +722,12 @@ public partial class HIDReceiver : IDisposable
             }
             else
             {
-                packetData.PacketCount = num;
+                packetData.PacketCount = packetNumber;
                 int l = 0;
-                byte* ptr2 = data + 11;
-                int num2 = num * 16 - 16;
+                int offset = packetNumber * 16 - 16;
                 do
                 {
-                    packetData.Buffer[num2 + l] = ptr2[l];
+                    packetData.Buffer[offset + l] = data[11 + l];
                     l++;
                 }
                 while (l < 16);
@@ -748,10 +745,10 @@ public partial class HIDReceiver : IDisposable
             {
                 for (int m = 0; m < 16; m++)
                 {
-                    array[m] = data[m];
+                    bytes[m] = data[m];
                 }
-                NXTTestResponseEventArgs e3 = new NXTTestResponseEventArgs(serialNumber, deviceID, packetData.Buffer, 246, packetData.Location);
-                NXTTestResponse(e3);
+                NXTTestResponseEventArgs e = new NXTTestResponseEventArgs(serialNumber, deviceID, packetData.Buffer, 246, packetData.Location);
+                NXTTestResponse(e);
                 oLargePackets.Remove(deviceID);
             }
         }
