@@ -875,16 +875,16 @@ public partial class HIDReceiver : IDisposable
     public unsafe void BuildUserDataMsg2(byte* data, int length, int type)
     {
         PacketData packetData = null;
-        int num = data[9] * 100 + data[10];
-        byte[] array = new byte[16];
+        int packetNumber = data[9] * 100 + data[10];
+        byte[] bytes = new byte[16];
         int i = 0;
         do
         {
-            array[i] = data[3 + i];
+            bytes[i] = data[3 + i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
         if (!oLargePackets.ContainsKey(deviceID))
         {
             packetData = new PacketData();
@@ -897,18 +897,18 @@ public partial class HIDReceiver : IDisposable
         {
             oLargePackets.TryGetValue(deviceID, out packetData);
         }
-        if (num == 0)
+        if (packetNumber == 0)
         {
             packetData.Length = 0;
             int j = 6;
             do
             {
-                array[j] = data[3 + j];
+                bytes[j] = data[3 + j];
                 j++;
             }
             while (j < 16);
             packetData.PacketCount = 0;
-            string value = Encoding.ASCII.GetString(array, 8, 4);
+            string value = Encoding.ASCII.GetString(bytes, 8, 4);
             packetData.FinalLength = Convert.ToInt32(value);
             if (packetData.FinalLength < 0)
             {
@@ -918,7 +918,7 @@ public partial class HIDReceiver : IDisposable
             packetData.Buffer = new byte[packetData.FinalLength + 16];
             return;
         }
-        if (num != 25755)
+        if (packetNumber != 25755)
         {
             if (packetData.Length >= packetData.FinalLength)
             {
@@ -926,22 +926,20 @@ public partial class HIDReceiver : IDisposable
                 return;
             }
             int j = 0;
-            byte* ptr = data + 11;
             do
             {
-                packetData.Buffer[packetData.Length + j] = ptr[j];
+                packetData.Buffer[packetData.Length + j] = data[11 + j];
                 j++;
             }
             while (j < 16);
             int packetCount = packetData.PacketCount;
             if (packetCount > -1)
             {
-                int num2 = data[9] * 100 + data[10];
-                if (packetCount == num2 - 1)
+                if (packetCount == packetNumber - 1)
                 {
-                    packetData.PacketCount = num2;
+                    packetData.PacketCount = packetNumber;
                 }
-                else if (packetCount < num)
+                else if (packetCount < packetNumber)
                 {
                     packetData.PacketCount = -1;
                 }
@@ -956,8 +954,8 @@ public partial class HIDReceiver : IDisposable
             {
                 packetData.PacketCount = -1;
             }
-            int packetCount2 = packetData.PacketCount;
-            if (packetCount2 != -1)
+            int packetCount = packetData.PacketCount;
+            if (packetCount != -1)
             {
                 int bufferLength = packetData.Length;
                 byte[] buffer = packetData.Buffer;
@@ -967,7 +965,7 @@ public partial class HIDReceiver : IDisposable
                 }
                 checksum %= 256;
             }
-            if (checksum == data[14] && packetCount2 != -1)
+            if (checksum == data[14] && packetCount != -1)
             {
                 int fieldIndex = 0;
                 int fieldStart = 0;
@@ -979,20 +977,20 @@ public partial class HIDReceiver : IDisposable
                 {
                     do
                     {
-                        byte[] buffer2 = packetData.Buffer;
-                        if (buffer2[j] == 9)
+                        byte[] buffer = packetData.Buffer;
+                        if (buffer[j] == 9)
                         {
                             if (fieldIndex == 0)
                             {
-                                firstField = Encoding.ASCII.GetString(buffer2, fieldStart, j - fieldStart);
+                                firstField = Encoding.ASCII.GetString(buffer, fieldStart, j - fieldStart);
                             }
                             else if (fieldIndex == 1)
                             {
-                                secondField = Encoding.ASCII.GetString(buffer2, fieldStart, j - fieldStart);
+                                secondField = Encoding.ASCII.GetString(buffer, fieldStart, j - fieldStart);
                             }
                             else if (fieldIndex == 2)
                             {
-                                Encoding.ASCII.GetString(buffer2, fieldStart, j - fieldStart);
+                                Encoding.ASCII.GetString(buffer, fieldStart, j - fieldStart);
                             }
                             fieldStart = j + 1;
                             fieldIndex++;
@@ -1002,8 +1000,8 @@ public partial class HIDReceiver : IDisposable
                     while (j < packetData.FinalLength);
                 }
                 lastField = Encoding.ASCII.GetString(packetData.Buffer, fieldStart, j - fieldStart);
-                HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID, firstField + "\t" + secondField + "\t" + lastField);
-                UserDataData(value2);
+                HIDResponseEventArgs e = new HIDResponseEventArgs(serialNumber, deviceID, firstField + "\t" + secondField + "\t" + lastField);
+                UserDataData(e);
             }
             oLargePackets.Remove(deviceID);
             return;
@@ -1013,16 +1011,16 @@ public partial class HIDReceiver : IDisposable
     public unsafe void BuildSingleDataMsg(byte* data, int length, int type)
     {
         PacketData packetData = null;
-        int num = data[9] * 100 + data[10];
-        byte[] array = new byte[24];
+        int packetNumber = data[9] * 100 + data[10];
+        byte[] bytes = new byte[24];
         int i = 0;
         do
         {
-            array[i] = data[3 + i];
+            bytes[i] = data[3 + i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
         if (!oLargePackets.ContainsKey(deviceID))
         {
             packetData = new PacketData();
@@ -1035,29 +1033,29 @@ public partial class HIDReceiver : IDisposable
         {
             oLargePackets.TryGetValue(deviceID, out packetData);
         }
-        if (num == 0)
+        if (packetNumber == 0)
         {
             packetData.Length = 0;
             int j = 6;
             do
             {
-                array[j] = data[3 + j];
+                bytes[j] = data[3 + j];
                 j++;
             }
             while (j < 20);
             packetData.PacketCount = 0;
-            string value = Encoding.ASCII.GetString(array, 8, 4);
+            string value = Encoding.ASCII.GetString(bytes, 8, 4);
             packetData.FinalLength = Convert.ToInt32(value);
             if (packetData.FinalLength < 0)
             {
                 packetData.FinalLength = 0;
                 packetData.PacketCount = -1;
             }
-            packetData.Code = Encoding.ASCII.GetString(array, 12, 8);
+            packetData.Code = Encoding.ASCII.GetString(bytes, 12, 8);
             packetData.Buffer = new byte[packetData.FinalLength + 16];
             return;
         }
-        if (num != 25755)
+        if (packetNumber != 25755)
         {
             if (packetData.Length >= packetData.FinalLength)
             {
@@ -1065,20 +1063,18 @@ public partial class HIDReceiver : IDisposable
                 return;
             }
             int j = 0;
-            byte* ptr = data + 11;
             do
             {
-                packetData.Buffer[packetData.Length + j] = ptr[j];
+                packetData.Buffer[packetData.Length + j] = data[11 + j];
                 j++;
             }
             while (j < 16);
             int packetCount = packetData.PacketCount;
             if (packetCount > -1)
             {
-                int num2 = data[9] * 100 + data[10];
-                if (packetCount == num2 - 1)
+                if (packetCount == packetNumber - 1)
                 {
-                    packetData.PacketCount = num2;
+                    packetData.PacketCount = packetNumber;
                 }
                 else
                 {
@@ -1091,8 +1087,8 @@ public partial class HIDReceiver : IDisposable
         else
         {
             int checksum = 0;
-            int packetCount2 = packetData.PacketCount;
-            if (packetCount2 != -1)
+            int packetCount = packetData.PacketCount;
+            if (packetCount != -1)
             {
                 int bufferLength = packetData.Length;
                 byte[] buffer = packetData.Buffer;
@@ -1102,11 +1098,11 @@ public partial class HIDReceiver : IDisposable
                 }
                 checksum %= 256;
             }
-            if (checksum == data[14] && packetCount2 != -1)
+            if (checksum == data[14] && packetCount != -1)
             {
                 string responseData = Encoding.ASCII.GetString(packetData.Buffer, 0, packetData.FinalLength);
-                HIDResponseEventArgs value2 = new HIDResponseEventArgs(serialNumber, deviceID, responseData, packetData.Code, 0);
-                SingleDigitTestData(value2);
+                HIDResponseEventArgs e = new HIDResponseEventArgs(serialNumber, deviceID, responseData, packetData.Code, 0);
+                SingleDigitTestData(e);
             }
             oLargePackets.Remove(deviceID);
             return;
@@ -1116,16 +1112,16 @@ public partial class HIDReceiver : IDisposable
     public unsafe void BuildLargePacketMsg(int messageType, byte* data, int length, int type)
     {
         PacketData packetData = null;
-        int num = data[9] * 100 + data[10];
-        byte[] array = new byte[24];
+        int packetNumber = data[9] * 100 + data[10];
+        byte[] bytes = new byte[24];
         int i = 0;
         do
         {
-            array[i] = data[3 + i];
+            bytes[i] = data[3 + i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
         if (!oLargePackets.ContainsKey(deviceID))
         {
             packetData = new PacketData();
@@ -1138,38 +1134,38 @@ public partial class HIDReceiver : IDisposable
         {
             oLargePackets.TryGetValue(deviceID, out packetData);
         }
-        if (num == 0)
+        if (packetNumber == 0)
         {
             packetData.Length = 0;
             int j = 6;
             do
             {
-                array[j] = data[3 + j];
+                bytes[j] = data[3 + j];
                 j++;
             }
             while (j < 20);
             packetData.PacketCount = 0;
-            string value = Encoding.ASCII.GetString(array, 8, 4);
+            string value = Encoding.ASCII.GetString(bytes, 8, 4);
             packetData.FinalLength = Convert.ToInt32(value);
             if (packetData.FinalLength < 0)
             {
                 packetData.FinalLength = 0;
                 packetData.PacketCount = -1;
             }
-            packetData.Code = Encoding.ASCII.GetString(array, 12, 8);
+            packetData.Code = Encoding.ASCII.GetString(bytes, 12, 8);
             packetData.Buffer = new byte[packetData.FinalLength + 16];
             return;
         }
-        if (num != 25755)
+        if (packetNumber != 25755)
         {
             if (packetData.Length <= packetData.FinalLength)
             {
                 int packetCount = packetData.PacketCount;
                 if (packetCount > -1)
                 {
-                    if (packetCount != num - 1)
+                    if (packetCount != packetNumber - 1)
                     {
-                        if (packetCount < num)
+                        if (packetCount < packetNumber)
                         {
                             packetData.PacketCount = -1;
                             return;
@@ -1177,13 +1173,12 @@ public partial class HIDReceiver : IDisposable
                     }
                     else
                     {
-                        packetData.PacketCount = num;
+                        packetData.PacketCount = packetNumber;
                         int j = 0;
-                        byte* ptr = data + 11;
-                        int num2 = num * 16 - 16;
+                        int offset = packetNumber * 16 - 16;
                         do
                         {
-                            packetData.Buffer[num2 + j] = ptr[j];
+                            packetData.Buffer[offset + j] = data[11 + j];
                             j++;
                         }
                         while (j < 16);
@@ -1215,7 +1210,7 @@ public partial class HIDReceiver : IDisposable
         }
         for (int k = 0; k < 24; k++)
         {
-            array[k] = data[k];
+            bytes[k] = data[k];
         }
         string responseText = Encoding.ASCII.GetString(packetData.Buffer, 0, packetData.FinalLength);
         HIDResponseEventArgs responseData;
