@@ -765,111 +765,108 @@ public partial class HIDReceiver : IDisposable
 
     public unsafe void BuildAlphaDataMsg(byte* data)
     {
-        byte[] array = new byte[16];
+        byte[] bytes = new byte[16];
         int i = 0;
         byte* ptr = data + 3;
         do
         {
-            array[i] = ptr[i];
+            bytes[i] = ptr[i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
-        char[] array2 = new char[16];
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
+        char[] chars = new char[16];
         int j = 0;
-        byte* ptr2 = data + 11;
         do
         {
-            byte b = ptr2[j];
+            byte b = data[11 + j];
             switch (b)
             {
                 case 125:
-                    array2[j] = 'e';
+                    chars[j] = 'e';
                     break;
                 case 126:
-                    array2[j] = '√';
+                    chars[j] = '√';
                     break;
                 case 127:
-                    array2[j] = 'á';
+                    chars[j] = 'á';
                     break;
                 case 128:
-                    array2[j] = 'é';
+                    chars[j] = 'é';
                     break;
                 case 129:
-                    array2[j] = 'í';
+                    chars[j] = 'í';
                     break;
                 case 130:
-                    array2[j] = 'ó';
+                    chars[j] = 'ó';
                     break;
                 case 131:
-                    array2[j] = 'ú';
+                    chars[j] = 'ú';
                     break;
                 case 133:
-                    array2[j] = '°';
+                    chars[j] = '°';
                     break;
                 case 134:
-                    array2[j] = '€';
+                    chars[j] = '€';
                     break;
                 default:
-                    array2[j] = (char)b;
+                    chars[j] = (char)b;
                     break;
             }
             j++;
         }
         while (j < 16);
-        string alphaData = new string(array2, 0, 16);
-        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, alphaData);
-        AlphaDataData(value);
+        string alphaData = new string(chars, 0, 16);
+        HIDResponseEventArgs e = new HIDResponseEventArgs(serialNumber, deviceID, alphaData);
+        AlphaDataData(e);
     }
 
     public unsafe void BuildMultiDigitMsg(byte* data)
     {
-        byte[] array = new byte[16];
+        byte[] bytes = new byte[16];
         int i = 0;
         byte* ptr = data + 3;
         do
         {
-            array[i] = ptr[i];
+            bytes[i] = ptr[i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
         int j = 0;
-        byte* ptr2 = data + 11;
         do
         {
-            array[j] = ptr2[j];
+            bytes[j] = data[11 + j];
             j++;
         }
         while (j < 16);
-        string responseData = Encoding.ASCII.GetString(array, 0, 16);
-        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
-        MultiDigitData(value);
+        string responseData = Encoding.ASCII.GetString(bytes, 0, 16);
+        HIDResponseEventArgs e = new HIDResponseEventArgs(serialNumber, deviceID, responseData);
+        MultiDigitData(e);
     }
 
     public unsafe void BuildQuestionDataMsg(byte* data)
     {
-        byte[] array = new byte[16];
+        byte[] bytes = new byte[16];
         int i = 0;
         byte* ptr = data + 3;
         do
         {
-            array[i] = ptr[i];
+            bytes[i] = ptr[i];
             i++;
         }
         while (i < 6);
-        string deviceID = Encoding.ASCII.GetString(array, 0, 6);
+        string deviceID = Encoding.ASCII.GetString(bytes, 0, 6);
         int j = 0;
-        byte* ptr2 = data + 11;
         do
         {
-            array[j] = ptr2[j];
+            bytes[j] = data[11 + j];
             j++;
         }
         while (j < 16);
-        string questionData = Encoding.ASCII.GetString(array, 0, 16);
-        HIDResponseEventArgs value = new HIDResponseEventArgs(serialNumber, deviceID, questionData);
-        QuestionDataData(value);
+        string questionData = Encoding.ASCII.GetString(bytes, 0, 16);
+        HIDResponseEventArgs e = new HIDResponseEventArgs(serialNumber, deviceID, questionData);
+        QuestionDataData(e);
     }
 
     public unsafe void BuildUserDataMsg2(byte* data, int length, int type)
